@@ -1,0 +1,18 @@
+using System.Collections.Generic;
+using Fenrerix.Wrappers.MiteNo.Attributes;
+using Fenrerix.Wrappers.MiteNo.Constant;
+using Fenrerix.Wrappers.MiteNo.Endpoints;
+using Fenrerix.Wrappers.MiteNo.Objects;
+
+namespace Fenrerix.Wrappers.MiteNo.Endpoints
+{
+    public class QuickInvoicesResp
+    {
+        /// <summary>
+        /// Read meta.pagination to page through the full set.
+        /// </summary>
+        public List<QuickInvoice> quickinvoices { get; set; }
+        public Meta meta { get; set; }
+        public Errors errors { get; set; }
+    }
+}

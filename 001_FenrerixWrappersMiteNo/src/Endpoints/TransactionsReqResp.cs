@@ -1,0 +1,14 @@
+using System.Collections.Generic;
+using Fenrerix.Wrappers.MiteNo.Objects;
+
+namespace Fenrerix.Wrappers.MiteNo.Endpoints
+{
+    public class TransactionsReqResp
+    {
+        /// <summary>
+        /// No meta here, so paging data in the response is not read.
+        /// </summary>
+        public List<Transaction> transactions { get; set; }
+        public Errors errors { get; set; }
+    }
+}

@@ -1,0 +1,70 @@
+using PX.Data;
+using PX.Objects.CA;
+using PX.Objects.GL;
+using PX.Objects.CR;
+using PX.Objects.CS;
+using DalreLia.DACExt.IxdeVoFeatures;
+
+namespace DalreLia.GraphExt.IxdeVoFeatures
+{
+    /// <summary>
+    /// Limits the credit-card cash account on the branch screen to accounts tied to the branch's
+    /// chosen processing center.
+    /// </summary>
+    public class VCPBranchMaintExt : PXGraphExtension<PX.Objects.CS.BranchMaint>
+    {
+
+        public static bool IsActive()
+        {
+            // Any failure while checking the license counts as inactive, so the extension is
+            // simply not loaded.
+            try {
+                return Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrIxdeVoFeatures>();
+            } catch {
+                return false;
+            }
+        }
+
+        /// <summary>
+        /// Offers only cash accounts whose payment methods are served by the current processing
+        /// center and that the user may access; grouping keeps each account to one row.
+        /// </summary>
+        [CashAccount(
+            typeof(Search5<CashAccount.cashAccountID,
+                InnerJoin<PaymentMethodAccount,
+                    On<PaymentMethodAccount.cashAccountID, Equal<CashAccount.cashAccountID>>,
+                InnerJoin<CCProcessingCenterPmntMethod,
+                    On<CCProcessingCenterPmntMethod.paymentMethodID, Equal<PaymentMethodAccount.paymentMethodID>>>>,
+                Where<CCProcessingCenterPmntMethod.processingCenterID, Equal<Current<VCPBAccountExt.usrProcessingCenter>>,
+                    And<Match<Current<AccessInfo.userName>>>>,
+                Aggregate<GroupBy<CashAccount.accountID>>>),
+            BqlTable = typeof(BAccount),
+            BqlField = typeof(VCPBAccountExt.usrCCCashAccountID),
+            Visibility = PXUIVisibility.Visible,
+            ValidateValue = true
+            ),
+            PXMergeAttributes(Method = MergeMethod.Merge)
+            ]
+        protected void _(PX.Data.Events.CacheAttached<VCPBAccountExt.usrCCCashAccountID> e)
+        {
+        }
+
+        /// <summary>
+        /// A new processing center can invalidate the stored cash account, so it is cleared to stop
+        /// a stale account from surviving.
+        /// </summary>
+        protected void _(PX.Data.Events.FieldUpdated<VCPBAccountExt.usrProcessingCenter> e)
+        {
+            if (e.Row != null)
+            {
+                BranchMaint.BranchBAccount branch = Base.BAccount.Current;
+                VCPBAccountExt branchExt = PXCache<BranchMaint.BranchBAccount>.GetExtension<DACExt.IxdeVoFeatures.VCPBAccountExt>(branch);
+                branchExt.UsrCCCashAccountID = null;
+                // SetValueExt also raises the field events, so the change reaches the cache beyond
+                // the direct assignment above.
+                e.Cache.SetValueExt<VCPBAccountExt.usrCCCashAccountID>(branch, null);
+            }
+        }
+
+}
+}

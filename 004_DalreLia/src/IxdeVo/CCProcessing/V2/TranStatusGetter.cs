@@ -1,0 +1,30 @@
+using System.Collections.Generic;
+using PX.CCProcessingBase.Interfaces.V2;
+
+namespace IxdeVo.CCProcessing.V2
+{
+    public class TranStatusGetter : ICCTranStatusGetter
+    {
+        public TranStatusGetter(IEnumerable<SettingsValue> settings)
+        {
+        }
+
+        /// <summary>
+        /// Response code A means approved, C or D means held for review, and any other code,
+        /// including null, means declined.
+        /// </summary>
+        public CCTranStatus GetTranStatus(ProcessingResult result)
+        {
+            switch (result.ResponseCode)
+            {
+                case "A":
+                    return CCTranStatus.Approved;
+                case "C":
+                case "D":
+                    return CCTranStatus.HeldForReview;
+                default:
+                    return CCTranStatus.Declined;
+            }
+        }
+    }
+}
