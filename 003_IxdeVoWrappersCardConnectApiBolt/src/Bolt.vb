@@ -517,6 +517,28 @@ Public Class Bolt : Implements IDisposable
     End Function
 
     ''' <summary>
+    ''' Refills Devices with the serial numbers of the merchant's terminals. A failed call throws,
+    ''' so that the stored terminals are not taken for removed ones.
+    ''' </summary>
+    Public Sub UpdateDevices()
+        While _IsProcessing : Threading.Thread.Sleep(50) : End While
+        CreateRequest("v2/listTerminals")
+        _IsProcessing = True
+        Try
+            Using streamWriter = New StreamWriter(Request.GetRequestStream())
+                streamWriter.Write(JsonConvert.SerializeObject(New Dictionary(Of String, String) From {{"merchantId", MerchantId}}))
+            End Using
+            Response = CType(Request.GetResponse(), HttpWebResponse)
+            Dim str = New StreamReader(Response.GetResponseStream()).ReadToEnd
+            Dim obj = JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String)))(str)
+            _Devices.Clear()
+            _Devices.AddRange(obj("terminals"))
+        Finally
+            _IsProcessing = False
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A False result does not tell a declined prompt apart from a missing session or a failed
     ''' request.
     ''' </summary>
