@@ -163,7 +163,7 @@ namespace Fenrerix.Wrappers.MiteNo
                     // Any body, even an error body, is deserialized into T. Callers therefore get
                     // an object back on HTTP failures too, and should check LastErrors or the
                     // status rather than rely on null.
-                    if (response.Content != null)
+                    if (!string.IsNullOrEmpty(response.Content) || response.StatusCode != System.Net.HttpStatusCode.NoContent)
                     {
                         // Let us try and make the response in an object.
                         var responseObject = JsonConvert.DeserializeObject<T>(response?.Content);

@@ -900,7 +900,7 @@ Public Class CardConnect
                                         ' before the counter is appended, so every profile name
                                         ' built from the same prefix has the same length and
                                         ' differs only in its counter.
-                                        CardData.Add(kvp.Key, Left(kvp.Value.PadRight(27), 27) & Counter.ToString("000"))
+                                        CardData.Add(kvp.Key, Left(kvp.Value.PadRight(27), 27) & Counter.Value.ToString("000"))
                                     Else
                                         CardData.Add(kvp.Key, kvp.Value)
                                     End If

@@ -708,7 +708,7 @@ Public Class Bolt : Implements IDisposable
             Result.expiry = obj("expiry")
             Result.name = obj("name")
         Catch ex As WebException
-            Select Case Response.StatusCode
+            Select Case CType(ex.Response, HttpWebResponse)?.StatusCode
                 Case HttpStatusCode.BadRequest
                     SetErrorMsg = "Bad Request"
                 Case HttpStatusCode.Unauthorized
@@ -779,7 +779,7 @@ Public Class Bolt : Implements IDisposable
             Result.expiry = obj("expiry")
             Result.name = obj("name")
         Catch ex As WebException
-            Select Case Response.StatusCode
+            Select Case CType(ex.Response, HttpWebResponse)?.StatusCode
                 Case HttpStatusCode.BadRequest
                     SetErrorMsg = "Bad Request"
                 Case HttpStatusCode.Unauthorized
@@ -830,6 +830,7 @@ Public Class Bolt : Implements IDisposable
                         {"amount", amount},
                         {"includeSignature", includeSig.ToString},
                         {"includeAmountDisplay", includeAmountDisplay.ToString},
+                        {"includePIN", includePIN.ToString},
                         {"beep", beep.ToString},
                         {"aid", aid.ToString},
                         {"includeAVS", includeAVS.ToString},
@@ -1085,9 +1086,8 @@ Public Class Bolt : Implements IDisposable
             returnObj.respstat = obj("respstat")
 
         Catch ex As WebException
-            Dim errStr = New StreamReader(Response.GetResponseStream())
-            Dim errResp = errStr.ReadToEnd()
-            Select Case Response.StatusCode
+            Dim errResp = If(ex.Response Is Nothing, "", New StreamReader(ex.Response.GetResponseStream()).ReadToEnd())
+            Select Case CType(ex.Response, HttpWebResponse)?.StatusCode
                 Case HttpStatusCode.BadRequest
                     returnObj.respstat = "C"
                     returnObj.resptext = "Bad Request"

@@ -24,6 +24,10 @@ namespace Fenrerix.Wrappers.MiteNo.Constant
             Settle = 191,
             Voided = 201,
             Declined = 301,
+            /// <summary>
+            /// The gateway could not process the transaction (an error, not a decline).
+            /// </summary>
+            Failed = 302,
             ChargeBack = 331
         }
 
