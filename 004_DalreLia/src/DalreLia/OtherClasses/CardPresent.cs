@@ -52,7 +52,7 @@ namespace DalreLia.OtherClasses
                 boltObj.SelectedHSN = TerminalID;
                 // The session must be connected before the date, user fields or charge are sent;
                 // the finally block always clears the display and disconnects.
-                boltObj.Connect(usecardpoint: true);
+                boltObj.Connect(force: true);
                 boltObj.SetDateTime(DateTime.Now);
                 boltObj.UserFields.Add("invoiceid", $"{DocType}-{RefNbr}");
                 Dictionary<string, string> userData = new Dictionary<string, string>() { { "orderid", TranUID } };

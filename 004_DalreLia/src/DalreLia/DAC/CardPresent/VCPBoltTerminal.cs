@@ -31,7 +31,7 @@ namespace DalreLia.DAC.CardPresent
         [PXSelector(
             typeof(Search<CCProcessingCenter.processingCenterID,
                 Where<CCProcessingCenter.isActive.IsEqual<True>
-                    .And<VCPCCProcessingCenterCP.usrVelocITCardPresent.IsEqual<True>>>>))]
+                    .And<VCPCCProcessingCenterCP.usrIxdeVoCardPresent.IsEqual<True>>>>))]
 
         public virtual string ProcessingCenterID { get; set; }
         public abstract class processingCenterID : PX.Data.BQL.BqlString.Field<processingCenterID> { }

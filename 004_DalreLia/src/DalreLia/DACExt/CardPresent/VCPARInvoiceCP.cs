@@ -1,8 +1,6 @@
 using PX.Data;
 using PX.Data.ReferentialIntegrity.Attributes;
 using PX.Objects.AR;
-using DalreLia.Cache;
-using DalreLia.DAC.IxdeVoFeatures;
 using DalreLia.DACExt.IxdeVoFeatures;
 using DalreLia.Attributes.CardPresent;
 

@@ -1,7 +1,6 @@
 using PX.Data;
 using PX.Data.ReferentialIntegrity.Attributes;
 using PX.Objects.AR;
-using DalreLia.Cache;
 using DalreLia.Attributes.CardPresent;
 
 namespace DalreLia.DACExt.CardPresent

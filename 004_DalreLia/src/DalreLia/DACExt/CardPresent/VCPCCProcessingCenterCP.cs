@@ -1,8 +1,6 @@
 using PX.Data;
 using PX.Data.ReferentialIntegrity.Attributes;
 using PX.Objects.CA;
-using DalreLia.Cache;
-using DalreLia.DAC.IxdeVoFeatures;
 
 namespace DalreLia.DACExt.CardPresent
 {

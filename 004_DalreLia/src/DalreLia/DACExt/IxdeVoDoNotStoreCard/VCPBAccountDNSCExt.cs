@@ -1,7 +1,5 @@
 using PX.Data;
 using PX.Objects.CR;
-using DalreLia.Cache;
-using DalreLia.DAC.IxdeVoFeatures;
 using DalreLia.DACExt.IxdeVoFeatures;
 
 namespace DalreLia.DACExt.IxdeVoDoNotStoreCard

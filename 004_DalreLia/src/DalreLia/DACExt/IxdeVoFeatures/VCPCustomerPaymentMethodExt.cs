@@ -1,12 +1,10 @@
 using PX.Objects.AR;
 using System;
-using DalreLia.Cache;
 using System.Text;
 using PX.Data;
 using PX.Objects.CA;
 using System.Linq;
 using PX.Data.ReferentialIntegrity.Attributes;
-using DalreLia.DAC.IxdeVoFeatures;
 
 namespace DalreLia.DACExt.IxdeVoFeatures
 {

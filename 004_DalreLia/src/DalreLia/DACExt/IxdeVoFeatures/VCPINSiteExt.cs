@@ -1,8 +1,6 @@
 using PX.Data;
 using PX.Objects.CA;
 using PX.Objects.IN;
-using DalreLia.Cache;
-using DalreLia.DAC.IxdeVoFeatures;
 
 namespace DalreLia.DACExt.IxdeVoFeatures
 {

@@ -5,8 +5,6 @@ using PX.Objects.CA;
 using System;
 using System.Linq;
 using System.Text;
-using DalreLia.Cache;
-using DalreLia.DAC.IxdeVoFeatures;
 
 namespace DalreLia.DACExt.IxdeVoFeatures
 {

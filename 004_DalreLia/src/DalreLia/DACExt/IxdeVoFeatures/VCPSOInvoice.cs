@@ -2,8 +2,6 @@ using PX.Data;
 using PX.Objects.AR;
 using PX.Objects.CA;
 using PX.Objects.SO;
-using DalreLia.Cache;
-using DalreLia.DAC.IxdeVoFeatures;
 
 namespace DalreLia.DACExt.IxdeVoFeatures
 {

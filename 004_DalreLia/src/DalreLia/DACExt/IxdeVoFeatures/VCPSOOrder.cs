@@ -1,8 +1,6 @@
 using PX.Data;
 using PX.Objects.CA;
 using PX.Objects.SO;
-using DalreLia.Cache;
-using DalreLia.DAC.IxdeVoFeatures;
 
 namespace DalreLia.DACExt.IxdeVoFeatures
 {

@@ -23,9 +23,6 @@ using System.Web;
 using System.Web.UI;
 using IxdeVo.Wrappers.CardConnectApi.Bolt;
 using IxdeVo.Wrappers.CardConnectApi.CardConnect;
-using IxdeVo.Wrappers.CardConnectApi.CardConnect.Model;
-using IxdeVo.Wrappers.CardConnectApi.CardConnect.Utility.Builder;
-using DalreLia.CardConnect.Web.UI;
 using DalreLia.DAC;
 using PX.Objects.AR;
 using PX.Objects.AP;
@@ -37,17 +34,14 @@ using DalreLia.DAC.CardPresent;
 using PX.TM;
 using Newtonsoft.Json;
 using PX.SM.FileAndBlob.TempExport.Descriptor;
-using DalreLia.Fenrerix.Web.UI;
 using DalreLia.OtherClasses;
-using DalreLia.DACExt.VCPFeatureSetExtensions;
+using static DalreLia.DACExt.VCPFeatureSetExtensions;
 using DalreLia.DACExt.CardPresent;
 using Fenrerix.Wrappers.MiteNo;
 using DalreLia.DACExt.IxdeVoFeatures;
 using PX.Objects.AR.GraphExtensions.CreditCardHolderDetails;
 using PX.Data.SQLTree;
 using DalreLia.Scopes;
-using IxdeVo.Wrappers.CardConnectApi.Bolt.Model.Response.Terminal;
-using IxdeVo.Wrappers.CardConnectApi.Bolt.Model.Rquest;
 using PX.Processing;
 
 namespace DalreLia.GraphExt.CardPresent
@@ -378,8 +372,8 @@ namespace DalreLia.GraphExt.CardPresent
                     tran.Amount = r.transaction_amount;
                     switch ((Enums.StatusID)r.status_id)
                     {
-                        case Enums.StatusID.DECLINED: tran.TranStatus = "ERR"; break;
-                        case Enums.StatusID.CARD_DECLINED: tran.TranStatus = "DEC"; break;
+                        case Enums.StatusID.Failed: tran.TranStatus = "ERR"; break;
+                        case Enums.StatusID.Declined: tran.TranStatus = "DEC"; break;
                         default: tran.TranStatus = "APR"; break;
                     }
                     if (doc != row.PaymentMethodID)

@@ -6,15 +6,13 @@ using DalreLia;
 using DalreLia.DAC.CardPresent;
 using DalreLia.DACExt;
 using DalreLia.DACExt.CardPresent;
-using DalreLia.DACExt.VelocITFeatures;
+using DalreLia.DACExt.IxdeVoFeatures;
 using PX.Data;
 using PX.Data.Update;
 using PX.Objects.CA;
 using PX.Objects.GL;
 using PX.Objects.GraphExtensions.CCProcessingCenterMaintExt;
 using DalreLia.Attributes.CardPresent;
-using DalreLia.Core.DAC;
-using DalreLia.CPExt.CP.Description;
 using DalreLia.GraphExt.CardPresent;
 using IxdeVo.Wrappers.CardConnectApi.Bolt;
 using Fenrerix.Wrappers.MiteNo;
@@ -48,7 +46,7 @@ namespace DalreLia.GraphExt.CardPresent
 		{
 			try
 			{
-				return Licensing.LicenseActive<VCPFeatureSetExtensions.usrVelocITCP>();
+				return Licensing.LicenseActive<VCPFeatureSetExtensions.usrIxdeVoCP>();
 
 			}
 			catch
@@ -259,25 +257,25 @@ namespace DalreLia.GraphExt.CardPresent
 				var ext = row.GetExtension<VCPCCProcessingCenterCP>();
 
 				// Card-present fields and the refresh action show only for processing types whose
-				// name contains "VelocIT".
-				PXUIFieldAttribute.SetVisible<VCPCCProcessingCenterCP.usrVelocITCardPresent>(sender, row, row.ProcessingTypeName?.Contains("VelocIT") ?? false);
-				PXUIFieldAttribute.SetVisible<VCPCCProcessingCenterCP.usrTerminalSharing>(sender, row, row.ProcessingTypeName?.Contains("VelocIT") ?? false);
-				UpdateTerms.SetVisible(row.ProcessingTypeName?.Contains("VelocIT") ?? false);
+				// name contains "IxdeVo".
+				PXUIFieldAttribute.SetVisible<VCPCCProcessingCenterCP.usrIxdeVoCardPresent>(sender, row, row.ProcessingTypeName?.Contains("IxdeVo") ?? false);
+				PXUIFieldAttribute.SetVisible<VCPCCProcessingCenterCP.usrTerminalSharing>(sender, row, row.ProcessingTypeName?.Contains("IxdeVo") ?? false);
+				UpdateTerms.SetVisible(row.ProcessingTypeName?.Contains("IxdeVo") ?? false);
 
 				// The switch compares the last dot-separated part of the type name; only
 				// CardConnect turns on card-present options and terminal sharing.
 				switch (row.ProcessingTypeName?.Split('.').LastOrDefault() ?? "")
 				{
 					case "FenrerixConnectProcessingPlugin":
-						ext.UsrVelocITCardPresentOptions = false;
+						ext.UsrIxdeVoCardPresentOptions = false;
 						PXUIFieldAttribute.SetVisible<VCPCCProcessingCenterCP.usrTerminalSharing>(sender, row, false);
 						break;
 					case "CardConnectProcessingPlugin":
-						ext.UsrVelocITCardPresentOptions = true;
+						ext.UsrIxdeVoCardPresentOptions = true;
 						PXUIFieldAttribute.SetVisible<VCPCCProcessingCenterCP.usrTerminalSharing>(sender, row, true);
 						break;
 					default:
-						ext.UsrVelocITCardPresentOptions = false;
+						ext.UsrIxdeVoCardPresentOptions = false;
 						PXUIFieldAttribute.SetVisible<VCPCCProcessingCenterCP.usrTerminalSharing>(sender, row, false);
 						break;
 				}

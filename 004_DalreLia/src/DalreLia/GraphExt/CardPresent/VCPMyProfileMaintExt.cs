@@ -3,10 +3,7 @@ using PX.Data;
 using DalreLia;
 using DalreLia.DAC.CardPresent;
 using DalreLia.DACExt;
-using DalreLia.CPExt.CP.Attributes;
 using DalreLia.Attributes.CardPresent;
-using DalreLia.Core.DAC;
-using DalreLia.CPExt.CP.Description;
 using DalreLia.GraphExt.CardPresent;
 using PX.SM;
 
@@ -29,7 +26,7 @@ namespace DalreLia.GraphExt.CardPresent
 		{
 			try
 			{
-				return Licensing.LicenseActive<VCPFeatureSetExtensions.usrVelocITCP>();
+				return Licensing.LicenseActive<VCPFeatureSetExtensions.usrIxdeVoCP>();
 
 			}
 			catch

@@ -3,7 +3,6 @@ using DalreLia.DACExt;
 using PX.Data;
 using PX.Objects.CA;
 using DalreLia.GraphExt.CardPresent;
-using DalreLia.Core.DAC;
 using DalreLia.DAC.CardPresent;
 using DalreLia.DACExt.CardPresent;
 
@@ -20,7 +19,7 @@ namespace DalreLia.GraphExt.CardPresent
 		{
 			try
 			{
-				return Licensing.LicenseActive<VCPFeatureSetExtensions.usrVelocITCP>();
+				return Licensing.LicenseActive<VCPFeatureSetExtensions.usrIxdeVoCP>();
 
 			}
 			catch

@@ -25,7 +25,7 @@ using PX.Objects.SO;
 
 using DalreLia.DAC.CardPresent;
 using DalreLia.DACExt.CardPresent;
-using DalreLia.DACExt.VelocITFeatures;
+using DalreLia.DACExt.IxdeVoFeatures;
 
 namespace DalreLia.GraphExt.CardPresent
 {
@@ -44,7 +44,7 @@ namespace DalreLia.GraphExt.CardPresent
         {
             try
             {
-                return Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrVelocITCP>();             
+                return Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrIxdeVoCP>();             
             }
             catch
             {
@@ -74,7 +74,7 @@ namespace DalreLia.GraphExt.CardPresent
                 if (payMethod?.PaymentType == "CCD" && row.IsRefund == true)
                 {
                     
-                    if (payMethExt?.UsrIsAvailForCardPresent == true && payCenterExt?.UsrVelocITCardPresent == true)
+                    if (payMethExt?.UsrIsAvailForCardPresent == true && payCenterExt?.UsrIxdeVoCardPresent == true)
                         PXUIFieldAttribute.SetVisible<VCPSOQuickPaymentCP.usrSelectedTerminal>(e.Cache, row, true);
                     else
                         PXUIFieldAttribute.SetVisible<VCPSOQuickPaymentCP.usrSelectedTerminal>(e.Cache, row, false);

@@ -6,13 +6,9 @@ using PX.Objects.CA;
 using PX.Objects.CR;
 using PX.Objects.Extensions.PaymentTransaction;
 using PX.Objects.SO;
-using DalreLia.DAC.IxdeVoFeatures;
 using DalreLia.DACExt.IxdeVoDoNotStoreCard;
 using DalreLia.DACExt.IxdeVoFeatures;
-using DalreLia.Descriptors;
 using DalreLia.GraphExt.IxdeVoFeatures;
-using DalreLia.Graphs.IxdeVoFeatures;
-using static DalreLia.Descriptors.VCPConstants.Process;
 
 namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
 {

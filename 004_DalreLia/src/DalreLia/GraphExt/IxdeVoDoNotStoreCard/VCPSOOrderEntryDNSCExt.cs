@@ -209,7 +209,7 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
         /// </summary>
         [PXDBInt()]
         [PXUIField(DisplayName = "Card/Account No")]
-        [PMInstanceIdSelector(DescriptionField = typeof(CustomerPaymentMethod.descr))]
+        [DalreLia.GraphExt.VelocITDoNotStoreCard.PMInstanceIdSelector(DescriptionField = typeof(CustomerPaymentMethod.descr))]
         protected virtual void SOQuickPayment_PMInstanceID_CacheAttached(PXCache cache)
         {
         }
@@ -224,7 +224,7 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
         /// </summary>
         [PXDBInt()]
         [PXUIField(DisplayName = "Card/Account No")]
-        [PMInstanceIdSelector(DescriptionField = typeof(CustomerPaymentMethod.descr))]
+        [DalreLia.GraphExt.VelocITDoNotStoreCard.PMInstanceIdSelector(DescriptionField = typeof(CustomerPaymentMethod.descr))]
         protected virtual void SOOrder_PMInstanceID_CacheAttached(PXCache cache)
         {
         }

@@ -14,12 +14,10 @@ using PX.Objects.CS;
 using PX.Objects.GL;
 using PX.Objects.GL.DAC;
 using PX.Objects.GL.FinPeriods.TableDefinition;
-using DalreLia.Graph;
 using DalreLia.DAC;
 using DalreLia.DACExt;
 using DalreLia.DACExt.IxdeVoFeatures;
 using DalreLia.GraphExt.IxdeVoFeatures;
-using DalreLia.VAM0006.Util;
 
 namespace DalreLia.GraphExt.IxdeVoFeatures
 {

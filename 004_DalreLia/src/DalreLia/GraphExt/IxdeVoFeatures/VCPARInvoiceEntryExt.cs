@@ -313,7 +313,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
         {
             if (e.Row != null)
             {
-                ARInvoice row = e.Row;
+                ARInvoice row = e.NewRow;
                 VCPARInvoice eRow = row.GetExtension<VCPARInvoice>();
 
                 if (string.IsNullOrWhiteSpace(eRow.UsrCCProcessingCenterID) && row.PMInstanceID != null)

@@ -4,7 +4,6 @@ using PX.Data.BQL.Fluent;
 using PX.Objects.CA;
 using PX.Objects.AR;
 using PX.Objects.CR;
-using DalreLia.Graph;
 using DalreLia.DAC;
 using DalreLia.DACExt;
 using DalreLia.DACExt.IxdeVoFeatures;

@@ -1,11 +1,10 @@
 using PX.Data;
 using PX.Objects.SO;
 using DalreLia.DACExt.IxdeVoFeatures;
-using DalreLia.DACExt.VCPFeatureSetExtensions;
+using static DalreLia.DACExt.VCPFeatureSetExtensions;
 using PX.Objects.AR;
 using PX.Objects.SO.GraphExtensions.SOOrderEntryExt;
 using PX.Objects.CA;
-using SharedClasses;
 using System.Linq;
 using DalreLia.GraphExt;
 

@@ -270,7 +270,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 		{
 			if (e.Row != null)
 			{
-				var Row = e.Row;
+				var Row = e.NewRow;
 				var DACExt = Row.GetExtension<VCPSOInvoice>();
 				if (String.IsNullOrWhiteSpace(DACExt.UsrCCProcessingCenterID) && Row.PMInstanceID.HasValue)
 				{

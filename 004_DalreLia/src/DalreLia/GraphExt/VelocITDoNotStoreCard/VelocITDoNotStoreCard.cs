@@ -18,9 +18,9 @@ using PX.Objects.GL;
 using PX.Objects.PM;
 using PX.Objects.SO;
 using PX.SM;
-using DalreLia.DACExt.VCPFeatureSetExtensions;
-using DalreLia.DACExt.VelocITDoNotStoreCard;
-using DalreLia.DACExt.VelocITFeatures;
+using static DalreLia.DACExt.VCPFeatureSetExtensions;
+using DalreLia.DACExt.IxdeVoDoNotStoreCard;
+using DalreLia.DACExt.IxdeVoFeatures;
 
 namespace DalreLia.GraphExt.VelocITDoNotStoreCard
 {
@@ -98,7 +98,7 @@ namespace DalreLia.GraphExt.VelocITDoNotStoreCard
                                         And<VCPCustomerPaymentMethodExt.usrCreatedOnDocNumber, Equal<Required<VCPCustomerPaymentMethodExt.usrCreatedOnDocNumber>>>>,
                                     Or<Not<CCProcessingCenter.processingTypeName, Contains<Required<CCProcessingCenter.processingTypeName>>>>>>>>>>
                         .Config
-                        .Select(graph,PaymentMethodID,ProcessingCenterID, soOrder?.OrderType, soOrder?.OrderNbr, "VelocIT");
+                        .Select(graph,PaymentMethodID,ProcessingCenterID, soOrder?.OrderType, soOrder?.OrderNbr, "IxdeVo");
 
             // If no card passes the filter, the cards used by this order's external transactions
             // are offered instead, newest transaction first. Without this, a card kept only for
@@ -225,7 +225,7 @@ namespace DalreLia.GraphExt.VelocITDoNotStoreCard
             // off.
             try
             {
-                return Licensing.LicenseActive<usrVelocITDoNotStoreCard>();
+                return Licensing.LicenseActive<usrIxdeVoDoNotStoreCard>();
             }
             catch { }
             return false;
@@ -314,10 +314,9 @@ namespace DalreLia.GraphExt.VelocITDoNotStoreCard
                 PaymentMethod pm = PXSelect<PaymentMethod,
                     Where<PaymentMethod.paymentMethodID,
                     Equal<Required<PaymentMethod.paymentMethodID>>>>.Select(Base, info.PaymentMethodID);
-                // A customer card is listed only when do-not-store is on and its payment method
-                // does not require processing. When do-not-store is off or null, no customer-owned
-                // card is listed.
-                if (info.PMInstanceID == cpm?.PMInstanceID && ext?.UsrDoNotStoreCreditCard == true && pm.ARIsProcessingRequired != true)
+                // A customer card is listed unless do-not-store is on and its payment method
+                // requires processing.
+                if (info.PMInstanceID == cpm?.PMInstanceID && (ext?.UsrDoNotStoreCreditCard != true || pm.ARIsProcessingRequired != true))
                 {
                     yield return info;
                 }

@@ -9,8 +9,8 @@ using PX.Objects.CA.BankStatementImport;
 using static PX.Objects.AR.ARCashSaleEntry;
 using PX.Objects.AR.GraphExtensions;
 using PX.Objects.AR.CCPaymentProcessing;
-using DalreLia.DACExt.VelocITFeatures;
-using DalreLia.DACExt.VelocITDoNotStoreCard;
+using DalreLia.DACExt.IxdeVoFeatures;
+using DalreLia.DACExt.IxdeVoDoNotStoreCard;
 using ARCashSale = PX.Objects.AR.Standalone.ARCashSale;
 
 namespace DalreLia.GraphExt.VelocITFeatures
@@ -25,7 +25,7 @@ namespace DalreLia.GraphExt.VelocITFeatures
         {
             try
             {
-                return Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrVelocITFeatures>() && !Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrVelocITDoNotStoreCard>();
+                return Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrIxdeVoFeatures>() && !Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrIxdeVoDoNotStoreCard>();
             }
             catch
             {

@@ -2,7 +2,6 @@ using PX.Objects.AR.GraphExtensions;
 using PX.Data;
 using PX.Objects.Extensions.PaymentTransaction;
 using PX.Objects.AR;
-using DalreLia.DACExt.VelocITSavedCardDesc;
 using static PX.Objects.AR.ARPaymentEntry;
 using DalreLia.OtherClasses;
 
@@ -21,7 +20,7 @@ namespace DalreLia.GraphExt.VelocITSavedCardDesc
         {
             try
             {
-                return Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrVelocITSavedCardDesc>();
+                return Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrIxdeVoSavedCardDesc>();
             }
             catch
             {

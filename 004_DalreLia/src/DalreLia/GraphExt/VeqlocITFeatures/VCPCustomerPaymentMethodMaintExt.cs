@@ -8,7 +8,7 @@ using System;
 using System.Collections;
 using System.Linq;
 using Newtonsoft.Json;
-using DalreLia.DACExt.VelocITFeatures;
+using DalreLia.DACExt.IxdeVoFeatures;
 using IxdeVo.Wrappers.CardConnectApi.CardConnect;
 using System.Collections.Generic;
 
@@ -29,7 +29,7 @@ namespace DalreLia.GraphExt.VeqlocITFeatures
         {
             try
             {
-                return Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrVelocITFeatures>();
+                return Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrIxdeVoFeatures>();
             }
             catch
             {
@@ -50,7 +50,7 @@ namespace DalreLia.GraphExt.VeqlocITFeatures
             if(row != null)
             {
                 CCProcessingCenter proc = VCPCCProcessingCenter.PK.Find(Base, row.CCProcessingCenterID);
-                if (proc?.ProcessingTypeName?.Contains("VelocIT") == true)
+                if (proc?.ProcessingTypeName?.Contains("IxdeVo") == true)
                 {
                     VCPCustomerPaymentMethodExt pm = PXCache<CustomerPaymentMethod>.GetExtension<VCPCustomerPaymentMethodExt>(row);
                     // Both the originating document type and number must be present. A method
@@ -208,14 +208,13 @@ namespace DalreLia.GraphExt.VeqlocITFeatures
                     }
 
                     Dictionary<string, string> fields = new Dictionary<string, string>();
-                    fields.Add("profile", existingProcCenter);
                     fields.Add("account", cd.token);
                     fields.Add("expiry", cd.expDate);
 
-                    ProfileResponse profileInfo = client.Profile(existingProcCenter, "", fields);
-                    // For example, center "CC1" with acctid "2" stores "CC1~2". The persisting
+                    ProfileResponse profileInfo = client.Profile(cpmRow.CustomerCCPID, "", fields);
+                    // For example, profile "P1" with acctid "2" stores "P1~2". The persisting
                     // handler splits on '~' to get "2".
-                    e.NewValue = existingProcCenter + "~" + profileInfo.acctid;
+                    e.NewValue = cpmRow.CustomerCCPID + "~" + profileInfo.acctid;
                 }
                 catch { }
             }
@@ -242,7 +241,7 @@ namespace DalreLia.GraphExt.VeqlocITFeatures
             {
                 try
                 {
-                    return Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrVelocITFeatures>();
+                    return Licensing.LicenseActive<DACExt.VCPFeatureSetExtensions.usrIxdeVoFeatures>();
                 }
                 catch
                 {

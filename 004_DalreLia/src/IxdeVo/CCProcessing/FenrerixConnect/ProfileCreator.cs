@@ -82,7 +82,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
             // the location id must be encoded the same way to match.
             CCProcessingCenterDetail ccPC = PXResultset<CCProcessingCenterDetail>.From<PXSelect<CCProcessingCenterDetail,
                 Where<CCProcessingCenterDetail.detailID, Equal<Required<CCProcessingCenterDetail.detailID>>,
-                    And<CCProcessingCenterDetail.value, Equal<Required<CCProcessingCenterDetail.value>>>>>
+                    And<CCProcessingCenterDetail.value, Equal<Required<CCProcessingCenterDetail.value>>>>>>
                     .Select(customerMaint, "LocationID", Convert.ToBase64String(Encoding.Unicode.GetBytes(IxdeVoObj.fenrerixCon.LocationID)));
 
             if (string.IsNullOrWhiteSpace(tranProfile.CustomerProfileId) || string.IsNullOrWhiteSpace(tranProfile.PaymentProfileId))

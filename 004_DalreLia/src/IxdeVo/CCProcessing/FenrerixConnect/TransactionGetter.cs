@@ -36,8 +36,9 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
         }
 
         /// <summary>
-        /// Finds the processing center whose "LocationID" detail equals the LocationID setting;
-        /// with no match the center id becomes an empty string.
+        /// Finds the processing center whose "LocationID" detail equals the LocationID setting in
+        /// its stored form (Base64 of the UTF-16 bytes); with no match the center id becomes an
+        /// empty string.
         /// </summary>
         public TransactionGetter(IEnumerable<SettingsValue> settings)
         {
@@ -50,7 +51,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                     PXSelect<CCProcessingCenterDetail,
                     Where<CCProcessingCenterDetail.detailID, Equal<Required<CCProcessingCenterDetail.detailID>>,
                     And<CCProcessingCenterDetail.value, Equal<Required<CCProcessingCenterDetail.value>>>>>.
-                    Select(graph, "LocationID", _Settings.FirstOrDefault(r => r.DetailID == "LocationID")?.Value ?? "")).FirstOrDefault()?.ProcessingCenterID ?? "";
+                    Select(graph, "LocationID", Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(_Settings.FirstOrDefault(r => r.DetailID == "LocationID")?.Value ?? "")))).FirstOrDefault()?.ProcessingCenterID ?? "";
                 IxdeVoObj.ProcessingCenterID = ProcessingCenter;
             }
         }
@@ -112,24 +113,23 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                 }
                 catch (Exception ex) { }
 
-                // This switch reads type_id, while the status switch below reads status_id; both
-                // are cast to the same enum.
-                switch ((Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID)transaction.type_id)
+                // The status tells approved sale, auth only, refund, void and decline apart.
+                switch ((Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID)transaction.status_id)
                 {
-                    case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Approved:
+                    case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.ApprovedSale:
                         // An approved entry with a zero or negative amount gets no tran type here.
                         if (transactionData.Amount > 0)
                             transactionData.TranType = CCTranType.AuthorizeAndCapture;
                         break;
-                    case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.AuthOnly:
+                    case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.AuthOnlySale:
                         transactionData.TranType = CCTranType.AuthorizeOnly;
                         break;
-                    case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Credited:
+                    case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Refunded:
                         transactionData.TranType = CCTranType.Credit;
                         // Credits may come back with a negative amount, so the sign is dropped.
                         transactionData.Amount = Math.Abs(transactionData.Amount);
                         break;
-                    case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Void:
+                    case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Voided:
                         transactionData.TranType = CCTranType.Void;
                         break;
                     case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Declined:
@@ -180,7 +180,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
 
                 switch ((Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID)transaction.status_id)
                 {
-                    case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Failure:
+                    case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Failed:
                         transactionData.TranStatus = CCTranStatus.Error;
                         break;
                     case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Declined:

@@ -5,6 +5,7 @@ using PX.Data;
 using PX.CCProcessingBase.Interfaces.V2;
 using PX.Objects.CA;
 using Fenrerix.Wrappers.MiteNo;
+using Fenrerix.Wrappers.MiteNo.Objects;
 
 namespace IxdeVo.CCProcessing.FenrerixConnect
 {
@@ -106,11 +107,11 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                         // A void is tried first; if it does not end in Void status, a refund for
                         // the amount follows, and anything other than Credited throws.
                         transaction = IxdeVoObj.fenrerixCon.RunCCVoid(inputData.OrigTranID);
-                        if (transaction.status_id.Value != (int)Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Void)
+                        if (transaction.status_id.Value != (int)Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Voided)
                         {
                             transaction = IxdeVoObj.fenrerixCon.RunRefund("cc", inputData.OrigTranID, inputData.Amount);
 
-                            if (transaction.status_id.Value != (int)Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Credited)
+                            if (transaction.status_id.Value != (int)Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Refunded)
                             {
                                 throw new CCProcessingException("Unable to Void or Refund");
                             }
@@ -134,7 +135,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                             // Error or Approved.
                             result.ResponseCode = "D";
                             break;
-                        case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Failure:
+                        case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Failed:
                             result.ResponseCode = "E";
                             // The failure is still copied onto the result before the exception is
                             // thrown after the switch.

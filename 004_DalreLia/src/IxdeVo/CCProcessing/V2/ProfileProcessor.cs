@@ -80,7 +80,7 @@ namespace IxdeVo.CCProcessing.V2
 
         public void DeletePaymentProfile(string customerProfileId, string paymentProfileId)
         {
-            IxdeVoObj.cardCon.ProfileDelete(customerProfileId, paymentProfileId);
+            IxdeVoObj.cardCon.ProfileDelete(customerProfileId, paymentProfileId.Split('~').Last());
         }
         /// <summary>
         /// Creates a customer profile
@@ -100,7 +100,7 @@ namespace IxdeVo.CCProcessing.V2
             var processingCenterID = _Settings.First(x => x.DetailID == "MerchantId").Value;
             // Detail values are stored as Base64 of UTF-16 bytes, so the merchant id is encoded
             // before matching; the result is null when no center matches.
-            var processingCenterDetail = GraphHelper.RowCast<CCProcessingCenterDetail>(PXSelectBase<CCProcessingCenterDetail, PXSelect<CCProcessingCenterDetail, Where<CCProcessingCenterDetail.detailID, Equal<Required<CCProcessingCenterDetail.detailID>>, And<CCProcessingCenterDetail.value, Equal<Required< CCProcessingCenterDetail.value>>>>.Config>.Select(m, new object[]
+            var processingCenterDetail = GraphHelper.RowCast<CCProcessingCenterDetail>(PXSelectBase<CCProcessingCenterDetail, PXSelect<CCProcessingCenterDetail, Where<CCProcessingCenterDetail.detailID, Equal<Required<CCProcessingCenterDetail.detailID>>, And<CCProcessingCenterDetail.value, Equal<Required< CCProcessingCenterDetail.value>>>>>.Config>.Select(m, new object[]
             {
                 "MerchantId",
                 Convert.ToBase64String(Encoding.Unicode.GetBytes(processingCenterID))

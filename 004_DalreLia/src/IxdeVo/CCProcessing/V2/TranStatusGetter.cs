@@ -10,8 +10,8 @@ namespace IxdeVo.CCProcessing.V2
         }
 
         /// <summary>
-        /// Response code A means approved, C or D means held for review, and any other code,
-        /// including null, means declined.
+        /// Response code A means approved, C means held for review, and any other code,
+        /// including D and null, means declined.
         /// </summary>
         public CCTranStatus GetTranStatus(ProcessingResult result)
         {
@@ -20,7 +20,6 @@ namespace IxdeVo.CCProcessing.V2
                 case "A":
                     return CCTranStatus.Approved;
                 case "C":
-                case "D":
                     return CCTranStatus.HeldForReview;
                 default:
                     return CCTranStatus.Declined;

@@ -1,0 +1,196 @@
+// Stand-in for the Acumatica host: field, class and method attributes and their static helpers.
+using System;
+using System.Collections;
+using System.Linq;
+
+namespace PX.Data
+{
+    public enum PXPersistingCheck { Null, NullOrBlank, Nothing }
+    public enum PXCacheRights { Denied, Select, Update }
+    public enum PXSpecialButtonType { Default, Cancel, Refresh }
+    public enum PXUIVisibility { Undefined, Visible }
+    public enum MergeMethod { Merge, Append }
+
+    public interface IPXRowSelectedSubscriber
+    {
+        void RowSelected(PXCache sender, PXRowSelectedEventArgs e);
+    }
+
+    /// <summary>Base of field attributes; a cache owns its own instances (see PXCache.Attributes).</summary>
+    [AttributeUsage(AttributeTargets.All, AllowMultiple = true)]
+    public abstract class PXEventSubscriberAttribute : Attribute
+    {
+        protected string _FieldName;
+        protected PXGraph _Graph;
+
+        public virtual Type BqlTable { get; set; }
+
+        internal void Attach(PXCache cache, string field)
+        {
+            _FieldName = field;
+            _Graph = cache.Graph;
+            if (BqlTable == null) BqlTable = cache.GetItemType();
+        }
+    }
+
+    /// <summary>A stored field. IsKey marks the key; BqlField maps the property onto the column of another field.</summary>
+    public abstract class PXDBFieldAttribute : PXEventSubscriberAttribute
+    {
+        public bool IsKey { get; set; }
+        public Type BqlField { get; set; }
+    }
+
+    public class PXDBStringAttribute : PXDBFieldAttribute
+    {
+        public PXDBStringAttribute() { }
+        public PXDBStringAttribute(int length) { Length = length; }
+        public int Length { get; }
+        public bool IsUnicode { get; set; }
+        public string InputMask { get; set; }
+    }
+
+    public class PXDBIntAttribute : PXDBFieldAttribute { }
+    public class PXDBBoolAttribute : PXDBFieldAttribute { }
+    public class PXDBDateAttribute : PXDBFieldAttribute { }
+
+    public class PXDBDecimalAttribute : PXDBFieldAttribute
+    {
+        public PXDBDecimalAttribute() { }
+        public PXDBDecimalAttribute(int precision) { }
+    }
+
+    public class PXDBGuidAttribute : PXDBFieldAttribute
+    {
+        public PXDBGuidAttribute(bool withDefaulting = false) { }
+    }
+
+    /// <summary>An integer key that the store numbers on insert.</summary>
+    public class PXDBIdentityAttribute : PXDBFieldAttribute { }
+
+    public class PXDBTimestampAttribute : PXDBFieldAttribute { }
+    public class PXDBCreatedByIDAttribute : PXDBFieldAttribute { }
+    public class PXDBCreatedByScreenIDAttribute : PXDBFieldAttribute { }
+    public class PXDBCreatedDateTimeAttribute : PXDBFieldAttribute { }
+    public class PXDBLastModifiedByIDAttribute : PXDBFieldAttribute { }
+    public class PXDBLastModifiedByScreenIDAttribute : PXDBFieldAttribute { }
+    public class PXDBLastModifiedDateTimeAttribute : PXDBFieldAttribute { }
+
+    public class PXBoolAttribute : PXEventSubscriberAttribute { }
+
+    public class PXStringAttribute : PXEventSubscriberAttribute
+    {
+        public PXStringAttribute(int length) { }
+    }
+
+    public class PXUIFieldAttribute : PXEventSubscriberAttribute
+    {
+        public string DisplayName { get; set; }
+        public bool Visible { get; set; } = true;
+        public bool Enabled { get; set; } = true;
+        public bool Required { get; set; }
+        public bool IsReadOnly { get; set; }
+        public PXCacheRights MapViewRights { get; set; }
+        public PXCacheRights MapEnableRights { get; set; }
+
+        public static void SetVisible<Field>(PXCache cache, object data, bool isVisible) where Field : IBqlField
+            => cache.Attribute<PXUIFieldAttribute>(typeof(Field)).Visible = isVisible;
+
+        public static void SetEnabled<Field>(PXCache cache, object data, bool isEnabled) where Field : IBqlField
+            => cache.Attribute<PXUIFieldAttribute>(typeof(Field)).Enabled = isEnabled;
+
+        public static void SetRequired<Field>(PXCache cache, bool required) where Field : IBqlField
+            => cache.Attribute<PXUIFieldAttribute>(typeof(Field)).Required = required;
+    }
+
+    /// <summary>Default of a field on insert: a constant, or the value of a field of the current (or first) row of another DAC.</summary>
+    public class PXDefaultAttribute : PXEventSubscriberAttribute
+    {
+        readonly object constant;
+        readonly Type source;
+
+        public PXDefaultAttribute() { }
+        public PXDefaultAttribute(object constant) { this.constant = constant; }
+        public PXDefaultAttribute(Type sourceType) { source = sourceType; }
+
+        public PXPersistingCheck PersistingCheck { get; set; }
+
+        internal object GetDefault(PXCache cache, Type type)
+        {
+            if (constant != null) return Rows.Convert(constant, type);
+            if (source == null || !typeof(IBqlField).IsAssignableFrom(source)) return null;
+            Type dac = Rows.DacOf(source);
+            object row = cache.Graph.FindCurrent(dac) ?? cache.Graph.Caches[dac].Candidates().FirstOrDefault();
+            return Rows.Get(row, source);
+        }
+
+        public static void SetPersistingCheck<Field>(PXCache cache, object data, PXPersistingCheck check) where Field : IBqlField
+            => cache.Attribute<PXDefaultAttribute>(typeof(Field)).PersistingCheck = check;
+    }
+
+    public class PXSelectorAttribute : PXEventSubscriberAttribute
+    {
+        public PXSelectorAttribute(Type type) { }
+        public PXSelectorAttribute(Type type, params Type[] fieldList) { }
+        public bool ValidateValue { get; set; } = true;
+        public Type DescriptionField { get; set; }
+
+        public virtual void FieldSelecting(PXCache sender, PXFieldSelectingEventArgs e) { }
+        public virtual void FieldVerifying(PXCache sender, PXFieldVerifyingEventArgs e) { }
+    }
+
+    /// <summary>A selector whose rows come from the subclass's GetRecords() method.</summary>
+    public class PXCustomSelectorAttribute : PXSelectorAttribute
+    {
+        public PXCustomSelectorAttribute(Type type) : base(type) { }
+        public PXCustomSelectorAttribute(Type type, params Type[] fieldList) : base(type, fieldList) { }
+    }
+
+    public class PXStringListAttribute : PXEventSubscriberAttribute
+    {
+        string[] values, labels;
+
+        public PXStringListAttribute() { }
+        public PXStringListAttribute(string[] allowedValues, string[] allowedLabels) { values = allowedValues; labels = allowedLabels; }
+
+        public bool MultiSelect { get; set; }
+
+        public static void SetList(PXCache cache, object data, string field, string[] allowedValues, string[] allowedLabels)
+        {
+            var c = Rows.Find(cache.GetItemType(), null, field);
+            if (c == null) return;
+            foreach (var a in cache.Attributes(c).OfType<PXStringListAttribute>())
+            {
+                a.values = allowedValues;
+                a.labels = allowedLabels;
+            }
+        }
+    }
+
+    public class PXUIEnabledAttribute : PXEventSubscriberAttribute
+    {
+        public PXUIEnabledAttribute(Type condition) { }
+    }
+
+    [AttributeUsage(AttributeTargets.Class)]
+    public sealed class PXCacheNameAttribute : Attribute
+    {
+        public PXCacheNameAttribute(string name) { }
+    }
+
+    [AttributeUsage(AttributeTargets.Class | AttributeTargets.Field | AttributeTargets.Property)]
+    public sealed class PXHiddenAttribute : Attribute { }
+
+    [AttributeUsage(AttributeTargets.Property | AttributeTargets.Method)]
+    public sealed class PXMergeAttributesAttribute : Attribute
+    {
+        public MergeMethod Method { get; set; }
+    }
+
+    [AttributeUsage(AttributeTargets.Method | AttributeTargets.Field)]
+    public class PXButtonAttribute : Attribute
+    {
+        public bool CommitChanges { get; set; }
+        public string ImageKey { get; set; }
+        public PXSpecialButtonType OnClosingPopup { get; set; }
+    }
+}

@@ -1,0 +1,35 @@
+// Stand-in for the Acumatica host: namespaces that 004 imports but takes no type from; one internal marker each lets the using directives resolve.
+
+namespace PX.CARDCONNECT.Web.UI { internal static class NamespaceMarker { } }
+namespace PX.CCProcessing.DAC { internal static class NamespaceMarker { } }
+namespace PX.CCProcessingBase.Common { internal static class NamespaceMarker { } }
+namespace PX.CCProcessingBase.Json { internal static class NamespaceMarker { } }
+namespace PX.CCProcessingBase.Protobuf.Settings { internal static class NamespaceMarker { } }
+namespace PX.CCProcessingBase.Protobuf.LegacyData { internal static class NamespaceMarker { } }
+namespace PX.Payment.ChargeCard { internal static class NamespaceMarker { } }
+namespace PX.Objects.AP { internal static class NamespaceMarker { } }
+namespace PX.Objects.AR.BQL { internal static class NamespaceMarker { } }
+namespace PX.Objects.AR.CustomerStatementProcessing { internal static class NamespaceMarker { } }
+namespace PX.Objects.AR.GraphExtensions.CreditCardHolderDetails { internal static class NamespaceMarker { } }
+namespace PX.Objects.AR.Repositories { internal static class NamespaceMarker { } }
+namespace PX.Objects.CA.BankStatementImport { internal static class NamespaceMarker { } }
+namespace PX.Objects.CA.Extensions { internal static class NamespaceMarker { } }
+namespace PX.Objects.CA.Repositories { internal static class NamespaceMarker { } }
+namespace PX.Objects.CR.Extensions { internal static class NamespaceMarker { } }
+namespace PX.Objects.CT { internal static class NamespaceMarker { } }
+namespace PX.Objects.Common.Bql { internal static class NamespaceMarker { } }
+namespace PX.Objects.Common.Discount.Attributes { internal static class NamespaceMarker { } }
+namespace PX.Objects.Common.Discount.Mappers { internal static class NamespaceMarker { } }
+namespace PX.Objects.Common.Extensions { internal static class NamespaceMarker { } }
+namespace PX.Objects.EP.Standalone { internal static class NamespaceMarker { } }
+namespace PX.Objects.FS.DAC.Projections { internal static class NamespaceMarker { } }
+namespace PX.Objects.FS.Extensions.SO { internal static class NamespaceMarker { } }
+namespace PX.Objects.GL.FinPeriods.TableDefinition { internal static class NamespaceMarker { } }
+namespace PX.Objects.GraphExtensions.CCProcessingCenterMaintExt { internal static class NamespaceMarker { } }
+namespace PX.Objects.IN.InventoryRelease { internal static class NamespaceMarker { } }
+namespace PX.Objects.PM { internal static class NamespaceMarker { } }
+namespace PX.Objects.PO.LSPOLine { internal static class NamespaceMarker { } }
+namespace PX.Objects.SO.Attributes { internal static class NamespaceMarker { } }
+namespace PX.Objects.SO.GraphExtensions.CarrierRates { internal static class NamespaceMarker { } }
+namespace PX.Objects.SO.GraphExtensions.SalesOrderEntryExt.UI { internal static class NamespaceMarker { } }
+namespace PX.Objects.TX { internal static class NamespaceMarker { } }
