@@ -49,6 +49,12 @@ namespace PX.Data
         public string InputMask { get; set; }
     }
 
+    /// <summary>A string column kept encrypted in the database (here Base64 of its UTF-16 bytes) and read back plain.</summary>
+    public class PXRSACryptStringAttribute : PXDBStringAttribute
+    {
+        public PXRSACryptStringAttribute(int length) : base(length) { }
+    }
+
     public class PXDBIntAttribute : PXDBFieldAttribute { }
     public class PXDBBoolAttribute : PXDBFieldAttribute { }
     public class PXDBDateAttribute : PXDBFieldAttribute { }

@@ -295,7 +295,7 @@ namespace PX.Data
             if (typeof(IBqlOperandNode).IsAssignableFrom(t)) return ((IBqlOperandNode)New(t)).Build(this);
             if (!typeof(IBqlField).IsAssignableFrom(t)) throw new PXException("Unsupported BQL operand " + t.Name);
             int i = TableIndex(t);
-            return r => r.Items[i] == null ? null : Rows.Get(r.Items[i], t);
+            return r => r.Items[i] == null ? null : Rows.Find(r.Items[i].GetType(), t)?.GetStored(r.Items[i]);
         }
 
         public Pred Compare(Type operand, Type comparison)

@@ -52,7 +52,7 @@ namespace PX.Data
             object row = Rows.New(asType.IsAssignableFrom(rec.Type) ? rec.Type : asType);
             lock (Sync)
                 foreach (var c in Rows.Columns(row.GetType()))
-                    if (rec.Values.TryGetValue(c.Name, out object v)) c.Set(row, v);
+                    if (rec.Values.TryGetValue(c.Name, out object v)) c.SetStored(row, v);
             return row;
         }
 
@@ -86,7 +86,7 @@ namespace PX.Data
                 foreach (var g in Rows.Columns(row.GetType()).GroupBy(c => c.Name, StringComparer.OrdinalIgnoreCase))
                 {
                     rec.Values.TryGetValue(g.Key, out object old);
-                    var values = g.Select(c => c.Get(row)).ToList();
+                    var values = g.Select(c => c.GetStored(row)).ToList();
                     int changed = values.FindIndex(v => !Equals(v, old));
                     rec.Values[g.Key] = changed >= 0 ? values[changed] : old;
                 }

@@ -17,9 +17,14 @@ namespace PX.Data
         public PropertyInfo Prop;
         public Type Ext;
         public object[] Attributes;
-        public bool IsKey, IsIdentity;
+        public bool IsKey, IsIdentity, Encrypted;
 
         public object Get(object row) { object o = Ext == null ? row : Rows.Ext(row, Ext); return Prop.GetValue(o); }
+
+        /// <summary>The value as the database keeps it: an encrypted string column holds Base64 of its UTF-16 bytes.</summary>
+        public object GetStored(object row) { object v = Get(row); return Encrypted && v is string s ? System.Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(s)) : v; }
+
+        public void SetStored(object row, object value) => Set(row, Encrypted && value is string s ? System.Text.Encoding.Unicode.GetString(System.Convert.FromBase64String(s)) : value);
 
         public void Set(object row, object value)
         {
@@ -111,7 +116,7 @@ namespace PX.Data
                     list.Add(new PXColumn
                     {
                         Name = db?.BqlField?.Name ?? p.Name, Prop = p, Ext = owner == t ? null : owner, Attributes = attrs,
-                        IsKey = db?.IsKey == true, IsIdentity = db is PXDBIdentityAttribute,
+                        IsKey = db?.IsKey == true, IsIdentity = db is PXDBIdentityAttribute, Encrypted = db is PXRSACryptStringAttribute,
                     });
                 }
             if (!list.Any(c => c.IsKey)) foreach (string k in PrimaryKeyFields(t)) list.Where(c => c.Ext == null && Same(c.Prop.Name, k)).ToList().ForEach(c => c.IsKey = true);

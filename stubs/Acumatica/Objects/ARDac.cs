@@ -315,7 +315,7 @@ namespace PX.Objects.AR
         public virtual string DetailID { get; set; }
         public abstract class detailID : BqlString.Field<detailID> { }
 
-        [PXDBString(255)]
+        [PXRSACryptString(255)]
         public virtual string Value { get; set; }
         public abstract class value : BqlString.Field<value> { }
     }

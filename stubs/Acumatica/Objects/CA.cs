@@ -120,7 +120,7 @@ namespace PX.Objects.CA
         public virtual string DetailID { get; set; }
         public abstract class detailID : BqlString.Field<detailID> { }
 
-        [PXDBString(1024)]
+        [PXRSACryptString(1024)]
         public virtual string Value { get; set; }
         public abstract class value : BqlString.Field<value> { }
     }
