@@ -268,7 +268,11 @@ namespace Fenrerix.Wrappers.MiteNo
             return (RunCommand<AccountVaultResp, AccountVaultResp>(Method.POST, "AccountVaults", null, new AccountVaultResp { accountvault = temp}))?.accountvault;
         }
 
-        public AccountVault CreateVaultCC(string title, string PaymentMethod, string LocationID, string AccountNum, string ExpDate)
+        /// <summary>
+        /// ContactID (optional) makes the vault the contact's, so GetVaults(contactID) lists it; Routing is the bank
+        /// routing number of an "ach" vault.
+        /// </summary>
+        public AccountVault CreateVaultCC(string title, string PaymentMethod, string LocationID, string AccountNum, string ExpDate, string ContactID = null, string Routing = null)
         {
             //{
             // "title": "optional",
@@ -284,7 +288,9 @@ namespace Fenrerix.Wrappers.MiteNo
                 payment_method = PaymentMethod,                
                 location_id = LocationID,
                 account_number = AccountNum,
-                exp_date = ExpDate
+                exp_date = ExpDate,
+                contact_id = ContactID,
+                routing = Routing
             };
             // A blank or whitespace title falls back to the same default text used for vaults
             // created from a transaction.

@@ -80,10 +80,20 @@ public class FramesApp : MarshalByRefObject
 
 public static class FramesHost
 {
+    static string root;
+    static FramesApp app;
+
+    // ASP.NET unloads its application domain when bin/ or the configuration changes; a new one is made then.
+    static FramesApp App(FramesApp unloaded)
+    {
+        lock (typeof(FramesHost))
+            return app = app == unloaded ? (FramesApp)ApplicationHost.CreateApplicationHost(typeof(FramesApp), "/", root) : app;
+    }
+
     public static void Main(string[] args)
     {
-        string root = Path.GetFullPath(args[2]);
-        var app = (FramesApp)ApplicationHost.CreateApplicationHost(typeof(FramesApp), "/", root);
+        root = Path.GetFullPath(args[2]);
+        App(null);
         var listener = new HttpListener();
         listener.Prefixes.Add("http://" + args[0] + ":" + args[1] + "/");
         listener.Start();
@@ -91,11 +101,11 @@ public static class FramesHost
         while (true)
         {
             var ctx = listener.GetContext();
-            System.Threading.ThreadPool.QueueUserWorkItem(_ => Serve(app, ctx));
+            System.Threading.ThreadPool.QueueUserWorkItem(_ => Serve(ctx));
         }
     }
 
-    static void Serve(FramesApp app, HttpListenerContext ctx)
+    static void Serve(HttpListenerContext ctx)
     {
         try
         {
@@ -104,7 +114,11 @@ public static class FramesHost
             foreach (string name in rq.Headers) headers.Add(new[] { name, rq.Headers[name] });
             var body = new MemoryStream();
             rq.InputStream.CopyTo(body);
-            var answer = app.Run(rq.HttpMethod, rq.Url.AbsolutePath, rq.Url.Query.TrimStart('?'), headers.ToArray(), body.ToArray(), rq.RemoteEndPoint.Address.ToString());
+            Func<FramesApp, Answer> run = a => a.Run(rq.HttpMethod, rq.Url.AbsolutePath, rq.Url.Query.TrimStart('?'), headers.ToArray(), body.ToArray(), rq.RemoteEndPoint.Address.ToString());
+            var current = app;
+            Answer answer;
+            try { answer = run(current); }
+            catch (AppDomainUnloadedException) { answer = run(App(current)); }
             ctx.Response.StatusCode = answer.Status;
             foreach (var h in answer.Headers)
                 if (!string.Equals(h[0], "Content-Length", StringComparison.OrdinalIgnoreCase) && !string.Equals(h[0], "Transfer-Encoding", StringComparison.OrdinalIgnoreCase))

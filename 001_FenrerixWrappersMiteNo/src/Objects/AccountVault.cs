@@ -10,6 +10,10 @@ namespace Fenrerix.Wrappers.MiteNo.Objects
         public string contact_id { get; set; }
         public string account_number { get; set; }
         /// <summary>
+        /// Bank routing number of an ach vault (sent only).
+        /// </summary>
+        public string routing { get; set; }
+        /// <summary>
         /// MMyy.
         /// </summary>
         public string exp_date { get; set; }
