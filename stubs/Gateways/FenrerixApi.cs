@@ -15,7 +15,7 @@ namespace Gateways
     public static class FenrerixApi
     {
         // Enums.StatusID and Enums.TypeID of 001.
-        const int ApprovedSale = 101, AuthOnlySale = 102, Refunded = 111, Pending = 131, Settled = 134, Voided = 201, Declined = 301;
+        const int ApprovedSale = 101, AuthOnlySale = 102, Refunded = 111, Pending = 131, Settled = 134, Voided = 201, Declined = 301, Failed = 302;
 
         class Refusal : Exception
         {
@@ -118,7 +118,8 @@ namespace Gateways
         /// <summary>
         /// A new transaction: cc sale, authonly, refund; ach debit, credit, refund. The account is keyed
         /// (account_number, exp_date / routing), a vault, the earlier transaction of a refund, or a terminal's card.
-        /// Declined (301) when the card fails Cards.Valid or the routing number fails Cards.ValidAba.
+        /// Declined (301) when the card fails Cards.Valid or is past its expiry month, or the routing number fails
+        /// Cards.ValidAba; failed (302) when the amount is over the location's Limit.
         /// </summary>
         static JObject Charge(JObject t, Terminal term)
         {
@@ -141,14 +142,21 @@ namespace Gateways
             if (prev != null && (action != "refund" || !new[] { ApprovedSale, Pending, Settled }.Contains((int)prev["status_id"])))
                 throw new Refusal("previous_transaction_id", "Only an approved sale can be refunded.");
             if (prev != null && amount > left) throw new Refusal("transaction_amount", $"At most {left.ToString(CultureInfo.InvariantCulture)} can be refunded.");
-            var ok = pm == "cc" ? Cards.Valid((string)rec["_card"]) : Cards.ValidAba((string)rec["_routing"]);
+            var mmyy = (string)rec["exp_date"];
+            var expired = pm == "cc" && !(DateTime.TryParseExact(mmyy?.Length == 4 ? mmyy.Insert(2, "20") : null, "MMyyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out var exp)
+                && exp.AddMonths(1) > DateTime.Today);
+            var ok = pm == "cc" ? Cards.Valid((string)rec["_card"]) && !expired : Cards.ValidAba((string)rec["_routing"]);
+            var limit = (Server.Settings.Locations.FirstOrDefault(l => l.Id == (string)rec["location_id"]) ?? new Location()).Limit;
+            var failed = ok && amount > limit;
             rec["account_vault_id"] = vault?["id"];
             rec["is_accountvault"] = vault != null;
             rec["auth_amount"] = amount;
             rec["type_id"] = action == "refund" ? 30 : action == "credit" ? 40 : action == "debit" ? 50 : 20;
-            rec["status_id"] = !ok ? Declined : pm == "ach" ? Pending : action == "sale" ? ApprovedSale : action == "authonly" ? AuthOnlySale : Refunded;
-            rec["verbiage"] = !ok ? "DECLINE" : pm == "ach" ? "PENDING" : "APPROVAL";
-            rec["response_message"] = ok ? "Approved" : pm == "cc" ? "Declined: the card number is not valid." : "Declined: the routing number is not valid.";
+            rec["status_id"] = !ok ? Declined : failed ? Failed : pm == "ach" ? Pending : action == "sale" ? ApprovedSale : action == "authonly" ? AuthOnlySale : Refunded;
+            rec["verbiage"] = !ok ? "DECLINE" : failed ? "FAILED" : pm == "ach" ? "PENDING" : "APPROVAL";
+            rec["response_message"] = failed ? "Failed: the amount is over the location's limit of " + limit.ToString("0.00", CultureInfo.InvariantCulture) + "."
+                : ok ? "Approved" : pm == "ach" ? "Declined: the routing number is not valid." : expired ? "Declined: the card is expired." : "Declined: the card number is not valid.";
+            ok &= !failed;
             rec["auth_code"] = ok ? Cards.Code((string)rec["id"]) : null;
             rec["cvv_response"] = pm == "cc" ? "P" : null;
             rec["entry_mode_id"] = term != null ? "C" : "K";
@@ -193,7 +201,7 @@ namespace Gateways
             var term = Server.Settings.Locations.SelectMany(l => l.Terminals).FirstOrDefault(x => x.Id == (string)r["terminal_id"])
                 ?? throw new Refusal("terminal_id", "No such terminal.");
             var rec = Charge(r, term);
-            if ((bool?)r["save_account"] == true && (int)rec["status_id"] != Declined && rec["contact_id"] != null)
+            if ((bool?)r["save_account"] == true && (int)rec["status_id"] / 100 != 3 && rec["contact_id"] != null)
             {
                 var vault = Vault(new JObject { ["title"] = "Card from terminal " + term.Title, ["location_id"] = rec["location_id"], ["contact_id"] = rec["contact_id"], ["previous_transaction_id"] = rec["id"] });
                 rec["account_vault_id"] = Save("accountvaults", vault)["id"];
@@ -209,7 +217,7 @@ namespace Gateways
             if (v["previous_transaction_id"] is JToken prevId)
             {
                 var t = Find("transactions", (string)prevId, "previous_transaction_id");
-                if ((int)t["status_id"] == Declined) throw new Refusal("previous_transaction_id", "A declined transaction can not be stored.");
+                if ((int)t["status_id"] / 100 == 3) throw new Refusal("previous_transaction_id", "A declined or failed transaction can not be stored.");
                 foreach (var k in accountFields) rec[k] = rec[k] ?? t[k];
             }
             else

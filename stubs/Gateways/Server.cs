@@ -40,10 +40,11 @@ namespace Gateways
         public List<Terminal> Terminals = new List<Terminal> { new Terminal(), new Terminal { Id = "HSN-0002", Card = "4111111111111112" } };
     }
 
-    /// <summary>A Fenrerix location with its terminals.</summary>
+    /// <summary>A Fenrerix location with its terminals; a transaction over Limit fails (status 302).</summary>
     public class Location
     {
         public string Id = "loc-1", Name = "Main Location";
+        public decimal Limit = 10000m;
         public List<Terminal> Terminals = new List<Terminal> { new Terminal { Id = "term-1", Title = "Front Counter" }, new Terminal { Id = "term-2", Title = "Back Office", Card = "4111111111111112" } };
     }
 

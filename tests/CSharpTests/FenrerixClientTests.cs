@@ -13,7 +13,7 @@ namespace CSharpTests
     /// <summary>001's Client against the gateway replacement (stubs/Gateways), started in-process on 127.0.0.1.</summary>
     public class FenrerixClientTests
     {
-        static readonly string Url = Server.Shared + "/fenrerix/api";
+        static readonly string Url = Host.Gateway + "/fenrerix/api";
         const string Loc = "loc-1", Visa = "4111111111111111";
         readonly Client client = new Client { URL = Url, DeveloperID = "dev-1", UserID = "user-1", UserApiKey = "api-key-1", LocationID = Loc };
 

@@ -46,8 +46,8 @@ namespace CSharpTests
             => Center(id, CardConnectPlugin, new[] { ("MerchantId", "800000000001"), ("UserName", "testuser"), ("Password", password),
                 ("AuthKey", "bolt-key-1"), ("BoltURL", Gateway + "/bolt/api"), ("CardConURL", Gateway + "/cardconnect/rest") }.Concat(extra));
 
-        public static string FenrerixCenter(string id, string apiKey = "api-key-1")
-            => Center(id, FenrerixPlugin, new[] { ("ApiUrl", Gateway + "/fenrerix/api"), ("LocationID", "loc-1"), ("DevID", "dev-1"),
+        public static string FenrerixCenter(string id, string apiKey = "api-key-1", string location = "loc-1")
+            => Center(id, FenrerixPlugin, new[] { ("ApiUrl", Gateway + "/fenrerix/api"), ("LocationID", location), ("DevID", "dev-1"),
                 ("UserID", "user-1"), ("UserApiKey", apiKey) });
 
         static string Center(string id, string typeName, IEnumerable<(string DetailID, string Value)> settings)

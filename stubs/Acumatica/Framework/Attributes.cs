@@ -25,6 +25,9 @@ namespace PX.Data
 
         public virtual Type BqlTable { get; set; }
 
+        /// <summary>The Search command of a selector-like attribute (the rows it offers), else null.</summary>
+        internal virtual Type Search => null;
+
         internal void Attach(PXCache cache, string field)
         {
             _FieldName = field;
@@ -106,6 +109,9 @@ namespace PX.Data
 
         public static void SetRequired<Field>(PXCache cache, bool required) where Field : IBqlField
             => cache.Attribute<PXUIFieldAttribute>(typeof(Field)).Required = required;
+
+        /// <summary>The error last raised on the field (RaiseExceptionHandling), or null.</summary>
+        public static string GetError<Field>(PXCache cache, object data) where Field : IBqlField => cache.Error(typeof(Field).Name)?.Message;
     }
 
     /// <summary>Default of a field on insert: a constant, or the value of a field of the current (or first) row of another DAC.</summary>
@@ -135,10 +141,29 @@ namespace PX.Data
 
     public class PXSelectorAttribute : PXEventSubscriberAttribute
     {
-        public PXSelectorAttribute(Type type) { }
-        public PXSelectorAttribute(Type type, params Type[] fieldList) { }
+        readonly Type search;
+
+        public PXSelectorAttribute(Type type) { search = type; }
+        public PXSelectorAttribute(Type type, params Type[] fieldList) { search = type; }
         public bool ValidateValue { get; set; } = true;
         public Type DescriptionField { get; set; }
+        internal override Type Search => search;
+
+        /// <summary>
+        /// The rows the field's selector offers for a row: its search (the last one attached) run with the row as
+        /// the current row of its cache.
+        /// </summary>
+        public static System.Collections.Generic.List<object> SelectAll<Field>(PXCache cache, object data) where Field : IBqlField
+        {
+            var c = Rows.Find(cache.GetItemType(), typeof(Field));
+            var custom = c == null ? null : cache.Attributes(c).OfType<PXCustomSelectorAttribute>().LastOrDefault();
+            Type type = c == null ? null : cache.Attributes(c).OfType<PXEventSubscriberAttribute>().Select(a => a.Search).LastOrDefault(t => t != null);
+            if (type == null) return new System.Collections.Generic.List<object>();
+            object current = cache.Current;
+            cache.Current = data;
+            try { return custom != null ? custom.Records().ToList() : BqlQuery.OfSearch(type).Select(cache.Graph, null, out _).Select(r => r[0]).ToList(); }
+            finally { cache.Current = current; }
+        }
 
         public virtual void FieldSelecting(PXCache sender, PXFieldSelectingEventArgs e) { }
         public virtual void FieldVerifying(PXCache sender, PXFieldVerifyingEventArgs e) { }
@@ -149,6 +174,10 @@ namespace PX.Data
     {
         public PXCustomSelectorAttribute(Type type) : base(type) { }
         public PXCustomSelectorAttribute(Type type, params Type[] fieldList) : base(type, fieldList) { }
+
+        /// <summary>The rows of the lookup: what the subclass's GetRecords() returns (rows or results).</summary>
+        internal System.Collections.Generic.IEnumerable<object> Records()
+            => ((IEnumerable)Reflect.Call(GetType().GetMethod("GetRecords", Type.EmptyTypes), this, new object[0])).Cast<object>().Select(r => r is PXResult x ? x.Items[0] : r);
     }
 
     public class PXStringListAttribute : PXEventSubscriberAttribute
@@ -159,6 +188,8 @@ namespace PX.Data
         public PXStringListAttribute(string[] allowedValues, string[] allowedLabels) { values = allowedValues; labels = allowedLabels; }
 
         public bool MultiSelect { get; set; }
+        internal string[] Values => values;
+        internal string[] Labels => labels;
 
         public static void SetList(PXCache cache, object data, string field, string[] allowedValues, string[] allowedLabels)
         {

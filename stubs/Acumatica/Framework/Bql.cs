@@ -207,13 +207,18 @@ namespace PX.Data
         void IBqlSort.Build(BqlBuilder b, List<BqlSortSpec> list) => list.Add(new BqlSortSpec(b.Operand(typeof(TField)), true));
     }
 
-    // Used only inside attributes (selectors); they carry no run-time meaning here.
+    // The commands of selectors (see BqlQuery.OfSearch): the searched field's table, joins, where and grouping.
     public sealed class Search<TField, TWhere> { }
     public sealed class Search2<TField, TJoin, TWhere> { }
     public sealed class Search5<TField, TJoin, TWhere, TAggregate> { }
     public sealed class Aggregate<TFunction> { }
     public sealed class GroupBy<TField> { }
-    public sealed class Match<TUser> { }
+
+    /// <summary>Rows the user may see; the stand-in has no row-level access rights, so every row.</summary>
+    public sealed class Match<TUser> : IBqlPred
+    {
+        Pred IBqlPred.Build(BqlBuilder b) => r => true;
+    }
 
     /// <summary>Assignment in PXUpdate&lt;Set&lt;F, V&gt;, ...&gt;.</summary>
     public sealed class Set<TField, TValue> { }

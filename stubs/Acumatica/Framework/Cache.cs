@@ -135,6 +135,7 @@ namespace PX.Data
             Raise(PXEventKind.RowUpdating, null, updating);
             if (updating.Cancel) return null;
             if (!same) Rows.CopyValues(item, it.Row);
+            foreach (var c in Active.Where(c => !Equals(c.Get(it.Row), c.Get(old))).ToList()) Share(it.Row, c);
             if (it.Status == Status.Notchanged) it.Status = Status.Updated;
             it.Old = Rows.Clone(it.Row);
             Current = it.Row;
@@ -195,6 +196,29 @@ namespace PX.Data
             if (byRow.TryGetValue(row, out var it) && it.Status == Status.Notchanged) it.Status = Status.Updated;
         }
 
+        /// <summary>
+        /// One column, one value: the row's other fields on the same column, and the rows of this graph that a BqlTable
+        /// mapping puts on the same row of another table (same key values), take the value set on the row.
+        /// </summary>
+        void Share(object row, PXColumn c)
+        {
+            object v = c.Get(row);
+            Type type = row.GetType();
+            foreach (var s in Rows.Columns(type).Where(s => s != c && Rows.Same(s.Name, c.Name) && (s.Ext == null || Rows.IsActive(s.Ext)))) s.Set(row, v);
+            foreach (PXCache other in Graph.Caches.Values.Where(o => o != this).ToList())
+                foreach (object r in other.items.Select(i => i.Row).ToList())
+                {
+                    Type t = r.GetType();
+                    if (Rows.Root(t) == Rows.Root(type)) continue;
+                    var same = Rows.Columns(t).Where(x => Rows.Same(x.Name, c.Name) && (x.Ext == null || Rows.IsActive(x.Ext))).ToList();
+                    var keys = Rows.Columns(t).Where(k => k.IsKey && k.Ext == null).ToList();
+                    if (!same.Any(x => c.Table?.IsAssignableFrom(t) == true || x.Table?.IsAssignableFrom(type) == true) || keys.Count == 0
+                        || !keys.All(k => BqlLogic.Compare(k.Get(r), Rows.Get(row, k.Prop.Name)) == 0)) continue;
+                    same.ForEach(x => x.Set(r, v));
+                    other.MarkUpdated(r);
+                }
+        }
+
         internal void Raise(PXEventKind kind, string field, EventArgs args) => Graph.EventRegistry.Raise(kind, this, field, args);
 
         PXColumn Column(object row, Type field) => Rows.Find(row?.GetType() ?? GetItemType(), field)
@@ -249,26 +273,29 @@ namespace PX.Data
         /// <summary>Stores a value without raising events.</summary>
         public void SetValue<Field>(object data, object value) where Field : IBqlField
         {
-            Column(data, typeof(Field)).Set(data, value);
+            var c = Column(data, typeof(Field));
+            c.Set(data, value);
+            Share(data, c);
             MarkUpdated(data);
         }
 
         /// <summary>Sets a value with FieldUpdating, FieldVerifying (handlers, then selector attributes) and FieldUpdated.</summary>
         public void SetValueExt<Field>(object data, object value) where Field : IBqlField => SetValueExt(data, Column(data, typeof(Field)), value);
 
-        void SetValueExt(object data, PXColumn c, object value)
+        void SetValueExt(object data, PXColumn c, object value, bool externalCall = false)
         {
             var updating = new PXFieldUpdatingEventArgs(data, value);
             Raise(PXEventKind.FieldUpdating, c.Prop.Name, updating);
             if (updating.Cancel) return;
-            var verifying = new PXFieldVerifyingEventArgs(data, updating.NewValue, false);
+            var verifying = new PXFieldVerifyingEventArgs(data, updating.NewValue, externalCall);
             Raise(PXEventKind.FieldVerifying, c.Prop.Name, verifying);
             if (verifying.Cancel) return;
             foreach (var s in Attributes(c).OfType<PXSelectorAttribute>()) s.FieldVerifying(this, verifying);
             object old = c.Get(data);
             c.Set(data, verifying.NewValue);
+            Share(data, c);
             MarkUpdated(data);
-            Raise(PXEventKind.FieldUpdated, c.Prop.Name, new PXFieldUpdatedEventArgs(data, old, false));
+            Raise(PXEventKind.FieldUpdated, c.Prop.Name, new PXFieldUpdatedEventArgs(data, old, externalCall));
         }
 
         public void SetDefaultExt<Field>(object data) where Field : IBqlField
@@ -282,6 +309,35 @@ namespace PX.Data
         {
             newValue = Default(item, Column(item, typeof(Field)));
             return newValue != null;
+        }
+
+        /// <summary>What a screen shows of a field: its value (as GetValueExt reads it), visibility, enabled state and list.</summary>
+        public PXFieldState GetStateExt<Field>(object data) where Field : IBqlField
+        {
+            var list = Attributes(Column(data, typeof(Field))).OfType<PXStringListAttribute>().FirstOrDefault();
+            var ui = Attribute<PXUIFieldAttribute>(typeof(Field));
+            return new PXFieldState { Value = GetValueExt<Field>(data), Visible = ui.Visible, Enabled = ui.Enabled, AllowedValues = list?.Values, AllowedLabels = list?.Labels };
+        }
+
+        internal Exception Error(string field) => errors.TryGetValue(field, out var e) ? e : null;
+
+        /// <summary>
+        /// What a screen does when the user edits a row: the row with the keys given (the current row when there are
+        /// none) takes each value through SetValueExt as an external call, then is updated.
+        /// </summary>
+        public int Update(System.Collections.IDictionary keys, System.Collections.IDictionary values)
+        {
+            object row = Current;
+            if (keys != null && keys.Count > 0)
+            {
+                object probe = Rows.New(GetItemType());
+                foreach (System.Collections.DictionaryEntry k in keys) Rows.Set(probe, null, (string)k.Key, k.Value);
+                row = Find(probe, true)?.Row;
+            }
+            if (row == null) return 0;
+            foreach (System.Collections.DictionaryEntry v in values)
+                SetValueExt(row, Rows.Find(row.GetType(), null, (string)v.Key) ?? throw new PXException("Field " + v.Key + " is not found"), v.Value, true);
+            return Update(row) == null ? 0 : 1;
         }
 
         /// <summary>Records the error against the field; does not throw.</summary>
@@ -314,6 +370,15 @@ namespace PX.Data
                 return this;
             }
         }
+    }
+
+    public sealed class PXFieldState
+    {
+        public object Value { get; internal set; }
+        public bool Visible { get; internal set; }
+        public bool Enabled { get; internal set; }
+        public string[] AllowedValues { get; internal set; }
+        public string[] AllowedLabels { get; internal set; }
     }
 
     public class PXCache<TNode> : PXCache where TNode : class, IBqlTable, new()

@@ -54,7 +54,7 @@ namespace PX.Data
             Exception e;
             lock (failed)
                 if (failed.TryGetValue(graph, out e)) failed.Remove(graph);
-            if (e != null) throw e;
+            if (e != null) System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(e).Throw();
         }
     }
 

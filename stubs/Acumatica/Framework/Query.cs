@@ -35,6 +35,22 @@ namespace PX.Data
             });
         }
 
+        /// <summary>The command of a selector: Search, Search2 or Search5 (whose GroupBy keeps the first row of each group).</summary>
+        public static BqlQuery OfSearch(Type search)
+        {
+            return known.GetOrAdd(search, t =>
+            {
+                Type[] args = t.GetGenericArguments();
+                var q = new BqlQuery(Rows.DacOf(args[0]));
+                foreach (Type a in args.Skip(1))
+                    if (a.IsGenericType && a.GetGenericTypeDefinition() == typeof(Aggregate<>)) q.groupBy = a.GetGenericArguments()[0].GetGenericArguments()[0];
+                    else q.parts.Add(a);
+                return q;
+            });
+        }
+
+        Type groupBy;
+
         /// <summary>Runs the query in the graph: rows come from the graph's caches (stored rows merged with unsaved changes).</summary>
         public List<object[]> Select(PXGraph graph, object[] pars, out List<Type> tables, Type searchField = null, object searchValue = null)
         {
@@ -75,6 +91,10 @@ namespace PX.Data
                 rows = joined;
             }
             if (where != null) rows = rows.Where(r => where(new BqlRow(r)) == true).ToList();
+            // Without ORDER BY a table is read in the order of its key, as from its primary key index.
+            if (sorts.Count == 0)
+                foreach (var k in Rows.Columns(Table).Where(c => c.IsKey && c.Ext == null))
+                    sorts.Add(new BqlSortSpec(r => r.Items[0] == null ? null : k.Get(r.Items[0]), false));
             if (sorts.Count > 0)
             {
                 var cmp = Comparer<object>.Create((x, y) => BqlLogic.Compare(x, y) ?? (x == null ? (y == null ? 0 : -1) : 1));
@@ -87,6 +107,11 @@ namespace PX.Data
                         : (s.Descending ? ordered.ThenByDescending(key, cmp) : ordered.ThenBy(key, cmp));
                 }
                 rows = ordered.ToList();
+            }
+            if (groupBy != null)
+            {
+                var key = b.Operand(groupBy);
+                rows = rows.GroupBy(r => key(new BqlRow(r))).Select(g => g.First()).ToList();
             }
             tables = b.Tables;
             return rows;

@@ -18,6 +18,8 @@ namespace PX.Data
         public Type Ext;
         public object[] Attributes;
         public bool IsKey, IsIdentity, Encrypted;
+        /// <summary>The table the field is mapped to (BqlTable of its DB attribute), if set.</summary>
+        public Type Table;
 
         public object Get(object row) { object o = Ext == null ? row : Rows.Ext(row, Ext); return Prop.GetValue(o); }
 
@@ -116,7 +118,7 @@ namespace PX.Data
                     list.Add(new PXColumn
                     {
                         Name = db?.BqlField?.Name ?? p.Name, Prop = p, Ext = owner == t ? null : owner, Attributes = attrs,
-                        IsKey = db?.IsKey == true, IsIdentity = db is PXDBIdentityAttribute, Encrypted = db is PXRSACryptStringAttribute,
+                        IsKey = db?.IsKey == true, IsIdentity = db is PXDBIdentityAttribute, Encrypted = db is PXRSACryptStringAttribute, Table = db?.BqlTable,
                     });
                 }
             if (!list.Any(c => c.IsKey)) foreach (string k in PrimaryKeyFields(t)) list.Where(c => c.Ext == null && Same(c.Prop.Name, k)).ToList().ForEach(c => c.IsKey = true);

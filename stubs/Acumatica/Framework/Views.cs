@@ -207,6 +207,8 @@ namespace PX.Data
         public void SetEnabled(bool isEnabled) => enabled = isEnabled;
         public void SetCaption(string text) => caption = text;
         public bool GetEnabled() => enabled;
+        public bool GetVisible() => visible;
+        public string GetCaption() => caption;
     }
 
     public class PXAction<TNode> : PXAction where TNode : class, IBqlTable, new()

@@ -73,6 +73,15 @@ namespace PX.Objects.AR
         // True while payments are applied automatically (not by the user).
         public bool AutoPaymentApp { get; set; }
 
+        // The card of a payment is the customer's default card when that card is of the payment's method.
+        protected virtual void ARPayment_PMInstanceID_FieldDefaulting(PXCache sender, PXFieldDefaultingEventArgs e)
+        {
+            var doc = (ARPayment)e.Row;
+            CustomerPaymentMethod card = CustomerPaymentMethod.PK.Find(this, Customer.PK.Find(this, doc?.CustomerID)?.DefPMInstanceID);
+            if (card?.IsActive == true && card.PaymentMethodID == doc.PaymentMethodID)
+                e.NewValue = card.PMInstanceID;
+        }
+
         [PXButton]
         [PXUIField(DisplayName = "Release")]
         public virtual IEnumerable Release(PXAdapter adapter)

@@ -76,10 +76,11 @@ namespace PX.Objects.AR.CCPaymentProcessing
     {
         public virtual void RecordCredit(ARPayment doc, TranRecordData tran) => Record(doc, tran, "CDT", null);
 
-        // tranType: "AUT", "AAC", "CAP", "PAC", "CDT", "VDG"; the external state is the operation and S(ucceeded) or F(ailed).
+        // tranType: "AUT", "AAC", "CAP", "PAC", "CDT", "VDG"; the external state is the operation and S(ucceeded), F(ailed)
+        // or, without a TranStatus (a hosted form not answered yet), P(ending), not completed.
         internal void Record(ARPayment doc, TranRecordData tran, string tranType, Guid? noteID)
         {
-            bool approved = tran.TranStatus == "APR";
+            bool approved = tran.TranStatus == "APR", pending = tran.TranStatus == null;
             string operation = tranType == "AUT" ? "AU" : tranType == "CDT" ? "CD" : tranType == "VDG" ? "VD" : "CA";
             var external = (ExternalTransaction)Caches[typeof(ExternalTransaction)].Insert(new ExternalTransaction
             {
@@ -88,8 +89,8 @@ namespace PX.Objects.AR.CCPaymentProcessing
                 RefNbr = doc.RefNbr,
                 ProcessingCenterID = tran.ProcessingCenterId,
                 Active = approved && tranType != "VDG",
-                Completed = true,
-                ProcStatus = operation + (approved ? "S" : "F"),
+                Completed = !pending,
+                ProcStatus = operation + (pending ? "P" : approved ? "S" : "F"),
             });
             Persist();
             var call = (CCProcTran)Caches[typeof(CCProcTran)].Insert(new CCProcTran

@@ -26,10 +26,14 @@ namespace PX.Objects.GL
         public abstract class organizationID : BqlInt.Field<organizationID> { }
     }
 
-    // A cash account field; its choices (the search) matter to the screen only.
+    // A cash account field; its choices are the rows of its search.
     public class CashAccountAttribute : PXDBIntAttribute
     {
-        public CashAccountAttribute(Type search) { }
+        readonly Type search;
+
+        public CashAccountAttribute(Type search) { this.search = search; }
+
+        internal override Type Search => search;
 
         public PXUIVisibility Visibility { get; set; }
         public bool ValidateValue { get; set; } = true;

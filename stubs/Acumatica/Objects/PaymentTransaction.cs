@@ -89,6 +89,7 @@ namespace PX.Objects.AR.GraphExtensions
         public PXAction<ARPayment> voidCCPayment;
         public PXAction<ARPayment> recordCCPayment;
         public PXAction<ARPayment> validateCCPayment;
+        public PXAction<ARPayment> payCCPaymentHF;
 
         public bool RaisedVoidForReAuthorization { get; set; }
 
@@ -168,6 +169,22 @@ namespace PX.Objects.AR.GraphExtensions
             return adapter.Get();
         }
 
+        // Opens the processing center's hosted payment form (PaymentForm) for the payment. Until the form's answer is
+        // read, the transaction is recorded without a status, under the form's TranUID.
+        [PXButton]
+        [PXUIField(DisplayName = "Pay with Hosted Form")]
+        public virtual IEnumerable PayCCPaymentHF(PXAdapter adapter)
+        {
+            ARPayment doc = Saved();
+            ProcessingInput input = Input(doc, CCTranType.AuthorizeAndCapture, null);
+            PaymentForm = CCProcessors.Create<ICCHostedPaymentFormProcessor>(Base, doc.ProcessingCenterID).GetDataForPaymentForm(input);
+            var tran = new TranRecordData { TransactionDate = DateTime.Now, ProcessingCenterId = doc.ProcessingCenterID, Amount = input.Amount };
+            PXGraph.CreateInstance<CCPaymentProcessingGraph>().Record(doc, tran, "AAC", input.TranUID);
+            return adapter.Get();
+        }
+
+        public HostedFormData PaymentForm { get; private set; }
+
         public virtual AfterProcessingManager GetAfterProcessingManager()
             => new ARPaymentAfterProcessingManager { RaisedVoidForReAuthorization = RaisedVoidForReAuthorization };
 
@@ -237,13 +254,11 @@ namespace PX.Objects.AR.GraphExtensions
                 .Select(Base, doc?.DocType, doc?.RefNbr, "APR").RowCast<CCProcTran>()
                 .FirstOrDefault(t => tranType == null ? t.TranType != "VDG" : t.TranType == tranType);
 
-        // One gateway call: recorded, the document marked, then the after-processing manager; a failure ends in an error.
-        void Process(CCTranType type, string origTranID)
+        // What the plug-in is given for a transaction of the payment, with a new TranUID.
+        ProcessingInput Input(ARPayment doc, CCTranType type, string origTranID)
         {
-            ARPayment doc = Saved();
             CustomerPaymentMethod card = CustomerPaymentMethod.PK.Find(Base, doc.PMInstanceID);
-            CustomerData customer = CCProcessors.CustomerDataOf(Base, card ?? new CustomerPaymentMethod { BAccountID = doc.CustomerID });
-            var input = new ProcessingInput
+            return new ProcessingInput
             {
                 TranType = type,
                 Amount = doc.CuryOrigDocAmt ?? 0m,
@@ -251,9 +266,16 @@ namespace PX.Objects.AR.GraphExtensions
                 TranUID = Guid.NewGuid(),
                 OrigTranID = origTranID,
                 CardData = CCProcessors.CardDataOf(Base, card),
-                CustomerData = customer,
+                CustomerData = CCProcessors.CustomerDataOf(Base, card ?? new CustomerPaymentMethod { BAccountID = doc.CustomerID }),
                 DocumentData = new DocumentData { DocType = doc.DocType, DocRefNbr = doc.RefNbr, DocumentDetails = new List<DocumentDetailData>() },
             };
+        }
+
+        // One gateway call: recorded, the document marked, then the after-processing manager; a failure ends in an error.
+        void Process(CCTranType type, string origTranID)
+        {
+            ARPayment doc = Saved();
+            ProcessingInput input = Input(doc, type, origTranID);
             ProcessingResult result;
             CCTranStatus status;
             try

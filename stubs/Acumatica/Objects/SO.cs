@@ -48,7 +48,7 @@ namespace PX.Objects.SO
         public abstract class curyUnpaidBalance : BqlDecimal.Field<curyUnpaidBalance> { }
     }
 
-    // The sales part of an AR invoice, keyed like it.
+    // The sales part of an AR invoice, keyed like it; its payment settings are the invoice's (BqlTable).
     public class SOInvoice : IBqlTable
     {
         [PXDBString(3, IsKey = true)]
@@ -63,15 +63,15 @@ namespace PX.Objects.SO
         public virtual int? CustomerID { get; set; }
         public abstract class customerID : BqlInt.Field<customerID> { }
 
-        [PXDBString(10)]
+        [PXDBString(10, BqlTable = typeof(ARInvoice))]
         public virtual string PaymentMethodID { get; set; }
         public abstract class paymentMethodID : BqlString.Field<paymentMethodID> { }
 
-        [PXDBInt]
+        [PXDBInt(BqlTable = typeof(ARInvoice))]
         public virtual int? PMInstanceID { get; set; }
         public abstract class pMInstanceID : BqlInt.Field<pMInstanceID> { }
 
-        [PXDBInt]
+        [PXDBInt(BqlTable = typeof(ARInvoice))]
         public virtual int? CashAccountID { get; set; }
         public abstract class cashAccountID : BqlInt.Field<cashAccountID> { }
     }
@@ -201,6 +201,7 @@ namespace PX.Objects.SO.GraphExtensions.SOOrderEntryExt
     {
         public PXSelect<SOQuickPayment> QuickPayment;
         public PXAction<SOOrder> createPaymentAuthorize;
+        public PXAction<SOOrder> createPaymentRefund;
 
         [PXButton]
         [PXUIField(DisplayName = "Create and Authorize")]
@@ -209,6 +210,16 @@ namespace PX.Objects.SO.GraphExtensions.SOOrderEntryExt
             ARPaymentEntry entry = CreatePayment(QuickPayment.Current, Base.Document.Current, ARDocType.Payment);
             QuickPayments.Authorize(entry, PressButtonIfEnabled);
             return adapter.Get();
+        }
+
+        // Saves the refund of the dialog and opens it on the Payments screen.
+        [PXButton]
+        [PXUIField(DisplayName = "Create Refund")]
+        public virtual IEnumerable CreatePaymentRefund(PXAdapter adapter)
+        {
+            ARPaymentEntry entry = CreatePayment(QuickPayment.Current, Base.Document.Current, ARDocType.Refund);
+            entry.Actions.PressSave();
+            throw new PXPopupRedirectException(entry, "Refund", true);
         }
 
         // A new dialog row takes the order's values.

@@ -85,7 +85,7 @@ namespace DalreLia.CCProcessing.V2
             // "MMyy" parses to the first day of that month, e.g. "0926" becomes 1 September 2026.
             if (DateTime.TryParseExact(res.expiry, "MMyy", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out exDate))
             {
-                return exDate;
+                return exDate.Year < 2000 ? exDate.AddYears(100) : exDate; // "yy" reads 30-99 as 19xx
             }
 
             return null;

@@ -77,7 +77,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 
 			// Applies only when the document's processing center matches the branch's processing
 			// center.
-			if (!String.IsNullOrWhiteSpace(doc.PaymentMethodID) && !String.IsNullOrWhiteSpace(ext.UsrCCProcessingCenterID) && ext?.UsrCCProcessingCenterID == bAccExt?.UsrProcessingCenter)
+			if (!String.IsNullOrWhiteSpace(doc.PaymentMethodID) && !String.IsNullOrWhiteSpace(doc.ProcessingCenterID) && doc.ProcessingCenterID == bAccExt?.UsrProcessingCenter)
 			{
 				if (e.NewValue == null && bAccExt?.UsrCCCashAccountID != null)
 				{

@@ -215,6 +215,9 @@ namespace DalreLia.GraphExt.VeqlocITFeatures
                     // For example, profile "P1" with acctid "2" stores "P1~2". The persisting
                     // handler splits on '~' to get "2".
                     e.NewValue = cpmRow.CustomerCCPID + "~" + profileInfo.acctid;
+                    // The persisting handler reads it from the CCPID detail.
+                    CustomerPaymentMethodDetail ccpid = Base.Details.Select().RowCast<CustomerPaymentMethodDetail>().FirstOrDefault(d => d.DetailID == "CCPID");
+                    if (ccpid != null) { ccpid.Value = (string)e.NewValue; Base.Details.Update(ccpid); }
                 }
                 catch { }
             }

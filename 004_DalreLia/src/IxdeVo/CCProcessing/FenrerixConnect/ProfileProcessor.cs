@@ -116,10 +116,10 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
 
         public string CreatePaymentProfile(string customerProfileId, CreditCardData cardData)
         {
-            // The card is stored without a contact, at the configured location, so
-            // customerProfileId is not used. The expiration date must have a value or this throws.
+            // The card is stored in a vault of the contact customerProfileId, at the configured
+            // location. The expiration date must have a value or this throws.
             AccountVault accountVault = IxdeVoObj.fenrerixCon.CreateVaultCC("", "cc", IxdeVoObj.fenrerixCon.LocationID, cardData.CardNumber, 
-                cardData.CardExpirationDate.Value.ToString("MMyy"));
+                cardData.CardExpirationDate.Value.ToString("MMyy"), customerProfileId);
             
             // An empty string, not null, is returned when no vault comes back.
             return accountVault?.id ?? "";
@@ -136,7 +136,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                 // "MMyy" parsing gives the first day of the month, so "0727" becomes 1 July 2027;
                 // an unparsable date leaves the expiration unset.
                 if (DateTime.TryParseExact(accountVault?.exp_date, "MMyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out DateTime dateExp))
-                    cdata.CardExpirationDate = dateExp;
+                    cdata.CardExpirationDate = dateExp.Year < 2000 ? dateExp.AddYears(100) : dateExp; // "yy" reads 30-99 as 19xx
 
                 cdata.PaymentProfileID = accountVault.id;
                 cdata.CardType = "";
@@ -201,7 +201,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                 };
 
                 if (DateTime.TryParseExact(cc.exp_date, "MMyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out DateTime dateExp))
-                    cdata.CardExpirationDate = dateExp;
+                    cdata.CardExpirationDate = dateExp.Year < 2000 ? dateExp.AddYears(100) : dateExp; // "yy" reads 30-99 as 19xx
 
                 cdata.PaymentProfileID = cc.id;
 

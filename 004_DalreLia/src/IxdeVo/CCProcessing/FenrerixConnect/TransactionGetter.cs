@@ -248,7 +248,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
         /// </summary>
         static void ResetTranTrype(ExternalTransaction tran, TransactionData inq)
         {
-            var ixdevoTran = VCPCCProcTran.PK.Find(PXGraph.CreateInstance<CCProcessingCenterMaint>(), tran.TransactionID);
+            var ixdevoTran = VCPCCProcTran.PK.Find(PXGraph.CreateInstance<CCProcessingCenterMaint>(), tran?.TransactionID);
             if (ixdevoTran != null)
             {
                 switch (ixdevoTran.TranType)

@@ -57,10 +57,10 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
         public static DateTime? GetExpDate(StaticObjects IxdeVoObj, string ContactID, string VaultID)
         {
             var Vault = IxdeVoObj.fenrerixCon.GetVault(VaultID);
-            if (string.IsNullOrWhiteSpace(Vault.exp_date)) return null;
+            if (string.IsNullOrWhiteSpace(Vault?.exp_date)) return null;
             if (DateTime.TryParseExact(Vault.exp_date, "MMyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out var expDate))
             {
-                return expDate;
+                return expDate.Year < 2000 ? expDate.AddYears(100) : expDate; // "yy" reads 30-99 as 19xx
             }
             return null;
         }
@@ -107,11 +107,11 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                         // A void is tried first; if it does not end in Void status, a refund for
                         // the amount follows, and anything other than Credited throws.
                         transaction = IxdeVoObj.fenrerixCon.RunCCVoid(inputData.OrigTranID);
-                        if (transaction.status_id.Value != (int)Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Voided)
+                        if (transaction?.status_id != (int)Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Voided)
                         {
                             transaction = IxdeVoObj.fenrerixCon.RunRefund("cc", inputData.OrigTranID, inputData.Amount);
 
-                            if (transaction.status_id.Value != (int)Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Refunded)
+                            if (transaction?.status_id != (int)Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Refunded)
                             {
                                 throw new CCProcessingException("Unable to Void or Refund");
                             }

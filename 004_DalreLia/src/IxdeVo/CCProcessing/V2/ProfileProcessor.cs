@@ -270,7 +270,7 @@ namespace IxdeVo.CCProcessing.V2
                 // then returns an empty id.
                 if (DateTime.TryParseExact(split[1], "MMyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out expdate))
                 {
-                    cardCreate.CardExpirationDate = expdate;
+                    cardCreate.CardExpirationDate = expdate.Year < 2000 ? expdate.AddYears(100) : expdate; // "yy" reads 30-99 as 19xx
                 }
                 paymentProfileId = CreatePaymentProfile(customerProfileId, cardCreate);
             }
@@ -281,7 +281,7 @@ namespace IxdeVo.CCProcessing.V2
             DateTime expiryDate;
             if (DateTime.TryParseExact(getProf?.expiry, "MMyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out expiryDate))
             {
-                retUn.CardExpirationDate = expiryDate;
+                retUn.CardExpirationDate = expiryDate.Year < 2000 ? expiryDate.AddYears(100) : expiryDate; // "yy" reads 30-99 as 19xx
             }
             retUn.PaymentProfileID = customerProfileId + "~" + getProf?.acctid;
 

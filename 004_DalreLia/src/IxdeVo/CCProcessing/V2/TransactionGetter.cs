@@ -309,7 +309,7 @@ TransactionSearchParams searchParams = null)
         /// </summary>
         private static void ResetTranTrype(ExternalTransaction tran, TransactionData inq)
         {
-            CCProcTran curTran = VCPCCProcTran.PK.Find(PXGraph.CreateInstance<CCProcessingCenterMaint>(), tran.TransactionID);
+            CCProcTran curTran = VCPCCProcTran.PK.Find(PXGraph.CreateInstance<CCProcessingCenterMaint>(), tran?.TransactionID);
             if (curTran != null)
             {
                 switch (curTran.TranType)
