@@ -20,7 +20,7 @@ namespace ProcessingExample
             var plugins = new Dictionary<string, (string Type, Func<string, (string, string)[]> Settings)>
             {
                 ["cardconnect"] = ("IxdeVo.CCProcessing.V2.CardConnectProcessingPlugin", url => new[]
-                    { ("MerchantId", "800000000001"), ("UserName", "testuser"), ("Password", "testpass"), ("CardConURL", url + "/cardconnect/rest") }),
+                    { ("MerchantId", "800000000001"), ("UserName", "testuser"), ("Password", "testpass"), ("CardConURL", url + "/cardconnect/rest"), ("BoltURL", url + "/bolt/api") }),
                 ["fenrerix"] = ("IxdeVo.CCProcessing.FenrerixConnect.FenrerixConnectProcessingPlugin", url => new[]
                     { ("ApiUrl", url + "/fenrerix/api"), ("LocationID", "loc-1"), ("DevID", "dev-1"), ("UserID", "user-1"), ("UserApiKey", "api-key-1") }),
             };
