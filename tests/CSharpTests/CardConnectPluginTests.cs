@@ -72,7 +72,7 @@ namespace CSharpTests
             var card = new Card { Customer = NewCustomer(cd, doNotStoreCard) };
             var profiles = Host.Processor<ICCProfileProcessor>(Center);
             card.Profile = profiles.CreateCustomerProfile(new CustomerData { CustomerCD = cd, CustomerName = card.Customer.AcctName, Email = "pat@example.com" });
-            card.Account = profiles.CreatePaymentProfile(card.Profile, new CreditCardData { CardNumber = Visa, CardExpirationDate = Expiry, AddressData = new AddressData { PostalCode = "62701" } });
+            card.Account = profiles.CreatePaymentProfile(card.Profile, new CreditCardData { CardNumber = Visa, CardExpirationDate = Expiry, AddressData = new AddressData { PostalCode = "62701", Email = "alex@example.com" } });
             card.PaymentProfileID = card.Profile + "~" + card.Account;
             var maint = PXGraph.CreateInstance<CustomerPaymentMethodMaint>();
             var cpm = maint.CustomerPaymentMethod.Current = maint.CustomerPaymentMethod.Insert(new CustomerPaymentMethod
@@ -164,7 +164,7 @@ namespace CSharpTests
             Assert.Equal(("Queued for Capture", card.Profile), (Gateway().Inquire(sale.TransactionNumber).setlstat, Gateway().Inquire(captureOnly.TransactionNumber).profileid));
 
             var refund = processor.DoTransaction(Input(CCTranType.Credit, 5m, card, sale.TransactionNumber));
-            Assert.Equal("5.00", Gateway().Inquire(refund.TransactionNumber).amount);
+            Assert.Equal("-5.00", Gateway().Inquire(refund.TransactionNumber).amount);
             // Partly refunded, the sale can no longer be voided: void-or-credit refunds it.
             var rest = processor.DoTransaction(Input(CCTranType.VoidOrCredit, 15m, card, sale.TransactionNumber));
             Assert.NotEqual(sale.TransactionNumber, rest.TransactionNumber);
@@ -174,7 +174,7 @@ namespace CSharpTests
             Assert.Equal("Voided", Gateway().Inquire(voided.TransactionNumber).setlstat);
 
             var unreferenced = processor.DoTransaction(Input(CCTranType.Credit, 3m, card));
-            Assert.Equal(("A", "3.00"), (unreferenced.ResponseCode, Gateway().Inquire(unreferenced.TransactionNumber).amount));
+            Assert.Equal(("A", "-3.00"), (unreferenced.ResponseCode, Gateway().Inquire(unreferenced.TransactionNumber).amount));
         }
 
         [Fact]
@@ -236,8 +236,8 @@ namespace CSharpTests
             finally { PXContext.SetSlot<bool>("VCPPaymentMethodID", false); }
 
             var manage = forms.GetDataForManageForm(customer, new CreditCardData { PaymentProfileID = card.PaymentProfileID });
-            Assert.Equal((card.PaymentProfileID, "12", "2029", Gateway().ProfileGet(card.Profile, card.Account).token),
-                (manage.Parameters["PaymentProfileID"], manage.Parameters["ExpMo"], manage.Parameters["ExpYr"], manage.Parameters["MaskedCard"]));
+            Assert.Equal((card.PaymentProfileID, "12", "2029", Gateway().ProfileGet(card.Profile, card.Account).token, "alex@example.com"),
+                (manage.Parameters["PaymentProfileID"], manage.Parameters["ExpMo"], manage.Parameters["ExpYr"], manage.Parameters["MaskedCard"], manage.Parameters["email"]));
         }
 
         [Fact]
@@ -277,6 +277,11 @@ namespace CSharpTests
             Assert.Contains(getter.GetUnsettledTransactions(), t => t.TranID == sale.retref);
             // The customer is the profile of the customer's card with that token.
             Assert.Equal(new[] { sale.retref }, getter.GetTransactionsByCustomer(card.Profile).Select(t => t.TranID));
+
+            // A credit of the sale is looked up as a credit of its positive amount.
+            var credit = Host.Processor<ICCTransactionProcessor>(Center).DoTransaction(Input(CCTranType.Credit, 3m, card, sale.retref));
+            var refund = getter.GetTransaction(credit.TransactionNumber);
+            Assert.Equal((CCTranType.Credit, 3m), (refund.TranType, refund.Amount));
         }
 
         [Fact]

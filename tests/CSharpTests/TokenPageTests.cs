@@ -89,6 +89,9 @@ namespace CSharpTests
         {
             var form = PaymentForm(Fenrerix, 7.25m, out var input);
             Assert.Equal(pages.Url(FenrerixPage), form.Url);
+            // Over the location's limit the gateway fails the charge: the page shows its message and posts nothing.
+            var over = pages.Post(form.Url, form.Parameters, form.Token, ("Amount", "20000.00"), ("card", "4111111111111111"), ("ExpMo", "12"), ("ExpYr", "2029"));
+            Assert.Equal((null, "Failed: the amount is over the location's limit of 10000.00."), (TokenPages.Response(over), TokenPages.Message(over)));
             var page = pages.Post(form.Url, form.Parameters, form.Token, ("card", "4111111111111111"), ("ExpMo", "12"), ("ExpYr", "2029"));
             var tranId = Host.Processor<ICCHostedPaymentFormResponseParser>(Fenrerix).Parse(TokenPages.Response(page)).TranID;
 

@@ -44,7 +44,7 @@ namespace CSharpTests
         /// <summary>What the page posts back to clcallback, or null.</summary>
         public static string Response(string page) => Regex.Match(page, "name=\"response\" value=\"([^\"]*)\"") is var m && m.Success ? m.Groups[1].Value : null;
 
-        public static string Message(string page) => Regex.Match(page, "id=\"message\"[^>]*>([^<]*)<").Groups[1].Value;
+        public static string Message(string page) => WebUtility.HtmlDecode(Regex.Match(page, "id=\"message\"[^>]*>([^<]*)<").Groups[1].Value);
 
         public void Dispose()
         {

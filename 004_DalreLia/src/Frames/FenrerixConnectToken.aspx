@@ -70,7 +70,7 @@
             t = P("Type") == "AuthorizeOnly" ? fx.RunAuthorize(sale) : fx.RunSale(sale);
         }
         if (t == null) { Message = Error(fx); return; }
-        if (t.status_id == (int)Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Declined) { Message = t.response_message ?? t.verbiage; return; }
+        if (t.status_id / 100 != 1) { Message = t.response_message ?? t.verbiage; return; }
         var answer = new Dictionary<string, string>
         {
             { "Token", string.Join("|", t.payment_method ?? (ach ? "ach" : "cc"), P("ContactID"), t.account_vault_id ?? "", t.id) },
