@@ -485,9 +485,7 @@ namespace CSharpTests
             g.Actions.PressSave();
             var dialog = g.GetExtension<SOOrderCreatePayment>();
             SOQuickPayment quick = dialog.QuickPayment.Insert(new SOQuickPayment());
-            Assert.Equal((card, cash), (quick.PMInstanceID, quick.CashAccountID));
-            dialog.QuickPayment.Cache.SetValueExt<SOQuickPayment.processingCenterID>(quick, center);
-            dialog.QuickPayment.Cache.SetValueExt<SOQuickPayment.pMInstanceID>(quick, card);
+            Assert.Equal((center, card, cash), (quick.ProcessingCenterID, quick.PMInstanceID, quick.CashAccountID));
             dialog.createPaymentAuthorize.Press();
 
             ARPayment paid = PXSelect<ARPayment, Where<ARPayment.customerID, Equal<Required<ARPayment.customerID>>>>.Select(g, customer);

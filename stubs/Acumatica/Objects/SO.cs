@@ -152,11 +152,12 @@ namespace PX.Objects.SO
     // The Create Payment dialog: a payment of the document with the dialog's method, card and cash account.
     internal static class QuickPayments
     {
-        internal static void Default(SOQuickPayment payment, string paymentMethodID, int? pmInstanceID, int? cashAccountID)
+        // The document's method, card and cash account, set through the dialog's cache with their field events.
+        internal static void Default(PXCache cache, SOQuickPayment payment, string paymentMethodID, int? pmInstanceID, int? cashAccountID)
         {
-            payment.PaymentMethodID = paymentMethodID;
-            payment.PMInstanceID = pmInstanceID;
-            payment.CashAccountID = cashAccountID;
+            cache.SetValueExt<SOQuickPayment.paymentMethodID>(payment, paymentMethodID);
+            cache.SetValueExt<SOQuickPayment.pMInstanceID>(payment, pmInstanceID);
+            cache.SetValueExt<SOQuickPayment.cashAccountID>(payment, cashAccountID);
         }
 
         internal static ARPaymentEntry Create(string paymentType, decimal? amount, Action<ARPayment> fill)
@@ -230,7 +231,7 @@ namespace PX.Objects.SO.GraphExtensions.SOOrderEntryExt
         }
 
         public virtual void SetDefaultValues(SOQuickPayment payment, SOOrder document)
-            => QuickPayments.Default(payment, document.PaymentMethodID, document.PMInstanceID, document.CashAccountID);
+            => QuickPayments.Default(QuickPayment.Cache, payment, document.PaymentMethodID, document.PMInstanceID, document.CashAccountID);
 
         public virtual void PressButtonIfEnabled(PXAction action, bool suppressRedirectExc) => QuickPayments.Press(action);
 
@@ -279,7 +280,7 @@ namespace PX.Objects.SO.GraphExtensions.SOInvoiceEntryExt
         }
 
         public virtual void SetDefaultValues(SOQuickPayment payment, ARInvoice document)
-            => QuickPayments.Default(payment, document.PaymentMethodID, document.PMInstanceID, document.CashAccountID);
+            => QuickPayments.Default(QuickPayment.Cache, payment, document.PaymentMethodID, document.PMInstanceID, document.CashAccountID);
 
         public virtual void PressButtonIfEnabled(PXAction action, bool suppressRedirectExc) => QuickPayments.Press(action);
 
