@@ -152,17 +152,18 @@ namespace CSharpTests
         }
 
         [Fact]
-        public void SOInvoices_TakeTheBranchCenter_WhileTheirDialogSkipsABranchCenterNotServingItsMethod()
+        public void SOInvoices_TakeTheBranchCenterAndCardCashAccount_WhileTheirDialogSkipsABranchCenterNotServingItsMethod()
         {
             Host.Features();
             string branchCenter = Key("P"), methodCenter = Key("P");
             string method = Method(false, (Key("P"), true)), dialogMethod = Method(false, (methodCenter, true));
-            int branch = Branch(Company(), branchCenter);
+            int cash = CashAccount(method);
+            int branch = Branch(Company(), branchCenter, cash);
             var g = PXGraph.CreateInstance<SOInvoiceEntry>();
             ARInvoice doc = g.Document.Insert(new ARInvoice { DocType = "INV", CustomerID = Customer(), BranchID = branch });
             SOInvoice so = g.SODocument.Insert(new SOInvoice { DocType = doc.DocType, RefNbr = doc.RefNbr, CustomerID = doc.CustomerID });
             g.SODocument.Cache.SetValueExt<SOInvoice.paymentMethodID>(so, method);
-            Assert.Equal(branchCenter, so.GetExtension<VCPSOInvoice>().UsrCCProcessingCenterID);
+            Assert.Equal((branchCenter, cash), (so.GetExtension<VCPSOInvoice>().UsrCCProcessingCenterID, so.CashAccountID));
 
             var dialog = g.GetExtension<SOInvoiceCreatePayment>().QuickPayment;
             SOQuickPayment payment = dialog.Insert(new SOQuickPayment());

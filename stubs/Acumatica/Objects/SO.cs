@@ -147,6 +147,10 @@ namespace PX.Objects.SO
         public PXSelect<SOInvoice,
             Where<SOInvoice.docType, Equal<Current<ARInvoice.docType>>,
                 And<SOInvoice.refNbr, Equal<Current<ARInvoice.refNbr>>>>> SODocument;
+
+        // A new card defaults the cash account again.
+        protected virtual void SOInvoice_PMInstanceID_FieldUpdated(PXCache sender, PXFieldUpdatedEventArgs e)
+            => sender.SetDefaultExt<SOInvoice.cashAccountID>(e.Row);
     }
 
     // The Create Payment dialog: a payment of the document with the dialog's method, card and cash account.
