@@ -99,8 +99,7 @@ public class StaticObjects
 
 	public bool IsInitialized()
 	{
-        return ((bolt != null
-            && cardCon != null)
+        return (cardCon != null
             || fenrerixCon != null);
     }
 }

@@ -73,11 +73,17 @@ namespace CSharpTests
             var profiles = Host.Processor<ICCProfileProcessor>(Center);
             card.Profile = profiles.CreateCustomerProfile(new CustomerData { CustomerCD = cd, CustomerName = card.Customer.AcctName, Email = "pat@example.com" });
             card.Account = profiles.CreatePaymentProfile(card.Profile, new CreditCardData { CardNumber = Visa, CardExpirationDate = Expiry, AddressData = new AddressData { PostalCode = "62701", Email = "alex@example.com" } });
+            return Saved(card, Method);
+        }
+
+        /// <summary>The card's gateway account saved on Customer Payment Methods under the payment method given.</summary>
+        static Card Saved(Card card, string method)
+        {
             card.PaymentProfileID = card.Profile + "~" + card.Account;
             var maint = PXGraph.CreateInstance<CustomerPaymentMethodMaint>();
             var cpm = maint.CustomerPaymentMethod.Current = maint.CustomerPaymentMethod.Insert(new CustomerPaymentMethod
             {
-                BAccountID = card.Customer.BAccountID, PaymentMethodID = Method, CCProcessingCenterID = Center, CustomerCCPID = card.Profile, ExpirationDate = Expiry, Descr = "VISA ****1111",
+                BAccountID = card.Customer.BAccountID, PaymentMethodID = method, CCProcessingCenterID = Center, CustomerCCPID = card.Profile, ExpirationDate = Expiry, Descr = "VISA ****1111",
             });
             var ccpid = maint.Details.Select().RowCast<CustomerPaymentMethodDetail>().First(d => d.DetailID == "CCPID");
             ccpid.Value = card.PaymentProfileID;
@@ -151,6 +157,11 @@ namespace CSharpTests
             var voided = processor.DoTransaction(Input(CCTranType.Void, 8m, card, auth.TransactionNumber));
             Assert.Equal(CCTranStatus.Approved, status.GetTranStatus(voided));
             Assert.Equal("Voided", Gateway().Inquire(auth.TransactionNumber).setlstat);
+
+            // An ACH account that the gateway keeps without an expiry goes on without one.
+            string account = Gateway().Profile(card.Profile, "", new Dictionary<string, string> { ["account"] = "12345678", ["bankaba"] = "011000015", ["expiry"] = "" }).acctid;
+            var ach = Saved(new Card { Customer = card.Customer, Profile = card.Profile, Account = account }, Shop.Method(ach: true));
+            Assert.Equal(CCTranStatus.Approved, status.GetTranStatus(processor.DoTransaction(Input(CCTranType.AuthorizeOnly, 6m, ach, expiry: false))));
         }
 
         [Fact]
@@ -207,6 +218,10 @@ namespace CSharpTests
 
             profiles.UpdatePaymentProfile(profile, new CreditCardData { PaymentProfileID = read.PaymentProfileID, CardNumber = Visa, CardExpirationDate = new DateTime(2031, 6, 1), AddressData = address });
             Assert.Equal("0631", Gateway().ProfileGet(profile, account).expiry);
+            // A card that the gateway refuses is neither stored nor updated: the caller is told.
+            var refused = new CreditCardData { PaymentProfileID = read.PaymentProfileID, CardNumber = "4111111111111112", CardExpirationDate = Expiry, AddressData = address };
+            Assert.Equal("Invalid card", Assert.Throws<PXException>(() => profiles.UpdatePaymentProfile(profile, refused)).Message);
+            Assert.Equal("Invalid card", Assert.Throws<PXException>(() => profiles.CreatePaymentProfile(profile, refused)).Message);
             Assert.Equal(new[] { read.PaymentProfileID }, profiles.GetAllPaymentProfiles(profile).Select(p => p.PaymentProfileID));
 
             profiles.DeletePaymentProfile(profile, read.PaymentProfileID);
@@ -245,7 +260,7 @@ namespace CSharpTests
         {
             var (form, payment) = PayWithForm(CardOnFile("CCP6"), 12.50m);
             var p = form.Parameters;
-            Assert.Equal(("Charge Card for $12.50", "http://127.0.0.1:8090/Frames/CardConnectToken.aspx", true), (form.Caption, form.Url, form.UseGetMethod));
+            Assert.Equal(("Charge Card for $12.50", "http://127.0.0.1:8090/Frames/CardConnectToken.aspx", false), (form.Caption, form.Url, form.UseGetMethod));
             Assert.Equal(("CCP6CCPID", "AuthorizeAndCapture", "12.50", payment.RefNbr, Merchant, "62701"), (p["CPID"], p["Type"], p["Amount"], p["DocRefNbr"], p["merchid"], p["postal"]));
             Assert.NotNull(Gateway().ProfileGet(p["profile"], "").profileid);
 
@@ -263,11 +278,17 @@ namespace CSharpTests
         [Fact]
         public void TransactionsAreLookedUpByIdUnsettledAndByCustomer()
         {
+            PageCharge(PayWithForm(CardOnFile("CCP7B"), 5m).Form); // another customer's, listed first
             var card = CardOnFile("CCP7");
             var (form, payment) = PayWithForm(card, 15m);
             var sale = PageCharge(form);
 
-            var found = new CCPaymentProcessing(PXGraph.CreateInstance<ARPaymentEntry>()).GetTransactionById(sale.retref, Center);
+            // The gateway's "15.00" is read alike where a comma is the decimal point.
+            var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+            TransactionData found;
+            try { found = new CCPaymentProcessing(PXGraph.CreateInstance<ARPaymentEntry>()).GetTransactionById(sale.retref, Center); }
+            finally { System.Threading.Thread.CurrentThread.CurrentCulture = culture; }
             Assert.Equal((15m, CCTranType.AuthorizeAndCapture, CCTranStatus.Approved, "PMT" + payment.RefNbr, sale.profileid + "~" + sale.acctid, Guid.Parse(form.Parameters["TranUID"])),
                 (found.Amount, found.TranType, found.TranStatus, found.DocNum, found.PaymentId, found.TranUID));
             // The lookup points the payment at the customer's card with that token.
@@ -277,6 +298,7 @@ namespace CSharpTests
             Assert.Contains(getter.GetUnsettledTransactions(), t => t.TranID == sale.retref);
             // The customer is the profile of the customer's card with that token.
             Assert.Equal(new[] { sale.retref }, getter.GetTransactionsByCustomer(card.Profile).Select(t => t.TranID));
+            Assert.Equal(new[] { sale.retref }, getter.GetTransactionsByCustomer(card.Profile, new TransactionSearchParams { Limit = 1 }).Select(t => t.TranID));
 
             // A credit of the sale is looked up as a credit of its positive amount.
             var credit = Host.Processor<ICCTransactionProcessor>(Center).DoTransaction(Input(CCTranType.Credit, 3m, card, sale.retref));
@@ -301,6 +323,11 @@ namespace CSharpTests
                 Assert.NotEqual(card.Profile, fresh.CustomerProfileId);
                 var stored = Gateway().ProfileGet(fresh.CustomerProfileId, fresh.PaymentProfileId.Split('~')[1]);
                 Assert.Equal((Gateway().Inquire(sale.TransactionNumber).token, "1229"), (stored.token, stored.expiry));
+
+                // A local customer that is not found gets a new profile too.
+                var unknown = creator.GetOrCreatePaymentProfileFromTransaction(sale.TransactionNumber, new CreateTranPaymentProfileParams { LocalCustomerId = "NOSUCH" });
+                Assert.Equal(stored.token, Gateway().ProfileGet(unknown.CustomerProfileId, unknown.PaymentProfileId.Split('~')[1]).token);
+                Assert.Null(DalreLia.DACExt.IxdeVoFeatures.VCPCCProcessingCenter.UK.Find(PXGraph.CreateInstance<CustomerMaint>(), "899999999999"));
             }
             finally { Host.Features(); }
         }
@@ -351,7 +378,9 @@ namespace CSharpTests
             var input = Input(CCTranType.AuthorizeAndCapture, 4m, card);
             var declined = processor.DoTransaction(input);
             Assert.Equal(("D", CCTranStatus.Declined), (declined.ResponseCode, Host.Processor<ICCTranStatusGetter>(Center).GetTranStatus(declined)));
-            Assert.Equal("C", Gateway().InquireByOrderID(input.TranUID.ToString()).respstat);
+            var held = Gateway().InquireByOrderID(input.TranUID.ToString());
+            Assert.Equal("C", held.respstat);
+            Assert.Equal(CCTranStatus.HeldForReview, Host.Processor<ICCTransactionGetter>(Center).GetTransaction(held.retref).TranStatus);
 
             var forms = Host.Processor<ICCHostedFormProcessor>(Center);
             var invalid = Assert.Throws<PXException>(() => forms.GetDataForManageForm(new CustomerData { CustomerProfileID = card.Profile }, new CreditCardData { PaymentProfileID = card.PaymentProfileID, CardExpirationDate = Expiry }));

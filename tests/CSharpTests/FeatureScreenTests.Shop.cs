@@ -36,11 +36,11 @@ namespace CSharpTests
             return pm.PaymentMethodID;
         }
 
-        /// <summary>A cash account that the payment method uses.</summary>
-        public static int CashAccount(string method)
+        /// <summary>A cash account that the payment method uses, on a GL account of its own unless one is given.</summary>
+        public static int CashAccount(string method, int? glAccount = null)
         {
             var g = PXGraph.CreateInstance<PaymentMethodMaint>();
-            var account = (CashAccount)g.Caches[typeof(CashAccount)].Insert(new CashAccount { AccountID = Interlocked.Increment(ref next) });
+            var account = (CashAccount)g.Caches[typeof(CashAccount)].Insert(new CashAccount { AccountID = glAccount ?? Interlocked.Increment(ref next) });
             g.Actions.PressSave();
             g.Caches[typeof(PaymentMethodAccount)].Insert(new PaymentMethodAccount { PaymentMethodID = method, CashAccountID = account.CashAccountID });
             g.Actions.PressSave();

@@ -193,13 +193,14 @@ namespace CSharpTests
             Host.Features();
             string center = Key("P"), other = Key("P");
             string method = Method(false, (center, true)), otherMethod = Method(false, (other, true));
-            int account = CashAccount(method), otherAccount = CashAccount(otherMethod);
+            int account = CashAccount(method, 880001), sharingItsGLAccount = CashAccount(method, 880001), otherAccount = CashAccount(otherMethod);
 
             var branches = PXGraph.CreateInstance<BranchMaint>();
             var branch = branches.BAccount.Insert(new BranchMaint.BranchBAccount { AcctCD = Key("B") });
             branches.BAccount.Cache.SetValueExt<VCPBAccountExt.usrProcessingCenter>(branch, center);
             var offered = PXSelectorAttribute.SelectAll<VCPBAccountExt.usrCCCashAccountID>(branches.BAccount.Cache, branch).RowCast<CashAccount>().Select(a => a.CashAccountID);
             Assert.Contains(account, offered);
+            Assert.Contains(sharingItsGLAccount, offered);
             Assert.DoesNotContain(otherAccount, offered);
             branches.BAccount.Cache.SetValueExt<VCPBAccountExt.usrCCCashAccountID>(branch, account);
             branches.BAccount.Cache.SetValueExt<VCPBAccountExt.usrProcessingCenter>(branch, other);
@@ -221,10 +222,13 @@ namespace CSharpTests
         {
             Host.Features();
             string center = Key("P");
-            int account = CashAccount(Method(false, (center, true)));
+            string method = Method(false, (center, true));
+            int account = CashAccount(method, 880002), sharingItsGLAccount = CashAccount(method, 880002);
             var g = PXGraph.CreateInstance<OrganizationMaint>();
             var company = g.BAccount.Insert(new OrganizationBAccount { AcctCD = Key("O") });
             g.BAccount.Cache.SetValueExt<VCPBAccountExt.usrProcessingCenter>(company, center);
+            Assert.Equal(new int?[] { account, sharingItsGLAccount },
+                PXSelectorAttribute.SelectAll<VCPBAccountExt.usrCCCashAccountID>(g.BAccount.Cache, company).RowCast<CashAccount>().Select(a => a.CashAccountID));
             g.BAccount.Cache.SetValueExt<VCPBAccountExt.usrCCCashAccountID>(company, account);
             g.BAccount.Cache.SetValueExt<VCPBAccountExt.usrProcessingCenter>(company, Key("P"));
             Assert.Null(company.GetExtension<VCPBAccountExt>().UsrCCCashAccountID);
@@ -550,6 +554,12 @@ namespace CSharpTests
             Assert.StartsWith(profile + "~", ccpid);
             var gateway = new IxdeVo.Wrappers.CardConnectApi.CardConnect.CardConnect(Host.Gateway + "/cardconnect/rest") { MerchantId = "800000000001", UserName = "testuser", Password = "testpass" };
             Assert.Equal(gateway.ProfileGet(profile, ccpid.Split('~')[1]).token, Detail("TOKEN").Value);
+
+            // A card that the gateway refuses is not kept as typed; a method saved without its gateway ids saves.
+            var typed = "{\"token\":\"4111111111111112\",\"expDate\":\"1230\",\"CVV\":\"123\"}";
+            Assert.Equal("Invalid card", Assert.Throws<PXException>(() => g.Details.Cache.SetValueExt<CustomerPaymentMethodDetail.value>(Detail("TOKEN"), typed)).Message);
+            Assert.Equal(gateway.ProfileGet(profile, ccpid.Split('~')[1]).token, Detail("TOKEN").Value);
+            Card(Customer(), method, center);
         }
 
         [Fact]

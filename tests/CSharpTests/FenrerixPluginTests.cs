@@ -220,7 +220,7 @@ namespace CSharpTests
             string center = Host.FenrerixCenter("FXPAYFORM");
             var (form, payment) = PayWithForm(center, "C-FXPAYFORM", 12.5m);
             var p = form.Parameters;
-            Assert.Equal(("http://127.0.0.1/Frames/FenrerixConnectToken.aspx", true, "Charge Card for $12.50"), (form.Url, form.UseGetMethod, form.Caption));
+            Assert.Equal(("http://127.0.0.1/Frames/FenrerixConnectToken.aspx", false, "Charge Card for $12.50"), (form.Url, form.UseGetMethod, form.Caption));
             Assert.Equal(("loc-1", "AuthorizeAndCapture", payment.RefNbr, "C-FXPAYFORM~Pat Sample"), (p["LocationID"], p["Type"], p["DocRefNbr"], p["name"]));
             Assert.Equal("C-FXPAYFORM", Gateway.GetContact(p["ContactID"]).first_name);
 
@@ -256,6 +256,10 @@ namespace CSharpTests
             Assert.Equal((CCTranType.AuthorizeOnly, CCTranType.Credit, 10m), (getter.GetTransaction(auth).TranType, credit.TranType, credit.Amount));
             Run(center, CCTranType.Void, 5m, orig: auth);
             Assert.Equal(CCTranType.Void, getter.GetTransaction(auth).TranType);
+
+            // A page of a customer's transactions is taken from that customer's own.
+            var other = PayWithForm(center, "C-FXLOOK2", 12m).Form;
+            Assert.Equal(PageCharge(other, location).id, getter.GetTransactionsByCustomer(other.Parameters["ContactID"], new TransactionSearchParams { Limit = 1 }).Single().TranID);
         }
 
         [Fact]
@@ -270,6 +274,8 @@ namespace CSharpTests
             var declined = getter.GetUnsettledTransactions().Single();
             Assert.Equal((CCTranStatus.Declined, CCTranType.AuthorizeAndCapture, 9m), (declined.TranStatus, declined.TranType, declined.Amount));
             Assert.Null(getter.GetTransaction("no-such-transaction"));
+            // A decline of a charge that no payment here sent.
+            Assert.Equal(CCTranStatus.Declined, getter.GetTransaction(Gateway.RunCCSale(location, 5m, "4111111111111112", "1230", null).id).TranStatus);
         }
 
         [Fact]
@@ -294,6 +300,9 @@ namespace CSharpTests
             var newContact = Gateway.GetContact(made.CustomerProfileId);
             var newVault = Gateway.GetVault(made.PaymentProfileId);
             Assert.Equal(("Pat", "Sample", "mc", "5454", "1230"), (newContact.first_name, newContact.last_name, newVault.account_type, newVault.last_four, newVault.exp_date));
+
+            // A local customer that is not found gives no name for a new contact: the gateway's refusal is reported.
+            Assert.Throws<PXException>(() => creator.GetOrCreatePaymentProfileFromTransaction(keyed.id, new CreateTranPaymentProfileParams { LocalCustomerId = "C-NOSUCH" }));
         }
 
         [Fact]

@@ -35,7 +35,7 @@ namespace DalreLia.OtherClasses
             {
                 // A null account ID becomes zero, which does not match a real account here.
                 var baccountRes = BAccount.PK.Find(newGraph, bAccountId.GetValueOrDefault());
-                VCPBAccountDNSCExt baccountext = baccountRes.GetExtension<VCPBAccountDNSCExt>();
+                VCPBAccountDNSCExt baccountext = baccountRes?.GetExtension<VCPBAccountDNSCExt>();
 
                 // A missing extension or unset flag means the customer allows storage.
                 var customerDNSTemp = baccountext?.UsrDoNotStoreCreditCard ?? false;

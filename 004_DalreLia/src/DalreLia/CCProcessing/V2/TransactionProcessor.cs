@@ -166,9 +166,8 @@ namespace DalreLia.CCProcessing.V2
                             }
                         }
                         // Amount is sent in minor units and truncated, not rounded, e.g. 12.345
-                        // becomes "1234". Reaching here without an expiry throws because Value is
-                        // read on an empty nullable.
-                        Result = IxdeVoObj.cardCon.Authorize(payProfileID, ExpDate(inputData.CardData.CardExpirationDate.Value.ToString("MMyy")), ((int)(inputData.Amount * 100)).ToString(), inputData.CuryID, OptionalParam);
+                        // becomes "1234". An ACH profile without an expiry is sent without one.
+                        Result = IxdeVoObj.cardCon.Authorize(payProfileID, ExpDate(inputData.CardData.CardExpirationDate?.ToString("MMyy")), ((int)(inputData.Amount * 100)).ToString(), inputData.CuryID, OptionalParam);
                         break;
 
                     case CCTranType.AuthorizeOnly: // Usually for Pre-Auth
@@ -191,7 +190,7 @@ namespace DalreLia.CCProcessing.V2
                             }
                         }
 
-                        Result = IxdeVoObj.cardCon.Authorize(payProfileID, ExpDate(inputData.CardData.CardExpirationDate.Value.ToString("MMyy")), ((int)(inputData.Amount * 100)).ToString(), inputData.CuryID, OptionalParam);
+                        Result = IxdeVoObj.cardCon.Authorize(payProfileID, ExpDate(inputData.CardData.CardExpirationDate?.ToString("MMyy")), ((int)(inputData.Amount * 100)).ToString(), inputData.CuryID, OptionalParam);
 
                         break;
 
@@ -218,7 +217,7 @@ namespace DalreLia.CCProcessing.V2
 
                         // CaptureOnly is sent as an authorization with capture set, not as a
                         // capture of an earlier authorization.
-                        Result = IxdeVoObj.cardCon.Authorize(payProfileID, ExpDate(inputData.CardData.CardExpirationDate.Value.ToString("MMyy")), ((int)(inputData.Amount * 100)).ToString(), inputData.CuryID, OptionalParam);
+                        Result = IxdeVoObj.cardCon.Authorize(payProfileID, ExpDate(inputData.CardData.CardExpirationDate?.ToString("MMyy")), ((int)(inputData.Amount * 100)).ToString(), inputData.CuryID, OptionalParam);
                         break;
 
                     case CCTranType.Credit: // Usually for Refunds
@@ -244,7 +243,7 @@ namespace DalreLia.CCProcessing.V2
                                     PXTrace.WriteInformation("OrderID: No Reference Data");
                                 }
                             }
-                            Result = IxdeVoObj.cardCon.Authorize(payProfileID, ExpDate(inputData.CardData.CardExpirationDate.Value.ToString("MMyy")), ((int)(inputData.Amount * 100) * -1).ToString(), inputData.CuryID, OptionalParam);
+                            Result = IxdeVoObj.cardCon.Authorize(payProfileID, ExpDate(inputData.CardData.CardExpirationDate?.ToString("MMyy")), ((int)(inputData.Amount * 100) * -1).ToString(), inputData.CuryID, OptionalParam);
 
                         }
                         else

@@ -158,8 +158,8 @@ namespace DalreLia.DACExt.IxdeVoFeatures
 		#region UsrCCCashAccountID
 		/// <summary>
 		/// Lists cash accounts tied to any payment method of the chosen default center and visible
-		/// to the current user; grouping by account removes the duplicates that appear when several
-		/// methods share one account.
+		/// to the current user; grouping by cash account removes the duplicates that appear when
+		/// several methods share one cash account.
 		/// </summary>
 		[PX.Objects.GL.CashAccount(
 			typeof(Search5<
@@ -170,7 +170,7 @@ namespace DalreLia.DACExt.IxdeVoFeatures
 						On<CCProcessingCenterPmntMethod.paymentMethodID, Equal<PaymentMethodAccount.paymentMethodID>>>>,
 					Where<CCProcessingCenterPmntMethod.processingCenterID, Equal<Current<VCPBAccountExt.usrProcessingCenter>>,
 						And<Match<Current<AccessInfo.userName>>>>,
-					Aggregate<GroupBy<CashAccount.accountID>>>),
+					Aggregate<GroupBy<CashAccount.cashAccountID>>>),
 			BqlTable = typeof(PX.Objects.CR.BAccount),
 			BqlField = typeof(VCPBAccountExt.usrCCCashAccountID),
 			Visibility = PXUIVisibility.Visible)]
@@ -284,9 +284,8 @@ namespace DalreLia.DACExt.IxdeVoFeatures
 			{
 				// When several centers share a merchant ID, the first matching row is used.
 				var localCCProcessingCenterDetail = (PX.Objects.CA.CCProcessingCenterDetail)PXSelect<PX.Objects.CA.CCProcessingCenterDetail, Where<PX.Objects.CA.CCProcessingCenterDetail.detailID, Equal<Required<PX.Objects.CA.CCProcessingCenterDetail.detailID>>, And<PX.Objects.CA.CCProcessingCenterDetail.value, Equal<Required<PX.Objects.CA.CCProcessingCenterDetail.value>>>>>.Select(graph, "MERCHANTID", Convert.ToBase64String(System.Text.UnicodeEncoding.Unicode.GetBytes(MerchantID)));
-				// If no detail matches, the select returns null and reading ProcessingCenterID
-				// throws.
-				PX.Objects.CA.CCProcessingCenter ccProcessingCenter = VCPCCProcessingCenter.PK.Find(graph, localCCProcessingCenterDetail.ProcessingCenterID);
+				// If no detail matches, the select returns null and so does the lookup.
+				PX.Objects.CA.CCProcessingCenter ccProcessingCenter = VCPCCProcessingCenter.PK.Find(graph, localCCProcessingCenterDetail?.ProcessingCenterID);
 				return ccProcessingCenter;
 			}
 		}

@@ -72,7 +72,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 			VCPARRegister ext = doc.GetExtension<VCPARRegister>();
 			PX.Objects.GL.Branch branch = PX.Objects.GL.Branch.PK.Find(Base, doc.BranchID);
 			PX.Objects.CR.BAccount bAccount = PX.Objects.CR.BAccount.PK.Find(Base, branch?.BAccountID);
-			VCPBAccountExt bAccExt = bAccount.GetExtension<VCPBAccountExt>();
+			VCPBAccountExt bAccExt = bAccount?.GetExtension<VCPBAccountExt>();
 
 
 			// Applies only when the document's processing center matches the branch's processing

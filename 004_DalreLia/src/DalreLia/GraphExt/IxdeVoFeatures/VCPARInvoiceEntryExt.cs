@@ -227,9 +227,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 
                 Branch branch = Branch.PK.Find(Base, row.BranchID);
                 BAccount bAccount = BAccount.PK.Find(Base, branch?.BAccountID);
-                // bAccount is dereferenced with no null check, so this expects every branch to
-                // have a business account.
-                VCPBAccountExt locExt = bAccount.GetExtension<VCPBAccountExt>();
+                VCPBAccountExt locExt = bAccount?.GetExtension<VCPBAccountExt>();
 
                 if (!string.IsNullOrWhiteSpace(row.PaymentMethodID) &&
                     !string.IsNullOrWhiteSpace(ext.UsrCCProcessingCenterID) && ext?.UsrCCProcessingCenterID == locExt?.UsrProcessingCenter &&

@@ -57,9 +57,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                 ARPayment payment = (ARPayment)e.Row;
                 Branch branch = Branch.PK.Find(this.Base, payment.BranchID);
                 BAccount branch_ba = BAccount.PK.Find(this.Base, branch?.BAccountID);
-                // GetExtension is called on branch_ba without a null check, so a branch with no
-                // business account reaches this call with null.
-                var branchExt = branch_ba.GetExtension<VCPBAccountExt>();
+                var branchExt = branch_ba?.GetExtension<VCPBAccountExt>();
 
                 if (string.IsNullOrWhiteSpace(payment.PaymentMethodID) == false &&
                     string.IsNullOrWhiteSpace(payment.ProcessingCenterID) == false &&
@@ -307,17 +305,14 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                                 else
                                 {
                                     var Organization = PX.Objects.GL.DAC.Organization.PK.Find(Base, branch?.OrganizationID ?? 0);
-                                    // Organization is dereferenced here before the
-                                    // null-conditional on the next line, so a missing organization
-                                    // reaches this access with null.
-                                    BAccount Organization_ba = BAccount.PK.Find(Base, Organization.BAccountID ?? 0);
+                                    BAccount Organization_ba = BAccount.PK.Find(Base, Organization?.BAccountID ?? 0);
                                     BAccount Organization_ba2 = BAccount2.PK.Find(Base, Organization?.BAccountID ?? 0);
                                     var organizationExt = Organization_ba != null ? PXCacheEx.GetExtension<VCPBAccountExt>(Organization_ba) : null;
                                     // If the organization is not found as a BAccount, it is
                                     // retried through BAccount2.
                                     if (organizationExt == null)
                                     {
-                                        organizationExt = PXCacheEx.GetExtension<VCPBAccountExt>(Organization_ba2);
+                                        organizationExt = Organization_ba2 != null ? PXCacheEx.GetExtension<VCPBAccountExt>(Organization_ba2) : null;
                                     }
                                     if (!string.IsNullOrWhiteSpace(organizationExt?.UsrProcessingCenter))
                                     {

@@ -33,7 +33,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
             {
                 ARPayment row = e.Row;
                 PaymentMethod pm = VCPPaymentMethod.PK.Find(Base, row.PaymentMethodID);
-                var pmExt = PXCacheEx.GetExtension<VCPPaymentMethod>(pm);
+                var pmExt = pm?.GetExtension<VCPPaymentMethod>();
 
                 // For ACH methods, authorize and capture-only are hidden and the remaining card
                 // actions are renamed.

@@ -38,7 +38,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                     On<CCProcessingCenterPmntMethod.paymentMethodID, Equal<PaymentMethodAccount.paymentMethodID>>>>,
                 Where<CCProcessingCenterPmntMethod.processingCenterID, Equal<Current<VCPBAccountExt.usrProcessingCenter>>,
                     And<Match<Current<AccessInfo.userName>>>>,
-                Aggregate<GroupBy<CashAccount.accountID>>>),
+                Aggregate<GroupBy<CashAccount.cashAccountID>>>),
             BqlTable = typeof(BAccount),
             BqlField = typeof(VCPBAccountExt.usrCCCashAccountID),
             Visibility = PXUIVisibility.Visible,

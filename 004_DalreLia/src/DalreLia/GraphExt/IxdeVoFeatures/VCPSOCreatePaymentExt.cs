@@ -68,13 +68,13 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
             baseObject(payment, document);
 
             PXCache paymentCache = Base1.QuickPayment.Cache;
-            // A saved card ID of zero is turned into null; any other value, including null, is
-            // replaced with the order's saved card.
+            // A saved card ID of zero is turned into null; otherwise the order's saved card, when
+            // it has one, replaces the card defaulted for the payment.
             if (payment.PMInstanceID == 0)
             {
                 paymentCache.SetValueExt<SOQuickPayment.pMInstanceID>(payment, null);
             }
-            else
+            else if ((document.PMInstanceID ?? 0) != 0)
             {
                 paymentCache.SetValueExt<SOQuickPayment.pMInstanceID>(payment, document.PMInstanceID);
             }

@@ -370,9 +370,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 				var DACExt = Row.GetExtension<VCPSOInvoice>();
 				var ardocument = Base.Document.Current;
 				var ccBranch = Branch.PK.Find(Base, ((ARRegister)ardocument).BranchID);
-				// BAccount.PK.Find returning null here throws at GetExtension, so a branch whose
-				// account can't be found fails.
-				var ccBranchExt = PX.Objects.CR.BAccount.PK.Find(Base, ccBranch?.BAccountID).GetExtension<DalreLia.DACExt.IxdeVoFeatures.VCPBAccountExt>();
+				var ccBranchExt = PX.Objects.CR.BAccount.PK.Find(Base, ccBranch?.BAccountID)?.GetExtension<DalreLia.DACExt.IxdeVoFeatures.VCPBAccountExt>();
 
 				if (!String.IsNullOrWhiteSpace(Row.PaymentMethodID) && !String.IsNullOrWhiteSpace(DACExt.UsrCCProcessingCenterID) &&
 					DACExt?.UsrCCProcessingCenterID == ccBranchExt?.UsrProcessingCenter)
@@ -393,9 +391,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 				var Row = (SOQuickPayment)e.Row;
 				var ardocument = Base.Document.Current;
 				var ccBranch = Branch.PK.Find(Base, ((ARRegister)ardocument).BranchID);
-				// BAccount.PK.Find returning null here throws at GetExtension, so a branch whose
-				// account can't be found fails.
-				var ccBranchExt = PX.Objects.CR.BAccount.PK.Find(Base, ccBranch?.BAccountID).GetExtension<DalreLia.DACExt.IxdeVoFeatures.VCPBAccountExt>();
+				var ccBranchExt = PX.Objects.CR.BAccount.PK.Find(Base, ccBranch?.BAccountID)?.GetExtension<DalreLia.DACExt.IxdeVoFeatures.VCPBAccountExt>();
 
 				if (!String.IsNullOrWhiteSpace(Row.PaymentMethodID) && !String.IsNullOrWhiteSpace(Row.ProcessingCenterID) &&
 					Row?.ProcessingCenterID == ccBranchExt?.UsrProcessingCenter)

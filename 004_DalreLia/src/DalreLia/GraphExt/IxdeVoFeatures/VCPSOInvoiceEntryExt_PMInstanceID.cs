@@ -61,7 +61,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
             CustomerPaymentMethod.bAccountID, Equal<Current2<SOInvoice.customerID>>,
                 And<CustomerPaymentMethod.paymentMethodID, Equal<Current2<SOQuickPayment.paymentMethodID>>,
                     And<CustomerPaymentMethod.cCProcessingCenterID, Equal<Current2<SOQuickPayment.processingCenterID>>,
-                    And<Where<CustomerPaymentMethod.isActive, Equal<True>, Or<CustomerPaymentMethod.pMInstanceID, Equal<Current<SOInvoice.pMInstanceID>>>>>>>>>),
+                    And<Where<CustomerPaymentMethod.isActive, Equal<True>, Or<CustomerPaymentMethod.pMInstanceID, Equal<Current<SOQuickPayment.pMInstanceID>>>>>>>>>),
                     DescriptionField = typeof(CustomerPaymentMethod.descr), ValidateValue = false)]
         [PXMergeAttributes(Method = MergeMethod.Merge)]
         protected virtual void SOQuickPayment_PMInstanceID_CacheAttached(PXCache cache)

@@ -99,7 +99,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                 var selectedBranch = PX.Objects.GL.Branch.PK.Find(Base, soOrder.BranchID);
                 var companyBranch = PX.Objects.CR.BAccount.PK.Find(Base, selectedBranch?.BAccountID);
 
-                var companyBranch_VCP = companyBranch.GetExtension<VCPBAccountExt>();
+                var companyBranch_VCP = companyBranch?.GetExtension<VCPBAccountExt>();
 
                 if (!string.IsNullOrWhiteSpace(soOrder.PaymentMethodID) && !string.IsNullOrWhiteSpace(soOrder_VCP?.UsrCCProcessingCenterID) && soOrder_VCP?.UsrCCProcessingCenterID == companyBranch_VCP?.UsrProcessingCenter && e.NewValue == null && companyBranch_VCP?.UsrCCCashAccountID != null)
                 {
@@ -118,7 +118,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                 var selectedBranch = PX.Objects.GL.Branch.PK.Find(Base, soOrder.BranchID);
                 var companyBranch = PX.Objects.CR.BAccount.PK.Find(Base, selectedBranch?.BAccountID);
 
-                var companyBranch_VCP = companyBranch.GetExtension<VCPBAccountExt>();
+                var companyBranch_VCP = companyBranch?.GetExtension<VCPBAccountExt>();
                 if (!string.IsNullOrWhiteSpace(soQuickPayment.PaymentMethodID) && !string.IsNullOrWhiteSpace(soQuickPayment.ProcessingCenterID) && soQuickPayment?.ProcessingCenterID == companyBranch_VCP?.UsrProcessingCenter && e.NewValue == null && companyBranch_VCP?.UsrCCCashAccountID != null)
                 {
                     ((PX.Data.Events.FieldDefaultingBase<PX.Data.Events.FieldDefaulting<PX.Objects.SO.SOQuickPayment.cashAccountID>>)e).NewValue = (object)companyBranch_VCP.UsrCCCashAccountID;

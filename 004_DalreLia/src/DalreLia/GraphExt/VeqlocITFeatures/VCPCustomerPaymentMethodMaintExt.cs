@@ -108,7 +108,7 @@ namespace DalreLia.GraphExt.VeqlocITFeatures
                     // The TOKEN row is read from the cache rather than a fresh select, so the
                     // update below acts on the row being saved.
                     CustomerPaymentMethodDetail cpmDetail = Base.Details.Cache.Cached.RowCast<CustomerPaymentMethodDetail>().Where(d => d.DetailID == "TOKEN")?.FirstOrDefault();
-                    ProfileGetResponse res = VelocITObj.cardCon?.ProfileGet(row.CustomerCCPID, ExistingValue.Split('~').Last());
+                    ProfileGetResponse res = VelocITObj.cardCon?.ProfileGet(row.CustomerCCPID, ExistingValue?.Split('~').Last());
                     // If the gateway returns no token, the stored TOKEN value is left unchanged.
                     if (!string.IsNullOrEmpty(res?.token))
                     {
@@ -164,7 +164,8 @@ namespace DalreLia.GraphExt.VeqlocITFeatures
 
         /// <summary>
         /// When a CardConnect TOKEN detail is entered as a JSON card payload, it is registered with
-        /// the gateway and the stored value is rewritten as "processingCenterID~acctid".
+        /// the gateway and the stored value is rewritten as "processingCenterID~acctid"; a payload
+        /// that the gateway does not store is refused with the gateway's message.
         /// </summary>
         protected void CustomerPaymentMethodDetail_Value_FieldUpdating(PXCache sender, PXFieldUpdatingEventArgs e, PXFieldUpdating baseMethod)
         {
@@ -212,6 +213,8 @@ namespace DalreLia.GraphExt.VeqlocITFeatures
                     fields.Add("expiry", cd.expDate);
 
                     ProfileResponse profileInfo = client.Profile(cpmRow.CustomerCCPID, "", fields);
+                    if (string.IsNullOrEmpty(profileInfo?.acctid))
+                        throw new PXException(profileInfo?.resptext ?? "No Response from Gateway, please confirm settings in Processing Center");
                     // For example, profile "P1" with acctid "2" stores "P1~2". The persisting
                     // handler splits on '~' to get "2".
                     e.NewValue = cpmRow.CustomerCCPID + "~" + profileInfo.acctid;
@@ -219,7 +222,7 @@ namespace DalreLia.GraphExt.VeqlocITFeatures
                     CustomerPaymentMethodDetail ccpid = Base.Details.Select().RowCast<CustomerPaymentMethodDetail>().FirstOrDefault(d => d.DetailID == "CCPID");
                     if (ccpid != null) { ccpid.Value = (string)e.NewValue; Base.Details.Update(ccpid); }
                 }
-                catch { }
+                catch (JsonException) { } // not a card payload: a token is kept as it is
             }
         }
         #endregion

@@ -243,7 +243,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
 				var formData = new HostedFormData();
 				formData.Caption = "Charge Card for $" + inputData.Amount.ToString("#,##0.00");
 				formData.Url = this.HostedURL;
-				formData.UseGetMethod = true;
+				formData.UseGetMethod = false; // posted, so the keys stay out of the address
 				formData.Parameters = new Dictionary<string, string>()
 				{
 					["CPID"] = customer.AcctCD + "CCPID",

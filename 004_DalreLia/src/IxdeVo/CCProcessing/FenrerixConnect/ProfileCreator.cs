@@ -54,7 +54,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
             // Only the part after the last underscore of the local customer id is used as the
             // customer key, so "X_C001" looks up "C001".
             Customer customer = Customer.UK.Find(customerMaint, cParams.LocalCustomerId.Split('_').Last());
-            VCPCustomerDNSCExt customerdataETC = customer.GetExtension<VCPCustomerDNSCExt>();
+            VCPCustomerDNSCExt customerdataETC = customer?.GetExtension<VCPCustomerDNSCExt>();
 
             if (!string.IsNullOrWhiteSpace(tranProfile.CustomerProfileId) && customer != null)
             {
@@ -93,8 +93,8 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                 if (string.IsNullOrWhiteSpace(cParams.PCCustomerId) || string.IsNullOrWhiteSpace(tranProfile.CustomerProfileId))
                 {
                     //Creating a contact in the gateway
-                    Contact contact = IxdeVoObj.fenrerixCon.CreateContact(IxdeVoObj.fenrerixCon.LocationID, customer.AcctName.Split(' ').FirstOrDefault(),
-                        customer.AcctName.Split(' ').LastOrDefault());
+                    Contact contact = IxdeVoObj.fenrerixCon.CreateContact(IxdeVoObj.fenrerixCon.LocationID, customer?.AcctName.Split(' ').FirstOrDefault(),
+                        customer?.AcctName.Split(' ').LastOrDefault());
 
                     if (contact != null && contact.id != null)
                     {

@@ -197,10 +197,11 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
 
         public IEnumerable<TransactionData> GetTransactionsByCustomer(string customerProfileId, TransactionSearchParams searchParams = null)
         {
-            // If the unsettled lookup yields null, an empty list is returned instead.
-            var transactions = (GetUnsettledTransactions(searchParams)?.Where(t => t.CustomerId == customerProfileId)) ?? new List<TransactionData>();
+            // If the unsettled lookup yields null, an empty list is returned instead. The page of the
+            // search is taken from the customer's transactions, not from all of them.
+            var transactions = (GetUnsettledTransactions(searchParams?.Limit > 0 ? new TransactionSearchParams { PaymentProfileId = searchParams.PaymentProfileId } : searchParams)?.Where(t => t.CustomerId == customerProfileId)) ?? new List<TransactionData>();
 
-            return transactions;
+            return searchParams?.Limit > 0 ? transactions.Skip(searchParams.Offset).Take(searchParams.Limit).ToList() : transactions;
         }
 
         public IEnumerable<TransactionData> GetUnsettledTransactions(TransactionSearchParams searchParams = null)

@@ -272,7 +272,7 @@ namespace IxdeVo.CCProcessing.V2
                     Token = token,
                     Caption = $"Charge Card for ${inputData.Amount:#,##0.00}",
                     Url = HostedURL,
-                    UseGetMethod = true,
+                    UseGetMethod = false, // posted, so the token stays out of the address
                     Parameters = profileOnlyData,
                 };
                 if (!(custDNSC?.UsrCashCustomer ?? false))

@@ -55,7 +55,7 @@ namespace IxdeVo.CCProcessing.V2
             // LocalCustomerId may carry a prefix joined by underscores; only the part after the
             // last '_' is taken as the customer key, so "X_C001" looks up "C001".
             PX.Objects.AR.Customer customer = PX.Objects.AR.Customer.UK.Find(m, cParams.LocalCustomerId.Split('_').Last());
-            DalreLia.DACExt.IxdeVoDoNotStoreCard.VCPCustomerDNSCExt CurrentCustomerDNSCExt = PXCacheEx.GetExtension<DalreLia.DACExt.IxdeVoDoNotStoreCard.VCPCustomerDNSCExt>(customer);
+            DalreLia.DACExt.IxdeVoDoNotStoreCard.VCPCustomerDNSCExt CurrentCustomerDNSCExt = customer?.GetExtension<DalreLia.DACExt.IxdeVoDoNotStoreCard.VCPCustomerDNSCExt>();
             if (!String.IsNullOrWhiteSpace(Ret.CustomerProfileId) && customer != null)
             {
                 PX.Objects.AR.CustomerPaymentMethod v = PXSelectBase<PX.Objects.AR.CustomerPaymentMethod,PXSelect<PX.Objects.AR.CustomerPaymentMethod, Where<PX.Objects.AR.CustomerPaymentMethod.customerCCPID, Equal<Required<PX.Objects.AR.CustomerPaymentMethod.customerCCPID >>>>.Config>.Select(m, cParams.PCCustomerId);
@@ -84,7 +84,7 @@ namespace IxdeVo.CCProcessing.V2
                     m,
                     processingCenter?.ProcessingCenterID,
                     DalreLia.Scopes.VCPPaymentMethodScope.GetPaymentMethod(),
-                    customer.BAccountID, 
+                    customer?.BAccountID, 
                     cardResponse.token);
                 // A stored method matching the token wins over the ids read from the transaction.
                 if (PaymentProfileSearch != null)
@@ -147,7 +147,7 @@ namespace IxdeVo.CCProcessing.V2
                     {
                         paymentMethodData.Add(
                             "name", 
-                            customer.AcctName ??
+                            customer?.AcctName ??
                             cardResponse.name ??
                             Guid.NewGuid().ToString()
                             );
@@ -157,6 +157,8 @@ namespace IxdeVo.CCProcessing.V2
                         int? profileCount = DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt.ProfileCount(m, customer?.BAccountID, processingCenterDetail.ProcessingCenterID);
 
                         ProfileResponse updateprofile = IxdeVoObj.cardCon.Profile(Ret.CustomerProfileId, "", paymentMethodData, profileCount);
+                        if (updateprofile == null)
+                            throw new PXException("No Response from Gateway, please confirm settings in Processing Center");
                         Ret.CustomerProfileId = updateprofile.profileid;
                         Ret.PaymentProfileId = updateprofile.profileid + "~" + updateprofile.acctid;
                     }

@@ -55,7 +55,7 @@ namespace IxdeVo.CCProcessing.V2
 
         public void UpdatePaymentProfile(string customerProfileId, CreditCardData cardData)
         {
-            // Errors are traced and swallowed, so a failed update does not reach the caller.
+            // Errors, the gateway's refusal among them, are traced and passed on to the caller.
             PXTrace.WriteInformation("UpdatePMI");
             try
             {
@@ -71,10 +71,13 @@ namespace IxdeVo.CCProcessing.V2
                 };
                 string profileId = cardData.PaymentProfileID.Split('~').Last();
                 ProfileResponse updateprofile = IxdeVoObj.cardCon.Profile(customerProfileId, profileId, paymentMethodData);
+                if (updateprofile?.respstat != "A")
+                    throw new PXException(updateprofile?.resptext ?? "No Response from Gateway, please confirm settings in Processing Center");
             }
             catch(Exception e)
             {
                 PXTrace.WriteError(e); 
+                throw;
             }
         }
 
@@ -199,6 +202,8 @@ namespace IxdeVo.CCProcessing.V2
                     if (VerifyAccount(paymentMethodData))
                     {
                         ProfileResponse updateprofile = IxdeVoObj.cardCon.Profile(customerProfileId, "", paymentMethodData);
+                        if (updateprofile?.respstat != "A")
+                            throw new PXException(updateprofile?.resptext ?? "No Response from Gateway, please confirm settings in Processing Center");
                         try
                         {
                             // Once a real card is stored, the placeholder account "1" is removed.
@@ -219,7 +224,7 @@ namespace IxdeVo.CCProcessing.V2
             catch (Exception e)
             {
                 PXTrace.WriteError(e);
-                return "";
+                throw;
             }
         }
 
@@ -287,7 +292,7 @@ namespace IxdeVo.CCProcessing.V2
 
             // The second character of the token picks the card brand, for example '4' gives Visa;
             // an empty or missing token falls back to Other.
-            switch(getProf.token?[1] ?? '0')
+            switch(getProf?.token?[1] ?? '0')
             {
                 case '4':
                     retUn.CardTypeCode = CCCardType.Visa;

@@ -96,10 +96,10 @@ namespace IxdeVo.CCProcessing.V2
 
             if (!(string.IsNullOrEmpty(Inq.amount)))
             {
-                // decimal.Parse uses the current culture and throws on a malformed amount.
+                // The gateway's amount has a dot for its decimal point; a malformed one throws.
                 result = new TransactionData
                 {
-                    Amount = decimal.Parse(Inq.amount),
+                    Amount = decimal.Parse(Inq.amount, CultureInfo.InvariantCulture),
                     AuthCode = Inq.authcode,
                     DocNum = docNum,
                     AccountNumber = Inq.token,
@@ -258,8 +258,9 @@ namespace IxdeVo.CCProcessing.V2
         public IEnumerable<TransactionData> GetTransactionsByCustomer(string customerProfileId,
                                                                                 TransactionSearchParams searchParams = null)
         {
-            var x = GetUnsettledTransactions(searchParams)?.Where(t => t.CustomerId == customerProfileId) ?? new List<TransactionData>();
-            return x;
+            // The page of the search is taken from the customer's transactions, not from all of them.
+            var x = GetUnsettledTransactions(searchParams?.Limit > 0 ? new TransactionSearchParams { PaymentProfileId = searchParams.PaymentProfileId } : searchParams)?.Where(t => t.CustomerId == customerProfileId) ?? new List<TransactionData>();
+            return searchParams?.Limit > 0 ? x.Skip(searchParams.Offset).Take(searchParams.Limit).ToList() : x;
         }
 
         /// <summary>
