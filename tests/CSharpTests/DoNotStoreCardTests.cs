@@ -80,11 +80,15 @@ namespace CSharpTests
             Assert.Equal(new[] { entered }, Offered<ARPayment.pMInstanceID>(graph.Document.Cache, doc));
             graph.Document.Cache.SetValue<ARPayment.pMInstanceID>(doc, flaggedOld);
             Assert.Equal(0, graph.Document.Cache.GetValueExt<ARPayment.pMInstanceID>(doc));
+            graph.Document.Cache.SetValueExt<ARPayment.pMInstanceID>(doc, entered);
+            Assert.Throws<PXSetPropertyException>(() => graph.Document.Cache.SetValueExt<ARPayment.pMInstanceID>(doc, flaggedOld));
 
             graph = PXGraph.CreateInstance<ARPaymentEntry>();
             doc = graph.Document.Insert(new ARPayment { DocType = ARDocType.Payment, CustomerID = plain, PaymentMethodID = method, ProcessingCenterID = center });
             Assert.Equal(plainOld, doc.PMInstanceID);
             Assert.Equal(new[] { plainOld, plainOther }, Offered<ARPayment.pMInstanceID>(graph.Document.Cache, doc));
+            graph.Document.Cache.SetValueExt<ARPayment.pMInstanceID>(doc, plainOther);
+            Assert.Throws<PXSetPropertyException>(() => graph.Document.Cache.SetValueExt<ARPayment.pMInstanceID>(doc, flaggedOld));
         }
 
         [Fact]
@@ -93,13 +97,15 @@ namespace CSharpTests
             string center = Host.FenrerixCenter("DNDOC1");
             string method = Method("DNCARD2");
             int? customer = CardPresentTests.Customer("DNDOC1", doNotStoreCard: true);
-            Card(customer, method, center);
+            int? stored = Card(customer, method, center);
 
             var sale = PXGraph.CreateInstance<ARCashSaleEntry>();
             ARCashSale cash = sale.Document.Insert(new ARCashSale { DocType = "CSL", CustomerID = customer, PaymentMethodID = method, ProcessingCenterID = center });
             sale.Actions.PressSave();
             int? card = Card(customer, method, center, cash.DocType, cash.RefNbr);
             Assert.Equal(new[] { card }, Offered<ARCashSale.pMInstanceID>(sale.Document.Cache, cash));
+            sale.Document.Cache.SetValueExt<ARCashSale.pMInstanceID>(cash, card);
+            Assert.Throws<PXSetPropertyException>(() => sale.Document.Cache.SetValueExt<ARCashSale.pMInstanceID>(cash, stored));
 
             var invoices = PXGraph.CreateInstance<SOInvoiceEntry>();
             invoices.Document.Insert(new ARInvoice { DocType = "INV", CustomerID = customer, PaymentMethodID = method });
@@ -110,6 +116,9 @@ namespace CSharpTests
             SOQuickPayment payment = invoiceDialog.Insert(new SOQuickPayment());
             invoiceDialog.Cache.SetValueExt<SOQuickPayment.processingCenterID>(payment, center);
             Assert.Equal(new[] { card }, Offered<SOQuickPayment.pMInstanceID>(invoiceDialog.Cache, payment));
+            invoiceDialog.Cache.SetValueExt<SOQuickPayment.pMInstanceID>(payment, card);
+            Assert.Throws<PXSetPropertyException>(() => invoiceDialog.Cache.SetValueExt<SOQuickPayment.pMInstanceID>(payment, stored));
+            Assert.Throws<PXSetPropertyException>(() => invoices.SODocument.Cache.SetValueExt<SOInvoice.pMInstanceID>(invoice, stored));
 
             var orders = PXGraph.CreateInstance<SOOrderEntry>();
             SOOrder order = orders.Document.Insert(new SOOrder { OrderType = "SO", CustomerID = customer, PaymentMethodID = method });
@@ -119,6 +128,9 @@ namespace CSharpTests
             payment = orderDialog.Insert(new SOQuickPayment());
             orderDialog.Cache.SetValueExt<SOQuickPayment.processingCenterID>(payment, center);
             Assert.Equal(new[] { card }, Offered<SOQuickPayment.pMInstanceID>(orderDialog.Cache, payment));
+            orderDialog.Cache.SetValueExt<SOQuickPayment.pMInstanceID>(payment, card);
+            Assert.Throws<PXSetPropertyException>(() => orderDialog.Cache.SetValueExt<SOQuickPayment.pMInstanceID>(payment, stored));
+            Assert.Throws<PXSetPropertyException>(() => orders.Document.Cache.SetValueExt<SOOrder.pMInstanceID>(order, stored));
         }
 
         // D2

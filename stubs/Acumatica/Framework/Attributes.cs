@@ -178,6 +178,13 @@ namespace PX.Data
         /// <summary>The rows of the lookup: what the subclass's GetRecords() returns (rows or results).</summary>
         internal System.Collections.Generic.IEnumerable<object> Records()
             => ((IEnumerable)Reflect.Call(GetType().GetMethod("GetRecords", Type.EmptyTypes), this, new object[0])).Cast<object>().Select(r => r is PXResult x ? x.Items[0] : r);
+
+        /// <summary>Rejects a value that is not the key (the first constructor type) of one of its rows, unless ValidateValue is off.</summary>
+        public override void FieldVerifying(PXCache sender, PXFieldVerifyingEventArgs e)
+        {
+            if (ValidateValue && e.NewValue != null && !Records().Any(r => Equals(Rows.Get(r, Search), e.NewValue)))
+                throw new PXSetPropertyException("'{0}' cannot be found in the system.", e.NewValue);
+        }
     }
 
     public class PXStringListAttribute : PXEventSubscriberAttribute

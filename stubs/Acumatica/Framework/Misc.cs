@@ -11,6 +11,12 @@ namespace PX.Data
         public PXException(string message) : base(message) { }
     }
 
+    /// <summary>Thrown when a field's value is rejected.</summary>
+    public class PXSetPropertyException : PXException
+    {
+        public PXSetPropertyException(string format, params object[] args) : base(string.Format(format, args)) { }
+    }
+
     /// <summary>Thrown to open another graph's screen; carries the graph.</summary>
     public class PXPopupRedirectException : PXException
     {

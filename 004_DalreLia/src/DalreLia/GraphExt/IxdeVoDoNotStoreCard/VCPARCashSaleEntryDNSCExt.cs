@@ -106,7 +106,7 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
 							InnerJoin<CCProcTran, On<CCProcTran.transactionID, Equal<ExternalTransaction.transactionID>>,
 							InnerJoin<CustomerPaymentMethod, On<CustomerPaymentMethod.pMInstanceID, Equal<CCProcTran.pMInstanceID>>>>,
 						Where<ExternalTransaction.refNbr, Equal<Current<ARCashSale.refNbr>>,
-							And<Where<ExternalTransaction.docType, Equal<Current<ARCashSale.docType>>, Or<ARDocType.voidPayment, Equal<Current<ARCashSale.docType>>>>>>, OrderBy<Desc<ExternalTransaction.transactionID>>>
+							And<Where<ExternalTransaction.docType, Equal<Current<ARCashSale.docType>>, Or<ExternalTransaction.docType, Equal<ARDocType.voidPayment>>>>>, OrderBy<Desc<ExternalTransaction.transactionID>>>
 					.Select(graph)
 					.RowCast<CustomerPaymentMethod>()
 					.Where(r => r.CCProcessingCenterID == pmt.ProcessingCenterID);
@@ -177,12 +177,13 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
 					// For a "do not store card" customer, 0 or any card from the allowed list
 					// passes without further checks.
 					if (PortalCustomerEx?.UsrDoNotStoreCreditCard == true && 
-						(row.PMInstanceID == 0 || PMInstanceRecords(_Graph, (ARCashSale)e.Row).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains(row.PMInstanceID)))
+						((int?)e.NewValue == 0 || PMInstanceRecords(_Graph, (ARCashSale)e.Row).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains((int?)e.NewValue)))
 						return;
 
-					if (row.PMInstanceID == 0)
+					if ((int?)e.NewValue == 0)
 						return;
 				}
+				base.FieldVerifying(sender, e);
 			} 
 			#endregion
 			#endregion

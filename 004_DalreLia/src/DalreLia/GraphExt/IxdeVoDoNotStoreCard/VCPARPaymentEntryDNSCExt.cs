@@ -57,6 +57,7 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
 				if (customerExt?.UsrDoNotStoreCreditCard ?? false) 
                 {
                     e.NewValue = 0;
+                    e.Cancel = true;
                     return;
                 }
 
@@ -256,8 +257,8 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
 			}
 
             /// <summary>
-            /// Overrides base verification without calling it; a value of 0 is always accepted, and
-            /// a flagged customer's card is also accepted when it is in the allowed list.
+            /// A new value of 0 is always accepted, and a flagged customer's card is also accepted
+            /// when it is in the allowed list; any other value goes through base verification.
             /// </summary>
             public override void FieldVerifying(PXCache sender, PXFieldVerifyingEventArgs e)
             {
@@ -268,12 +269,13 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
                     VCPCustomerDNSCExt customerExt = customer?.GetExtension<VCPCustomerDNSCExt>();
                     if (customerExt?.UsrDoNotStoreCreditCard ?? false)
                     {
-                        if ((row.PMInstanceID == 0) || PMInstanceRecords(_Graph, e.Row as ARPayment).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains(row.PMInstanceID))
+                        if (((int?)e.NewValue == 0) || PMInstanceRecords(_Graph, e.Row as ARPayment).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains((int?)e.NewValue))
                             return;
                     }
-                    else if (row.PMInstanceID == 0)
+                    else if ((int?)e.NewValue == 0)
                         return;
                 }
+                base.FieldVerifying(sender, e);
             }
         }
     }

@@ -152,7 +152,7 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
 
         /// <summary>
         /// Returns early when nothing is chosen (0) or the chosen card is in the allowed list. In
-        /// every other case it falls through without raising an error.
+        /// every other case base verification rejects a card that is not among the records.
         /// </summary>
         public override void FieldVerifying(PXCache sender, PXFieldVerifyingEventArgs e)
         {
@@ -164,20 +164,19 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
                         SOInvoice invoice = (SOInvoice)e.Row;
                         VCPSOInvoice invoiceExt = (VCPSOInvoice)invoice.GetExtension<VCPSOInvoice>();
 
-                        // The card checked here is the one already on the row, not the new value
-                        // being verified.
-                        if (invoice == null || invoice.PMInstanceID == 0 || PMInstanceRecords(_Graph, invoice, invoice.PaymentMethodID, invoiceExt.UsrCCProcessingCenterID, invoice.PMInstanceID).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains(invoice?.PMInstanceID)) return;
+                        if (invoice == null || (int?)e.NewValue == 0 || PMInstanceRecords(_Graph, invoice, invoice.PaymentMethodID, invoiceExt.UsrCCProcessingCenterID, invoice.PMInstanceID).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains((int?)e.NewValue)) return;
                         break;
                     case "SOQuickPayment":
                         SOInvoice Doc = ((SOInvoiceEntry)_Graph).SODocument.Current;
                         VCPSOInvoice DocVIT = (VCPSOInvoice)Doc.GetExtension<VCPSOInvoice>();
                         SOQuickPayment QP = (SOQuickPayment)e.Row;
-                        if ((Doc != null) && ((QP == null) || (QP.PMInstanceID == 0) || PMInstanceRecords(_Graph, Doc, QP.PaymentMethodID, QP.ProcessingCenterID, QP.PMInstanceID).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains(QP?.PMInstanceID))) return;
+                        if ((Doc != null) && ((QP == null) || ((int?)e.NewValue == 0) || PMInstanceRecords(_Graph, Doc, QP.PaymentMethodID, QP.ProcessingCenterID, QP.PMInstanceID).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains((int?)e.NewValue))) return;
                         break;
                     default:
                         break;
                 }
             }
+            base.FieldVerifying(sender, e);
         }
 
     }

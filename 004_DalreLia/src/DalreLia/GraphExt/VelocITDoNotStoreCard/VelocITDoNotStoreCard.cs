@@ -174,9 +174,8 @@ namespace DalreLia.GraphExt.VelocITDoNotStoreCard
         }
 
         /// <summary>
-        /// This override never calls base and never raises an error. It only returns early when
-        /// PMInstanceID is 0 or in the filtered list, so an id outside the list still falls through
-        /// without being rejected.
+        /// Returns early when the new PMInstanceID is 0 or in the filtered list; any other id goes
+        /// through base verification, which rejects an id outside the list.
         /// </summary>
         public override void FieldVerifying(PXCache sender, PXFieldVerifyingEventArgs e)
         {
@@ -190,22 +189,23 @@ namespace DalreLia.GraphExt.VelocITDoNotStoreCard
 
                         // && binds tighter than ||, so this reads (so != null && id == 0) ||
                         // listed. A PMInstanceID of 0 always passes.
-                        if (so !=null && so.PMInstanceID == 0 || PMInstanceRecords(_Graph, so, so.PaymentMethodID, ext.UsrCCProcessingCenterID, so.PMInstanceID).
-                                        RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains(so?.PMInstanceID))
+                        if (so !=null && (int?)e.NewValue == 0 || PMInstanceRecords(_Graph, so, so.PaymentMethodID, ext.UsrCCProcessingCenterID, so.PMInstanceID).
+                                        RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains((int?)e.NewValue))
                             return;
                         break;
                     case nameof(SOQuickPayment):
                         so = ((SOOrderEntry)_Graph).Document.Current;
                         ext = so.GetExtension<VCPSOOrder>();
                         SOQuickPayment qp = (SOQuickPayment)e.Row;
-                        if (qp != null && qp.PMInstanceID == 0 || PMInstanceRecords(_Graph, so, qp.PaymentMethodID, qp.ProcessingCenterID, qp.PMInstanceID).
-                                        RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains(qp?.PMInstanceID))
+                        if (qp != null && (int?)e.NewValue == 0 || PMInstanceRecords(_Graph, so, qp.PaymentMethodID, qp.ProcessingCenterID, qp.PMInstanceID).
+                                        RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains((int?)e.NewValue))
                             return;
                         break;
                     default:
                         break;
                 }
             }
+            base.FieldVerifying(sender, e);
         }
     }
     #endregion
