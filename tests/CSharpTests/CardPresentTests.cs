@@ -47,6 +47,17 @@ namespace CSharpTests
             return graph;
         }
 
+        /// <summary>A setting of the center changed on the Processing Centers screen.</summary>
+        static CCProcessingCenterMaint Detail(string center, string id, string value)
+        {
+            var screen = CenterScreen(center);
+            CCProcessingCenterDetail detail = screen.Details.Select().RowCast<CCProcessingCenterDetail>().Single(d => d.DetailID == id);
+            detail.Value = value;
+            screen.Details.Update(detail);
+            screen.Actions.PressSave();
+            return screen;
+        }
+
         /// <summary>The center flagged for card present, then "Refresh Terminals" pressed on the Processing Centers screen.</summary>
         static string CardPresentCenter(string id, bool sharing = false)
         {
@@ -78,10 +89,10 @@ namespace CSharpTests
         }
 
         /// <summary>A saved refund on the Payments screen; the terminal, if any, chosen after saving.</summary>
-        static ARPaymentEntry Refund(string center, string method, decimal amount, string terminal, int? customer = null)
+        static ARPaymentEntry Refund(string center, string method, decimal amount, string terminal, int? customer = null, string docType = ARDocType.Refund)
         {
             var graph = PXGraph.CreateInstance<ARPaymentEntry>();
-            ARPayment doc = graph.Document.Insert(new ARPayment { DocType = ARDocType.Refund, CustomerID = customer ?? Customer("CP" + Guid.NewGuid().ToString("N").Substring(0, 8)) });
+            ARPayment doc = graph.Document.Insert(new ARPayment { DocType = docType, CustomerID = customer ?? Customer("CP" + Guid.NewGuid().ToString("N").Substring(0, 8)) });
             doc.PaymentMethodID = method;
             doc.ProcessingCenterID = center;
             doc.CuryOrigDocAmt = doc.OrigDocAmt = amount;
@@ -106,12 +117,14 @@ namespace CSharpTests
 
         // C1
         [Theory]
-        [InlineData("CPBOLT1", "HSN-0001")]
-        [InlineData("CPFX1", "term-1")]
-        public void ARefundOnATerminalIsRecordedAndReleased(string center, string terminal)
+        [InlineData("CPBOLT1", "HSN-0001", ARDocType.Refund)]
+        [InlineData("CPFX1", "term-1", ARDocType.Refund)]
+        [InlineData("CPBOLT3", "HSN-0001", ARDocType.CashReturn)]
+        [InlineData("CPFX3", "term-1", ARDocType.CashReturn)]
+        public void ARefundOnATerminalIsRecordedAndReleased(string center, string terminal, string docType)
         {
             CardPresentCenter(terminal.StartsWith("HSN") ? Host.CardConnectCenter(center) : Host.FenrerixCenter(center));
-            var graph = Refund(center, CardMethod("M" + center), 12.50m, terminal);
+            var graph = Refund(center, CardMethod("M" + center), 12.50m, terminal, docType: docType);
             ARPayment doc = graph.Document.Current;
             PressRefund(graph);
             PXLongOperation.WaitCompletion(graph);
@@ -141,6 +154,20 @@ namespace CSharpTests
             Assert.Equal("DEC", Tran(doc).TranStatus);
             ExternalTransaction external = PXSelect<ExternalTransaction, Where<ExternalTransaction.refNbr, Equal<Required<ExternalTransaction.refNbr>>>>.Select(graph, doc.RefNbr);
             Assert.Equal(("CDF", false), (external.ProcStatus, external.Active));
+        }
+
+        [Theory]
+        [InlineData("CPBOLT4", "HSN-0009", null)]
+        [InlineData("CPFX4", "term-9", null)]
+        [InlineData("CPFX5", "term-1", "wrong-key")]
+        public void ARefundOnAnUnknownTerminalOrWithAWrongKeyFailsWithItsError(string center, string terminal, string apiKey)
+        {
+            CardPresentCenter(terminal.StartsWith("HSN") ? Host.CardConnectCenter(center) : Host.FenrerixCenter(center));
+            if (apiKey != null) Detail(center, "UserApiKey", apiKey);
+            var graph = Refund(center, CardMethod("M" + center), 5m, terminal);
+            PressRefund(graph);
+            Assert.ThrowsAny<PXException>(() => PXLongOperation.WaitCompletion(graph));
+            Assert.Null(Tran(graph.Document.Current));
         }
 
         [Fact]
@@ -234,11 +261,7 @@ namespace CSharpTests
         public void RefreshTerminalsWithAWrongBoltKeyFailsAndKeepsTheTerminals()
         {
             string center = CardPresentCenter(Host.CardConnectCenter("CPREF3"));
-            var screen = CenterScreen(center);
-            CCProcessingCenterDetail key = screen.Details.Select().RowCast<CCProcessingCenterDetail>().Single(d => d.DetailID == "AuthKey");
-            key.Value = "wrong-key";
-            screen.Details.Update(key);
-            screen.Actions.PressSave();
+            var screen = Detail(center, "AuthKey", "wrong-key");
             screen.Actions["UpdateTerms"].Press();
             Assert.Contains("401", Assert.Throws<System.Net.WebException>(() => PXLongOperation.WaitCompletion(screen)).Message);
             Assert.Equal(2, Terminals(center).Length);

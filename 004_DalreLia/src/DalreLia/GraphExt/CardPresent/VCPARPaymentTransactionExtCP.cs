@@ -174,7 +174,7 @@ namespace DalreLia.GraphExt.CardPresent
                     var proccenterCP = processingCenter?.GetExtension<VCPCCProcessingCenterCP>();
                     r = wrapper.authCard(Convert.ToInt32(((row.CuryOrigDocAmt ?? 0) * 100) * ((row.DocType == ARDocType.Refund || row.DocType == ARDocType.CashReturn) ? -1 : 1)), proccenterCP.UsrIncludeSig ?? true, proccenterCP.UsrIncludeAmountDisplay ?? true, proccenterCP.UsrIncludePIN ?? false, proccenterCP.UsrBeep ?? false, (Bolt.DebitAID)Enum.Parse(typeof(Bolt.DebitAID), proccenterCP.UsrAid.Coalesce("credit")), proccenterCP.UsrIncludeAVS ?? false, capture, extendedOptions, extGraph.MerchantId(row.ProcessingCenterID), proccenterCP.UsrConfirmAmount ?? true);
                 }
-                catch { }
+                catch (Exception ex) { throw new PXException(ex.Message); }
                 finally
                 {
                     wrapper.ClearDisplay();
@@ -216,7 +216,7 @@ namespace DalreLia.GraphExt.CardPresent
                     row.ExtRefNbr = "";
                     if (capture)
                     {
-                        if (row.DocType == ARDocType.Refund)
+                        if (row.DocType == ARDocType.Refund || row.DocType == ARDocType.CashReturn)
                         {
 
                             var transaction = TransactionGraph.Base.GetExtension<VCPARPaymentTransactionExtCP>().GetTranDetails(graph, tran.ExternalTranId, row.ProcessingCenterID);
@@ -353,8 +353,9 @@ namespace DalreLia.GraphExt.CardPresent
                     {
                         r = fenrerixCon.RunTerminalCCSale(fenrerixCon.LocationID, ContactID, row.CuryOrigDocAmt ?? 0, boltTerminal.Hsn, Guid.NewGuid().ToString().Replace("-", ""));
                     }
+                    if (r == null) throw new PXException(fenrerixCon.LastErrorMessage);
                 }
-                catch { }
+                catch (Exception ex) { throw new PXException(ex.Message); }
                 if (r != null)
                 {
                     var doc = row.PaymentMethodID;
@@ -388,7 +389,7 @@ namespace DalreLia.GraphExt.CardPresent
                     row.ExtRefNbr = "";
                     if (capture)
                     {
-                        if (row.DocType == ARDocType.Refund)
+                        if (row.DocType == ARDocType.Refund || row.DocType == ARDocType.CashReturn)
                         {
 
                             var transaction = TransactionGraph.Base.GetExtension<VCPARPaymentTransactionExtCP>().GetTranDetails(graph, tran.ExternalTranId, row.ProcessingCenterID);

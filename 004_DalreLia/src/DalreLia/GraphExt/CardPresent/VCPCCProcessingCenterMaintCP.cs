@@ -206,7 +206,7 @@ namespace DalreLia.GraphExt.CardPresent
 						var i = graph.Terms.Insert(vcpBoltTerminal);
 						if (i != null)
 						{
-							PXTrace.WriteInformation("Adding HSN {0}", s);
+							PXTrace.WriteInformation("Adding HSN {0}", s.id);
 							g.Actions.PressSave();
 						}
 						else
