@@ -196,7 +196,7 @@ namespace DalreLia.GraphExt.CardPresent
                     };
                     if (!string.IsNullOrWhiteSpace(r.amount))
                     {
-                        tran.Amount = Math.Abs(decimal.Parse(r.amount));
+                        tran.Amount = Math.Abs(decimal.Parse(r.amount, System.Globalization.CultureInfo.InvariantCulture));
                     }
                     switch (r.respstat)
                     {
