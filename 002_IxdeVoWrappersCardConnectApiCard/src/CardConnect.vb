@@ -113,6 +113,7 @@ Public Class CardConnect
     ''' instance handles one call at a time.
     ''' </summary>
     Sub CreateRequest(command As String)
+        Response?.Close()
         Request = HttpWebRequest.Create(String.Concat(_uri, "/", command))
         ' PUT is the default method. GET and DELETE callers change Method before calling
         ' GetResponse.
@@ -268,6 +269,7 @@ Public Class CardConnect
             Dim line As String = sr.ReadToEnd
             Trace.AddEntry(command, ex.ToString & vbNewLine & line)
             Debug.WriteLine(IIf(CType(ex.Response, HttpWebResponse)?.StatusCode = CType(429, HttpStatusCode), "API Throttling", "Web Exception" & ex.ToString))
+            ex.Response.Close()
         End If
     End Sub
     ''' <summary>
@@ -296,9 +298,16 @@ Public Class CardConnect
                 Case HttpStatusCode.InternalServerError
                     result.respstat = "C"
                     result.resptext = "Bolt Client or Server Error"
-                Case HttpStatusCode.PaymentRequired
+                Case Else
+                    result.respstat = "C"
+                    result.resptext = CType(ex.Response, HttpWebResponse).StatusDescription
             End Select
-            Dim err = JsonConvert.DeserializeObject(Of CardConnectError)(line)
+            ex.Response.Close()
+            Dim err As CardConnectError = Nothing
+            Try
+                err = JsonConvert.DeserializeObject(Of CardConnectError)(line)
+            Catch
+            End Try
             If err Is Nothing Then
                 SetErrorMsg = ex.Message
                 result.resptext += " (" & ex.Message & ")"
@@ -359,7 +368,7 @@ Public Class CardConnect
             ' A reversal tries the cheapest undo first: a void while the transaction is still
             ' voidable, then a refund, and otherwise a new authorization for the negated amount.
             Dim inqResp = Inquire(retref)
-            If inqResp Is Nothing Then Return Nothing
+            If inqResp Is Nothing OrElse inqResp.respstat = "C" Then Return inqResp
             If inqResp.voidable = "Y" Then
                 Return Void(retref, otherParams)
             ElseIf inqResp.refundable = "Y" Then
@@ -876,6 +885,7 @@ Public Class CardConnect
                 ' The default account, expiry and cofpermission are added to the caller's own
                 ' dictionary, so the caller sees these entries after the call returns, and they
                 ' are sent again if the same dictionary is reused.
+                If otherParams Is Nothing Then otherParams = New Dictionary(Of String, String)
                 If Not otherParams.ContainsKey("account") Then otherParams.Add("account", "4123456789212345")
                 ' The default expiry is nine years from now in MMyy form. It passes through
                 ' expDate unchanged because it is only four characters.

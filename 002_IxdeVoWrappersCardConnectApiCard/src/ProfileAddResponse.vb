@@ -105,7 +105,7 @@ End Class
 
 Public Class ObjectToDictionaryHelper
     Public Shared Function ToDictionary(source As Object) As IDictionary(Of String, Object)
-        Return source.ToDictionary(Of Object)
+        Return ToDictionary(Of Object)(source)
     End Function
     ''' <summary>
     ''' Reads properties through TypeDescriptor, so anonymous objects work. Values not of type

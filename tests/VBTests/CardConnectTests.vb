@@ -27,6 +27,7 @@ Public Class CardConnectTests
         Assert.Equal("a@b.c", arr.email)
         Dim all = New ProfileGetAllResponse("[{""profileid"":""P1""},{""profileid"":""P2""}]")
         Assert.Equal({"P1", "P2"}, all.Select(Function(p) p.profileid).ToArray())
+        Assert.Equal("x", ObjectToDictionaryHelper.ToDictionary(New With {.a = "x"})("a"))
     End Sub
 
     <Fact>
@@ -65,6 +66,9 @@ Public Class CardConnectTests
         cc.Void(voided.retref, Nothing)
         Dim credit = cc.Reverse(voided.retref, "700", Nothing)
         Assert.Equal(("A", "7.00", voided.token), (credit.respstat, credit.amount, credit.token))
+        ' An unknown reference is reported rather than credited.
+        Dim unknown = cc.Reverse("1", "700", Nothing)
+        Assert.Equal(("C", "Txn not found"), (unknown.respstat, unknown.resptext))
     End Sub
 
     <Fact>
@@ -97,6 +101,8 @@ Public Class CardConnectTests
         Assert.Equal("A", cc.ProfileDelete(pid, second.acctid).respstat)
         Assert.Equal("A", cc.ProfileDelete(pid, "").respstat)
         Assert.Equal("C", cc.ProfileGet(pid, "").respstat)
+        ' Without extra fields the default card is stored.
+        Assert.Equal("A", cc.Profile("", "", Nothing).respstat)
     End Sub
 
     <Fact>
@@ -112,5 +118,11 @@ Public Class CardConnectTests
         Dim refused = bad.Authorize(Visa, "1230", "100", "USD", Nothing)
         Assert.Equal("C", refused.respstat)
         Assert.StartsWith("Unauthorized (", refused.resptext)
+        ' A wrong path (404), and a host name the listener does not serve (an HTML page, 400).
+        Dim lost = New CardConnect(Url & "/cardconnect") With {.MerchantId = MerchId, .UserName = "testuser", .Password = "testpass"}
+        Dim notFound = lost.Authorize(Visa, "1230", "100", "USD", Nothing)
+        Assert.Equal(("C", "Not Found (No such service: /cardconnect/auth)"), (notFound.respstat, notFound.resptext))
+        Dim html = New CardConnect(Url.Replace("127.0.0.1", "localhost") & "/cardconnect/rest") With {.MerchantId = MerchId, .UserName = "testuser", .Password = "testpass"}
+        Assert.StartsWith("Bad Request (", html.Void("1", Nothing).resptext)
     End Sub
 End Class
