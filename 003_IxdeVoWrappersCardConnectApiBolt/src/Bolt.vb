@@ -110,6 +110,7 @@ Public Class Bolt : Implements IDisposable
         ' With bypass False this waits in 250 ms steps. The ping passes True and relies on its own
         ' 50 ms wait instead.
         While _IsProcessing And bypass = False : Thread.Sleep(250) : End While
+        Response?.Close()
         Try
             Request = CType(HttpWebRequest.Create($"{_uri}/{command}"), HttpWebRequest)
             Request.Method = "POST"
@@ -127,6 +128,7 @@ Public Class Bolt : Implements IDisposable
         While _IsProcessing : Threading.Thread.Sleep(50) : End While
         CreateRequest("v2/connect")
         _IsProcessing = True
+        Try
         Dim JsonObj = New Dictionary(Of String, String) From {
                 {"merchantId", MerchantId}
             }
@@ -138,14 +140,13 @@ Public Class Bolt : Implements IDisposable
 
             streamWriter.Write(json)
         End Using
-        Try
             Response = CType(Request.GetResponse(), HttpWebResponse)
             If Response.Headers.AllKeys.Contains("X-CardConnect-SessionKey") Then
                 UpdateSessionKey()
             End If
         Catch ex As WebException
             'error parsing still somehow
-            Dim ErrStream = New StreamReader(ex.Response.GetResponseStream())
+            Dim ErrStream = New StreamReader(If(ex.Response?.GetResponseStream(), Stream.Null))
             Dim ErrResponse = ErrStream.ReadToEnd
             Debug.WriteLine(ErrResponse)
         Catch ex As Exception
@@ -297,6 +298,7 @@ Public Class Bolt : Implements IDisposable
         While _IsProcessing : Threading.Thread.Sleep(50) : End While
         CreateRequest("v2/disconnect")
         _IsProcessing = True
+        Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
         Dim dICT = New Dictionary(Of String, String) From {
             {"merchantId", MerchantId},
@@ -308,7 +310,6 @@ Public Class Bolt : Implements IDisposable
             streamWriter.Write(json)
         End Using
 
-        Try
             Response = CType(Request.GetResponse(), HttpWebResponse)
 
             If Response.StatusCode = 200 Then
@@ -349,6 +350,7 @@ Public Class Bolt : Implements IDisposable
             While _IsProcessing : Threading.Thread.Sleep(50) : End While
             CreateRequest("v2/ping", True)
             _IsProcessing = True
+            Try
             Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
             Dim dICT = New Dictionary(Of String, String) From {
                         {"merchantId", MerchantId},
@@ -360,7 +362,6 @@ Public Class Bolt : Implements IDisposable
                 streamWriter.Write(json)
             End Using
 
-            Try
                 Response = CType(Request.GetResponse(), HttpWebResponse)
                 Dim ErrStream = New StreamReader(Response.GetResponseStream())
                 Dim str = ErrStream.ReadToEnd
@@ -392,8 +393,8 @@ Public Class Bolt : Implements IDisposable
         If res = False Then
             If StateObj IsNot Nothing Then
                 StateObj.TimerCanceled = True
-                SessionKeyExpiration = Nothing
             End If
+            SessionKeyExpiration = Nothing
         End If
         Return res
     End Function
@@ -411,6 +412,7 @@ Public Class Bolt : Implements IDisposable
         CreateRequest("v2/readSignature")
         _IsProcessing = True
 
+        Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
         Dim dICT = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId},
@@ -423,7 +425,6 @@ Public Class Bolt : Implements IDisposable
             streamWriter.Write(json)
         End Using
 
-        Try
             Response = CType(Request.GetResponse(), HttpWebResponse)
             Dim ErrStream = New StreamReader(Response.GetResponseStream())
             Dim str = ErrStream.ReadToEnd
@@ -454,6 +455,7 @@ Public Class Bolt : Implements IDisposable
         CreateRequest("v2/display")
         _IsProcessing = True
 
+        Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
         Dim dICT = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId},
@@ -465,7 +467,6 @@ Public Class Bolt : Implements IDisposable
             Dim json As String = JsonConvert.SerializeObject(dICT)
             streamWriter.Write(json)
         End Using
-        Try
             Response = CType(Request.GetResponse(), HttpWebResponse)
             If Response.StatusCode = HttpStatusCode.OK Then
                 UpdateSessionKey()
@@ -489,6 +490,7 @@ Public Class Bolt : Implements IDisposable
         CreateRequest("v3/terminalDetails")
         _IsProcessing = True
 
+        Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
         Dim dICT = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId}
@@ -499,7 +501,6 @@ Public Class Bolt : Implements IDisposable
             streamWriter.Write(json)
         End Using
 
-        Try
             Response = CType(Request.GetResponse(), HttpWebResponse)
             Dim ErrStream = New StreamReader(Response.GetResponseStream())
             Dim str = ErrStream.ReadToEnd
@@ -548,6 +549,7 @@ Public Class Bolt : Implements IDisposable
             While _IsProcessing : Threading.Thread.Sleep(50) : End While
             CreateRequest("v2/readConfirmation")
             _IsProcessing = True
+            Try
             Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
             Dim dICT = New Dictionary(Of String, String) From {
                         {"merchantId", MerchantId},
@@ -560,7 +562,6 @@ Public Class Bolt : Implements IDisposable
                 streamWriter.Write(json)
             End Using
 
-            Try
                 Response = CType(Request.GetResponse(), HttpWebResponse)
                 Dim ErrStream = New StreamReader(Response.GetResponseStream())
                 Dim str = ErrStream.ReadToEnd
@@ -601,6 +602,7 @@ Public Class Bolt : Implements IDisposable
             While _IsProcessing : Threading.Thread.Sleep(50) : End While
             CreateRequest("v2/readInput")
             _IsProcessing = True
+            Try
             Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
             Dim dICT = New Dictionary(Of String, String) From {
                         {"merchantId", MerchantId},
@@ -631,7 +633,6 @@ Public Class Bolt : Implements IDisposable
                 streamWriter.Write(json)
             End Using
 
-            Try
                 Response = CType(Request.GetResponse(), HttpWebResponse)
                 Dim ErrStream = New StreamReader(Response.GetResponseStream())
                 Dim str = ErrStream.ReadToEnd
@@ -667,6 +668,8 @@ Public Class Bolt : Implements IDisposable
         While _IsProcessing : Threading.Thread.Sleep(50) : End While
         CreateRequest("v2/readCard")
         _IsProcessing = True
+        Dim Result As New readCardResponse
+        Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
         Dim dICT = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId},
@@ -683,8 +686,6 @@ Public Class Bolt : Implements IDisposable
             Dim json As String = JsonConvert.SerializeObject(dICT)
             streamWriter.Write(json)
         End Using
-        Dim Result As New readCardResponse
-        Try
             Response = CType(Request.GetResponse(), HttpWebResponse)
             Dim ErrStream = New StreamReader(Response.GetResponseStream())
             Dim str = ErrStream.ReadToEnd
@@ -699,11 +700,11 @@ Public Class Bolt : Implements IDisposable
                         'loading the compressed source into a compression stream
                         Dim reader As New MemoryStream() ' creating the target stream.
                         sourceStream.CopyTo(reader) ' copying the contents of the compressed stream into the target stream.
-                        UpdateSessionKey()
                         Result.sigImage = Image.FromStream(reader) ' loading the image object from the memory stream
                     End Using
                 End Using
             End If
+            UpdateSessionKey()
             Result.Token = obj("token")
             Result.expiry = obj("expiry")
             Result.name = obj("name")
@@ -741,6 +742,8 @@ Public Class Bolt : Implements IDisposable
         While _IsProcessing : Threading.Thread.Sleep(50) : End While
         CreateRequest("v2/readManual")
         _IsProcessing = True
+        Dim Result As New readCardResponse
+        Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
         Dim dICT = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId},
@@ -754,8 +757,6 @@ Public Class Bolt : Implements IDisposable
             Dim json As String = JsonConvert.SerializeObject(dICT)
             streamWriter.Write(json)
         End Using
-        Dim Result As New readCardResponse
-        Try
             Response = CType(Request.GetResponse(), HttpWebResponse)
             Dim ErrStream = New StreamReader(Response.GetResponseStream())
             Dim str = ErrStream.ReadToEnd
@@ -770,11 +771,11 @@ Public Class Bolt : Implements IDisposable
                         'loading the compressed source into a compression stream
                         Dim reader As New MemoryStream() ' creating the target stream.
                         sourceStream.CopyTo(reader) ' copying the contents of the compressed stream into the target stream.
-                        UpdateSessionKey()
                         Result.sigImage = Image.FromStream(reader) ' loading the image object from the memory stream
                     End Using
                 End Using
             End If
+            UpdateSessionKey()
             Result.Token = obj("token")
             Result.expiry = obj("expiry")
             Result.name = obj("name")
@@ -898,11 +899,11 @@ Public Class Bolt : Implements IDisposable
                                 'loading the compressed source into a compression stream
                                 Dim reader As New MemoryStream() ' creating the target stream.
                                 sourceStream.CopyTo(reader) ' copying the contents of the compressed stream into the target stream.
-                                UpdateSessionKey()
                                 returnObj.sigImage = Image.FromStream(reader) ' loading the image object from the memory stream
                             End Using
                         End Using
                     End If
+                    UpdateSessionKey()
                     returnObj.Token = obj("token")
                     returnObj.expiry = obj("expiry")
                     returnObj.name = obj("name")
@@ -1000,13 +1001,15 @@ Public Class Bolt : Implements IDisposable
 
     ''' <summary>
     ''' Manual-entry authorization through v3/authManual. Unlike the card overload, the receipt flag
-    ''' is sent as "print", and no outer Try wraps the steps before the response is read.
+    ''' is sent as "print".
     ''' </summary>
     Public Function authCard(amount As Integer, includeSig As Boolean, includeAmountDisplay As Boolean, beep As Boolean, includeAVS As Boolean, includeCVV As Boolean, capture As Boolean, params As Dictionary(Of String, String), Optional AltMid As String = Nothing, Optional confirmAmount As Boolean = True) As authCardResponse
 
         While _IsProcessing : Threading.Thread.Sleep(50) : End While
         CreateRequest("v3/authManual")
         _IsProcessing = True
+        Dim returnObj As New authCardResponse
+        Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
         Dim dICT = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId},
@@ -1051,8 +1054,6 @@ Public Class Bolt : Implements IDisposable
         End Using
 
         Trace.AddEntry("AuthCardRequest", JsonConvert.SerializeObject(dICT))
-        Dim returnObj As New authCardResponse
-        Try
             Response = CType(Request.GetResponse(), HttpWebResponse)
             Dim ErrStream = New StreamReader(Response.GetResponseStream())
             Dim str = ErrStream.ReadToEnd
@@ -1066,11 +1067,11 @@ Public Class Bolt : Implements IDisposable
                     Using sourceStream As New GZipStream(compressedStream, CompressionMode.Decompress)                           ' loading the compressed source into a compression stream
                         Dim reader As New MemoryStream() ' creating the target stream.
                         sourceStream.CopyTo(reader) ' copying the contents of the compressed stream into the target stream.
-                        UpdateSessionKey()
                         returnObj.sigImage = Image.FromStream(reader) ' loading the image object from the memory stream
                     End Using
                 End Using
             End If
+            UpdateSessionKey()
             returnObj.Token = obj("token")
             returnObj.expiry = obj("expiry")
             returnObj.name = obj("name")

@@ -71,4 +71,45 @@ Public Class BoltTests
         Dim refused = Connected("HSN-0001", "wrong-key").authCard(100, False, False, False, False, Bolt.DebitAID.credit, False, True, Nothing)
         Assert.Equal(("C", "Unauthorized(Unauthorized)"), (refused.respstat, refused.resptext))
     End Sub
+
+    <Fact>
+    Public Sub AFailedCommandLeavesTheTerminalFreeForTheNext()
+        ' Nothing listens on port 1.
+        Dim gone = New Bolt("http://127.0.0.1:1/bolt/api") With {.MerchantId = MerchId, .AuthKey = "bolt-key-1", .SelectedHSN = "HSN-0001", .SessionKey = "k"}
+        gone.Connect(True)
+        Assert.False(gone.IsConnected())
+        Assert.Null(gone.CapImage("Sign here"))
+        gone.Display("Total")
+        Assert.Contains("WebException", gone.ErrorMsg)
+        Assert.Null(gone.terminalDetails())
+        Assert.False(gone.readConfirmation("OK?"))
+        Assert.Equal("", gone.readInput("ZIP code", Bolt.InputFormat.NumericEntry))
+        Assert.Null(gone.readCard(100, False, False, False, False, Bolt.DebitAID.credit).Token)
+        Assert.Null(gone.readCard(False, False, False).Token)
+        Assert.Null(gone.authCard(100, False, False, False, False, False, True, Nothing).retref)
+        Assert.False(gone.Disconnect())
+        ' An extra parameter already in the body is refused.
+        Dim terminal = Connected("HSN-0001")
+        Assert.Null(terminal.authCard(100, False, False, False, False, False, True, New Dictionary(Of String, String) From {{"amount", "200"}}))
+        Assert.Equal("A", terminal.authCard(100, False, False, False, False, False, True, Nothing).respstat)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectingAgainFreesTheEarlierConnection()
+        ' A domain of its own has its own gateway and connection pool, here of two per host.
+        Dim domain = AppDomain.CreateDomain("TwoConnections", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        domain.DoCallBack(AddressOf ConnectThreeTimes)
+        Assert.True(CBool(domain.GetData("done")))
+    End Sub
+
+    Private Shared Sub ConnectThreeTimes()
+        Dim terminal = New Bolt(Url & "/bolt/api") With {.MerchantId = MerchId, .AuthKey = "bolt-key-1", .SelectedHSN = "HSN-0001"}
+        Net.ServicePointManager.DefaultConnectionLimit = 2
+        Dim connecting = Task.Run(Sub()
+                                      For i = 1 To 3
+                                          terminal.Connect(True)
+                                      Next
+                                  End Sub)
+        AppDomain.CurrentDomain.SetData("done", connecting.Wait(10000))
+    End Sub
 End Class

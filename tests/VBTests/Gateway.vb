@@ -10,7 +10,7 @@ Friend Module Gateway
     Friend ReadOnly Url As String = Start()
 
     Private Function Start() As String
-        ' 002 and 003 leave their responses open, so more than the default two connections per host are needed.
+        ' 002 and 003 leave the last response of each instance open, so more than the default two connections per host are needed.
         ServicePointManager.DefaultConnectionLimit = 1000
         Return Gateways.Server.Shared
     End Function
