@@ -135,6 +135,9 @@ namespace CSharpTests
             Assert.Equal("", Host.Plugin(good).ValidateSettings(new SettingsValue { DetailID = "CardConURL", Value = Host.Gateway }));
             Host.Plugin(good).TestCredentials(Host.Settings(good));
             Assert.Equal(IxdeVo.CCProcessing.V2.Messages.TestCredsFailed, Assert.Throws<PXException>(() => Host.Plugin(bad).TestCredentials(Host.Settings(bad))).Message);
+            // Refused, the gateway gives no card: none is read.
+            var none = Host.Processor<ICCProfileProcessor>(bad).GetPaymentProfile("1", "1~1");
+            Assert.Equal(("1~", "0000", (DateTime?)null), (none.PaymentProfileID, none.CardNumber, none.CardExpirationDate));
         }
 
         [Fact]

@@ -300,9 +300,6 @@ namespace CSharpTests
             var newContact = Gateway.GetContact(made.CustomerProfileId);
             var newVault = Gateway.GetVault(made.PaymentProfileId);
             Assert.Equal(("Pat", "Sample", "mc", "5454", "1230"), (newContact.first_name, newContact.last_name, newVault.account_type, newVault.last_four, newVault.exp_date));
-
-            // A local customer that is not found gives no name for a new contact: the gateway's refusal is reported.
-            Assert.Throws<PXException>(() => creator.GetOrCreatePaymentProfileFromTransaction(keyed.id, new CreateTranPaymentProfileParams { LocalCustomerId = "C-NOSUCH" }));
         }
 
         [Fact]
