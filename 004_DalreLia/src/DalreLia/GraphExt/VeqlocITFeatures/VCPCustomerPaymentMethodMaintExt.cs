@@ -214,7 +214,7 @@ namespace DalreLia.GraphExt.VeqlocITFeatures
 
                     ProfileResponse profileInfo = client.Profile(cpmRow.CustomerCCPID, "", fields);
                     if (string.IsNullOrEmpty(profileInfo?.acctid))
-                        throw new PXException(profileInfo?.resptext ?? "No Response from Gateway, please confirm settings in Processing Center");
+                        throw new PXException(profileInfo?.resptext ?? Descriptor.VCMessages.NoResponse);
                     // For example, profile "P1" with acctid "2" stores "P1~2". The persisting
                     // handler splits on '~' to get "2".
                     e.NewValue = cpmRow.CustomerCCPID + "~" + profileInfo.acctid;

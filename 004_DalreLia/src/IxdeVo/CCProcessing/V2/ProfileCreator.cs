@@ -158,7 +158,7 @@ namespace IxdeVo.CCProcessing.V2
 
                         ProfileResponse updateprofile = IxdeVoObj.cardCon.Profile(Ret.CustomerProfileId, "", paymentMethodData, profileCount);
                         if (updateprofile == null)
-                            throw new PXException("No Response from Gateway, please confirm settings in Processing Center");
+                            throw new PXException(DalreLia.Descriptor.VCMessages.NoResponse);
                         Ret.CustomerProfileId = updateprofile.profileid;
                         Ret.PaymentProfileId = updateprofile.profileid + "~" + updateprofile.acctid;
                     }

@@ -72,7 +72,7 @@ namespace IxdeVo.CCProcessing.V2
                 string profileId = cardData.PaymentProfileID.Split('~').Last();
                 ProfileResponse updateprofile = IxdeVoObj.cardCon.Profile(customerProfileId, profileId, paymentMethodData);
                 if (updateprofile?.respstat != "A")
-                    throw new PXException(updateprofile?.resptext ?? "No Response from Gateway, please confirm settings in Processing Center");
+                    throw new PXException(updateprofile?.resptext ?? DalreLia.Descriptor.VCMessages.NoResponse);
             }
             catch(Exception e)
             {
@@ -203,7 +203,7 @@ namespace IxdeVo.CCProcessing.V2
                     {
                         ProfileResponse updateprofile = IxdeVoObj.cardCon.Profile(customerProfileId, "", paymentMethodData);
                         if (updateprofile?.respstat != "A")
-                            throw new PXException(updateprofile?.resptext ?? "No Response from Gateway, please confirm settings in Processing Center");
+                            throw new PXException(updateprofile?.resptext ?? DalreLia.Descriptor.VCMessages.NoResponse);
                         try
                         {
                             // Once a real card is stored, the placeholder account "1" is removed.
