@@ -76,12 +76,12 @@ namespace Fenrerix.Wrappers.MiteNo
                 // These base addresses are rebuilt from URL on every call, so changing URL between
                 // calls takes effect on the next request. URL should not end with a slash, or the
                 // path will contain a double slash.
-                var TranURL = URL + "/v2/routertransactions";
-                var URL2 = URL + "/v2/transactions";
+                var routerURL = URL + "/v2/routertransactions";
+                var tranURL = URL + "/v2/transactions";
                 var vaultUrl = URL + "/v2/accountvaults";
                 var conURL = URL + "/v2/contacts";
                 var locURL = URL + "/v2/locations";
-                var inUrl = URL + "/v2/locationinfos";
+                var infoURL = URL + "/v2/locationinfos";
                 var termURL = URL + "/v2/deviceterms";
                 var invoiceURL = URL + "/v2/quickinvoices";
 
@@ -96,16 +96,16 @@ namespace Fenrerix.Wrappers.MiteNo
                         client = new RestClient(vaultUrl + (string.IsNullOrWhiteSpace(URLParam) ? "" : (URLParam.StartsWith("?") ? "" : "/") + URLParam));
                         break;
                     case "LocationInfos":
-                        client = new RestClient(inUrl + (string.IsNullOrWhiteSpace(URLParam) ? "" : (URLParam.StartsWith("?") ? "" : "/") + URLParam));
+                        client = new RestClient(infoURL + (string.IsNullOrWhiteSpace(URLParam) ? "" : (URLParam.StartsWith("?") ? "" : "/") + URLParam));
                         break;
                     case "Locations":
                         client = new RestClient(locURL + (string.IsNullOrWhiteSpace(URLParam) ? "" : (URLParam.StartsWith("?") ? "" : "/") + URLParam));
                         break;
                     case "RouterTransactions":
-                        client = new RestClient(TranURL + (string.IsNullOrWhiteSpace(URLParam) ? "" : (URLParam.StartsWith("?") ? "" : "/") + URLParam));
+                        client = new RestClient(routerURL + (string.IsNullOrWhiteSpace(URLParam) ? "" : (URLParam.StartsWith("?") ? "" : "/") + URLParam));
                         break;
                     case "Transactions":
-                        client = new RestClient(URL2 + (string.IsNullOrWhiteSpace(URLParam) ? "" : (URLParam.StartsWith("?") ? "" : "/") + URLParam));
+                        client = new RestClient(tranURL + (string.IsNullOrWhiteSpace(URLParam) ? "" : (URLParam.StartsWith("?") ? "" : "/") + URLParam));
                         break;
                     case "Contacts":
                         client = new RestClient(conURL + (string.IsNullOrWhiteSpace(URLParam) ? "" : (URLParam.StartsWith("?") ? "" : "/") + URLParam));
@@ -142,9 +142,7 @@ namespace Fenrerix.Wrappers.MiteNo
                 foreach (var i in filter ?? new Dictionary<string, string>()) 
                     request.AddParameter(i.Key, i.Value, ParameterType.QueryString);
                 
-                {
-                    System.Diagnostics.Debug.Print(string.Join(" ", request.Parameters.Where(p => p.Type == ParameterType.RequestBody)));
-                }
+                System.Diagnostics.Debug.Print(string.Join(" ", request.Parameters.Where(p => p.Type == ParameterType.RequestBody)));
                 // client is null only if no call has yet matched a known Command. In that case
                 // response stays null and the method returns default.
                 IRestResponse response = client?.Execute(request);
@@ -239,8 +237,7 @@ namespace Fenrerix.Wrappers.MiteNo
 
         public List<Location> GetLocations()
         {
-            var temp = RunCommand<LocationsResp, LocationsResp>(Method.GET, "Locations");
-            return temp?.locations;
+            return RunCommand<LocationsResp, LocationsResp>(Method.GET, "Locations")?.locations;
         }
 
         #endregion
@@ -256,7 +253,7 @@ namespace Fenrerix.Wrappers.MiteNo
             //}
             //
             //should only return a vault.
-            var temp = new AccountVault
+            var vault = new AccountVault
             {
                 title = "CC Account From Transaction",
                 payment_method = PaymentMethod,
@@ -265,7 +262,7 @@ namespace Fenrerix.Wrappers.MiteNo
             };
             // The vault is built from an earlier transaction instead of card data. PaymentMethod
             // is passed through as given.
-            return (RunCommand<AccountVaultResp, AccountVaultResp>(Method.POST, "AccountVaults", null, new AccountVaultResp { accountvault = temp}))?.accountvault;
+            return (RunCommand<AccountVaultResp, AccountVaultResp>(Method.POST, "AccountVaults", null, new AccountVaultResp { accountvault = vault}))?.accountvault;
         }
 
         /// <summary>
@@ -282,7 +279,7 @@ namespace Fenrerix.Wrappers.MiteNo
             // "exp_date": "1220"
             //}
             //should only return a vault.
-            var temp = new AccountVault
+            var vault = new AccountVault
             {
                 title = string.IsNullOrWhiteSpace(title) ? "CC Account From Transaction" : title,
                 payment_method = PaymentMethod,                
@@ -294,12 +291,12 @@ namespace Fenrerix.Wrappers.MiteNo
             };
             // A blank or whitespace title falls back to the same default text used for vaults
             // created from a transaction.
-            return (RunCommand<AccountVaultResp, AccountVaultResp>(Method.POST, "AccountVaults", null, new AccountVaultResp { accountvault = temp}))?.accountvault;
+            return (RunCommand<AccountVaultResp, AccountVaultResp>(Method.POST, "AccountVaults", null, new AccountVaultResp { accountvault = vault}))?.accountvault;
         }
 
         public AccountVault UpdateVaultCC(string VaultID, string ExpDate, string address, string city, string state, string zip)
         {
-            var temp = new AccountVault
+            var vault = new AccountVault
             {
                 exp_date = ExpDate,
                 billing_address = address,
@@ -310,7 +307,7 @@ namespace Fenrerix.Wrappers.MiteNo
 
             // Only the expiry and billing fields are set. The rest stay null and are dropped from
             // the body, so they are left unchanged on the server.
-            return (RunCommand<AccountVaultResp, AccountVaultResp>(Method.PUT, "AccountVaults", VaultID, new AccountVaultResp { accountvault = temp }))?.accountvault;
+            return (RunCommand<AccountVaultResp, AccountVaultResp>(Method.PUT, "AccountVaults", VaultID, new AccountVaultResp { accountvault = vault }))?.accountvault;
         }
 
         public AccountVault GetVault(string VaultID)
@@ -350,7 +347,7 @@ namespace Fenrerix.Wrappers.MiteNo
 
         public Transaction RunTokenCCSale(string LocationID, decimal Amount, string VaultID, string OrderNum)
         {
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "sale",
                 payment_method = "cc",
@@ -359,12 +356,12 @@ namespace Fenrerix.Wrappers.MiteNo
                 location_id = LocationID,
                 order_num = OrderNum
             };
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Routertransaction RunTerminalCCSale(string LocationID, string ContactID, decimal Amount, string TermialID, string OrderNum)
         {
-            var temp = new Routertransaction
+            var routerTransaction = new Routertransaction
             {
                 action = "sale",
                 payment_method = "cc",
@@ -377,12 +374,12 @@ namespace Fenrerix.Wrappers.MiteNo
             };
             // Terminal sales go to the routertransactions endpoint rather than transactions, and
             // the reply is unwrapped from routertransaction.
-            return (RunCommand<RouterTransactionReqResp, RouterTransactionReqResp>(Method.POST, "RouterTransactions", null, new RouterTransactionReqResp { routertransaction = temp }))?.routertransaction;
+            return (RunCommand<RouterTransactionReqResp, RouterTransactionReqResp>(Method.POST, "RouterTransactions", null, new RouterTransactionReqResp { routertransaction = routerTransaction }))?.routertransaction;
         }
 
         public Transaction RunCCSale(string LocationID, decimal Amount, string AccountNumber, string ExpDate, string OrderNum)
         {
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "sale",
                 payment_method = "cc",
@@ -392,12 +389,12 @@ namespace Fenrerix.Wrappers.MiteNo
                 location_id = LocationID,
                 order_num = OrderNum
             };
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunTokenACHSale(string LocationID, decimal Amount, string VaultID, string OrderNum)
         {
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "debit",
                 ach_sec_code = "WEB",
@@ -407,12 +404,12 @@ namespace Fenrerix.Wrappers.MiteNo
                 location_id = LocationID,
                 order_num = OrderNum
             };
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunACHSale(string LocationID, decimal Amount, string RoutingNumber, string AccountNumber, string AccountHolderName, string OrderNum)
         {
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "debit",
                 ach_sec_code = "WEB",
@@ -425,7 +422,7 @@ namespace Fenrerix.Wrappers.MiteNo
                 location_id = LocationID,
                 order_num = OrderNum
             };
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunRefund(Transaction transaction)
@@ -437,7 +434,7 @@ namespace Fenrerix.Wrappers.MiteNo
         public Transaction RunRefund(string PaymentMethod, string TransactionID, decimal Amount)
         {
             //  Ref 10.4.3 Perform refund a transaction by Transaction ID
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "refund",
                 payment_method = PaymentMethod,
@@ -445,12 +442,12 @@ namespace Fenrerix.Wrappers.MiteNo
                 transaction_amount = Amount,
             };
 
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Routertransaction RunTerminalCCRefund(string LocationID,  string ContactID, decimal Amount, string TerminalID, string OrderNum)
         {
-            var temp = new Routertransaction
+            var routerTransaction = new Routertransaction
             {
                 action = "refund",
                 contact_id = ContactID,
@@ -461,7 +458,7 @@ namespace Fenrerix.Wrappers.MiteNo
                 location_id = LocationID,
                 order_num = OrderNum
             };
-            return (RunCommand<RouterTransactionReqResp, RouterTransactionReqResp>(Method.POST, "RouterTransactions", null, new RouterTransactionReqResp { routertransaction = temp }))?.routertransaction;
+            return (RunCommand<RouterTransactionReqResp, RouterTransactionReqResp>(Method.POST, "RouterTransactions", null, new RouterTransactionReqResp { routertransaction = routerTransaction }))?.routertransaction;
         }
 
         public Transaction RunTokenCCRefund(string LocationID, decimal Amount, string VaultID, string OrderNum)
@@ -474,7 +471,7 @@ namespace Fenrerix.Wrappers.MiteNo
             //  "location_id":"1",
             //  "order_num" : "1234", optional
             //}
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "refund",
                 payment_method = "cc",
@@ -483,12 +480,12 @@ namespace Fenrerix.Wrappers.MiteNo
                 location_id = LocationID,
                 order_num = OrderNum
             };
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunCCRefund(string LocationID, decimal Amount, string AccountNumber, string ExpDate, string OrderNum)
         {
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "refund",
                 payment_method = "cc",
@@ -498,7 +495,7 @@ namespace Fenrerix.Wrappers.MiteNo
                 location_id = LocationID,
                 order_num = OrderNum
             };
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunTokenACHRefund(string LocationID, decimal Amount, string VaultID, string OrderNum)
@@ -512,7 +509,7 @@ namespace Fenrerix.Wrappers.MiteNo
             //  "location_id" : "1",
             //        "order_num" : "1"optional
             //}
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "credit",
                 payment_method = "ach",
@@ -522,7 +519,7 @@ namespace Fenrerix.Wrappers.MiteNo
                 location_id = LocationID,
                 order_num = OrderNum
             };
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunACHRefund(string LocationID, decimal Amount, string RoutingNumber, string AccountNumber, string AccountHolderName, string OrderNum)
@@ -538,7 +535,7 @@ namespace Fenrerix.Wrappers.MiteNo
             //  "location_id" : "1",
             //        "order_num" : "1"optional
             //}
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "refund",
                 ach_sec_code = "WEB",
@@ -551,7 +548,7 @@ namespace Fenrerix.Wrappers.MiteNo
                 location_id = LocationID,
                 order_num = OrderNum
             };
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunAuthorize(Transaction transaction)
@@ -572,7 +569,7 @@ namespace Fenrerix.Wrappers.MiteNo
             //   "location_id" : "1",
             //        "order_num" : "1"optional
             //}
-            var temp = new Routertransaction
+            var routerTransaction = new Routertransaction
             {
                 action = "authonly",
                 payment_method = "cc",
@@ -583,7 +580,7 @@ namespace Fenrerix.Wrappers.MiteNo
                 location_id = LocationID,
                 order_num = OrderNum
             };
-            return (RunCommand<RouterTransactionReqResp, RouterTransactionReqResp>(Method.POST, "RouterTransactions", null, new RouterTransactionReqResp { routertransaction = temp }))?.routertransaction;
+            return (RunCommand<RouterTransactionReqResp, RouterTransactionReqResp>(Method.POST, "RouterTransactions", null, new RouterTransactionReqResp { routertransaction = routerTransaction }))?.routertransaction;
         }
 
         public Transaction RunTokenCCAuthorize(string LocationID, decimal Amount, string VaultID, string OrderNum)
@@ -596,7 +593,7 @@ namespace Fenrerix.Wrappers.MiteNo
             //  "location_id":"1",
             //        "order_num" : "1"optional
             //}
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "authonly",
                 payment_method = "cc",
@@ -605,7 +602,7 @@ namespace Fenrerix.Wrappers.MiteNo
                 location_id = LocationID,
                 order_num = OrderNum
             };
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunCCAuthorize(string LocationID, decimal Amount, string AccountNumber, string ExpDate, string OrderNum)
@@ -619,7 +616,7 @@ namespace Fenrerix.Wrappers.MiteNo
             //  "location_id":"1",
             //        "order_num" : "1"optional
             //}
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "authonly",
                 payment_method = "cc",
@@ -629,7 +626,7 @@ namespace Fenrerix.Wrappers.MiteNo
                 location_id = LocationID,
                 order_num = OrderNum
             };
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.POST, "Transactions", null, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunCapture(Transaction transaction)
@@ -643,13 +640,13 @@ namespace Fenrerix.Wrappers.MiteNo
         public Transaction RunCCCapture(string TransactionID, decimal Amount)
         {
             //  NOTE orginial amount should be the same or less then the authonly amount
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "authcomplete",
                 transaction_amount = Amount
             };
             // The transaction id goes into the URL, and the body holds only the action and amount.
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.PUT, "Transactions", TransactionID, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.PUT, "Transactions", TransactionID, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunAuthIncrement(Transaction transaction)
@@ -660,12 +657,12 @@ namespace Fenrerix.Wrappers.MiteNo
 
         public Transaction RunAuthIncrement(string TransactionID, decimal Amount)
         {
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "authincrement",
                 transaction_amount = Amount
             };
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.PUT, "Transactions", TransactionID, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.PUT, "Transactions", TransactionID, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunVoid(Transaction transaction)
@@ -677,12 +674,12 @@ namespace Fenrerix.Wrappers.MiteNo
 
         public Transaction RunCCVoid(string TransactionID)
         {
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "void"
             };
             // The body holds only the action. The transaction to void is named by the URL alone.
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.PUT, "Transactions", TransactionID, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.PUT, "Transactions", TransactionID, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunPartialReversal(Transaction transaction)
@@ -694,12 +691,12 @@ namespace Fenrerix.Wrappers.MiteNo
 
         public Transaction RunPartialReversal(string TransactionID, decimal Amount)
         {
-            var temp = new Transaction
+            var transaction = new Transaction
             {
                 action = "partialreversal",
                 transaction_amount = Amount
             };
-            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.PUT, "Transactions", TransactionID, new TransactionReqResp { transaction = temp }))?.transaction;
+            return (RunCommand<TransactionReqResp, TransactionReqResp>(Method.PUT, "Transactions", TransactionID, new TransactionReqResp { transaction = transaction }))?.transaction;
         }
 
         public Transaction RunInquiry(string TransactionID)
@@ -728,21 +725,17 @@ namespace Fenrerix.Wrappers.MiteNo
             Here We present as List<Transaction> after unpacking the meta data
             */
 
-            var query = TransactionID;
-
             // TransactionID becomes the URL suffix. An empty string queries the whole collection,
             // and a value starting with "?" is passed as a raw query string. The filter pairs are
-            // added as query parameters.
-            var temp = (RunCommand<TransactionsReqResp, TransactionsReqResp>(Method.GET, "Transactions", query, null, filter))?.transactions;
-
-            // Callers get an empty list rather than null on failure, so an error cannot be told
-            // apart from "no matches" without checking the last-error fields.
-            return temp ?? new List<Transaction>();
+            // added as query parameters. Callers get an empty list rather than null on failure,
+            // so an error cannot be told apart from "no matches" without checking the last-error
+            // fields.
+            return (RunCommand<TransactionsReqResp, TransactionsReqResp>(Method.GET, "Transactions", TransactionID, null, filter))?.transactions ?? new List<Transaction>();
         }
 
         public List<Transaction> RunInquiryByOrderNum(string OrderNum)
         {
-            //  We just use FilterTran and send no additional data then order_num
+            //  We just use RunFilteredInquiry and send no additional data then order_num
             return RunFilteredInquiry("", new Dictionary<string, string> { { "order_num", OrderNum } });
         }
 
@@ -762,14 +755,14 @@ namespace Fenrerix.Wrappers.MiteNo
 
         public Contact CreateContact(string locationID, string FirstName, string LastName)
         {
-            var temp = new Contact
+            var contact = new Contact
             {
                 location_id = locationID,
                 first_name = FirstName,
                 last_name = LastName
             };
 
-            return (RunCommand<ContactReqResp, ContactReqResp>(Method.POST, "Contacts", null, new ContactReqResp { contact = temp}))?.contact;
+            return (RunCommand<ContactReqResp, ContactReqResp>(Method.POST, "Contacts", null, new ContactReqResp { contact = contact}))?.contact;
         }
 
         public bool DeleteContact(string contactID)
@@ -801,7 +794,7 @@ namespace Fenrerix.Wrappers.MiteNo
 
         public QuickInvoice CreateQuickInvoice(string LocationID, DateTime DueDate, string Title, Dictionary<string, decimal> ItemList)
         {
-            var temp = new QuickInvoice
+            var invoice = new QuickInvoice
             {
                 location_id = LocationID,
                 due_date = DueDate.ToString("yyyy-MM-dd"),
@@ -809,14 +802,13 @@ namespace Fenrerix.Wrappers.MiteNo
                 item_list = ItemList.ToArray()
             };
 
-            return (RunCommand<QuickInvoiceResp, QuickInvoiceResp>(Method.POST, "QuickInvoice", null, new QuickInvoiceResp { quickinvoice = temp }))?.quickinvoice;
+            return (RunCommand<QuickInvoiceResp, QuickInvoiceResp>(Method.POST, "QuickInvoice", null, new QuickInvoiceResp { quickinvoice = invoice }))?.quickinvoice;
         }
         public QuickInvoice UpdateQuickInvoice(QuickInvoice invoice)
         {
-            var temp = invoice;
             // The invoice's own id selects the record in the URL. A null invoice throws
             // NullReferenceException before any request is made.
-            return (RunCommand<QuickInvoiceResp, QuickInvoiceResp>(Method.PUT, "QuickInvoice", temp.id,  new QuickInvoiceResp { quickinvoice = temp }))?.quickinvoice;
+            return (RunCommand<QuickInvoiceResp, QuickInvoiceResp>(Method.PUT, "QuickInvoice", invoice.id,  new QuickInvoiceResp { quickinvoice = invoice }))?.quickinvoice;
         }
 
         public bool DeleteQuickInvoice(string ID)
