@@ -29,8 +29,6 @@ Public Class CardConnect
     Private Response As HttpWebResponse
 #End Region
 
-    Private ReadOnly Timer As Timer
-
     Private ReadOnly _uri As String = "https://boltgw-uat.cardconnect.com/cardconnect/rest"
     ''' <summary>
     ''' These fields are shared by every Authorize call on this instance and are sent whenever the
@@ -51,7 +49,7 @@ Public Class CardConnect
         _bypass = value
     End Set
     End Property
-    Public Property _BypassStatus As String
+    Private _BypassStatus As String
     Public Property BypassStatus As String
     Get
         Return _BypassStatus
@@ -252,18 +250,17 @@ Public Class CardConnect
         SetErrorMsg = ex.Message
         Trace.AddEntry("Error", ex.ToString())
 
-        Dim result = New CardConnectResponse("") With {
+        Return New CardConnectResponse("") With {
                 .respstat = "C",
                 .resptext = ex.Message
             }
-        Return result
     End Function
 
     ''' <summary>
     ''' Only logs, and only when a response body exists. A WebException with no response leaves no
     ''' trace entry here.
     ''' </summary>
-    Private Sub WebErrorHandler2(command As String, ex As WebException)
+    Private Sub TraceWebError(command As String, ex As WebException)
         If ex.Response IsNot Nothing Then
             Dim sr = New IO.StreamReader(ex.Response?.GetResponseStream)
             Dim line As String = sr.ReadToEnd
@@ -442,8 +439,7 @@ Public Class CardConnect
             Dim line As String = sr.ReadToEnd
             Trace.AddEntry("Refund-Resp", line)
 
-            Dim resp = New CardConnectResponse(line)
-            Return resp
+            Return New CardConnectResponse(line)
         Catch webEx As WebException
             Dim result = WebErrorHandler(webEx)
             Trace.AddEntry("Refund-Resp", result.ToString)
@@ -501,8 +497,7 @@ Public Class CardConnect
                 Dim sr = New IO.StreamReader(Response.GetResponseStream)
                 Dim line As String = sr.ReadToEnd
                 Trace.AddEntry("Inquire-Resp", line)
-                Dim resp = New CardConnectResponse(line)
-                result = resp
+                result = New CardConnectResponse(line)
             Catch exweb As WebException
                 If CType(exweb.Response, HttpWebResponse)?.StatusCode = CType(429, HttpStatusCode) Then
                     isDone = False
@@ -541,8 +536,7 @@ Public Class CardConnect
                 Dim sr = New IO.StreamReader(Response.GetResponseStream)
                 Dim line As String = sr.ReadToEnd
                 Trace.AddEntry("Inquire-Resp", line)
-                Dim resp = New CardConnectResponse(line)
-                result = resp
+                result = New CardConnectResponse(line)
             Catch exweb As WebException
                 ' With no response at all, the status comparison yields Nothing, which the If
                 ' treats as False, so connection failures are not retried.
@@ -584,10 +578,9 @@ Public Class CardConnect
             Trace.AddEntry("Bin-Resp", line)
             ' Bin returns Nothing on any failure and does not retry. Error then holds the full
             ' exception text.
-            Dim resp = New BinResponse(line)
-            Return resp
+            Return New BinResponse(line)
         Catch exweb As WebException
-            WebErrorHandler2("Bin-Resp", exweb)
+            TraceWebError("Bin-Resp", exweb)
             SetErrorMsg = exweb.ToString()
         Catch ex As Exception
             SetErrorMsg = ex.ToString()
@@ -632,7 +625,7 @@ Public Class CardConnect
 
                     Threading.Thread.Sleep(1000 * seconds)
                 End If
-                WebErrorHandler2("Settlement-Resp", exweb)
+                TraceWebError("Settlement-Resp", exweb)
                 SetErrorMsg = exweb.ToString()
 
             Catch ex As Exception
@@ -662,7 +655,7 @@ Public Class CardConnect
                 Return FundingResponse.Create(line)
             End If
         Catch exweb As WebException
-            WebErrorHandler2("Funding-Resp", exweb)
+            TraceWebError("Funding-Resp", exweb)
             SetErrorMsg = exweb.ToString()
         Catch ex As Exception
             SetErrorMsg = ex.ToString()
@@ -703,7 +696,7 @@ Public Class CardConnect
 
                     Threading.Thread.Sleep(1000 * seconds)
                 End If
-                WebErrorHandler2("Settlement-Resp", exweb)
+                TraceWebError("Settlement-Resp", exweb)
                 SetErrorMsg = exweb.ToString()
 
             Catch ex As Exception
@@ -714,7 +707,6 @@ Public Class CardConnect
     End Function
 
     Public Function ProfileGet(profileid As String, acctid As String) As ProfileGetResponse
-        Dim result As CardConnectResponse = Nothing
         ' A blank profileid returns Nothing without sending any request.
         If Not String.IsNullOrWhiteSpace(profileid) Then
             Dim isDone As Boolean = False
@@ -750,7 +742,7 @@ Public Class CardConnect
                         ' 6000 ms.
                         Threading.Thread.Sleep(1000 * (seconds + 1))
                     End If
-                    WebErrorHandler2("ProfileGet-Resp", exweb)
+                    TraceWebError("ProfileGet-Resp", exweb)
 
                     SetErrorMsg = exweb.ToString()
                 Catch ex As Exception
@@ -793,7 +785,7 @@ Public Class CardConnect
 
                         Threading.Thread.Sleep(1000 * (seconds + 1))
                     End If
-                    WebErrorHandler2("ProfileGetAll-Resp", exweb)
+                    TraceWebError("ProfileGetAll-Resp", exweb)
 
                     SetErrorMsg = exweb.ToString()
                 Catch ex As Exception
@@ -839,7 +831,7 @@ Public Class CardConnect
 
                     Threading.Thread.Sleep(1000 * Seconds)
                 End If
-                WebErrorHandler2("ProfileDelete-Resp", exweb)
+                TraceWebError("ProfileDelete-Resp", exweb)
                 SetErrorMsg = exweb.ToString()
             Catch ex As Exception
                 SetErrorMsg = ex.ToString()
@@ -944,7 +936,7 @@ Public Class CardConnect
 
                     Threading.Thread.Sleep(1000 * Seconds)
                 End If
-                WebErrorHandler2("Profile-Resp", exweb)
+                TraceWebError("Profile-Resp", exweb)
                 SetErrorMsg = exweb.ToString()
             Catch ex As Exception
                 SetErrorMsg = ex.ToString()
@@ -959,7 +951,6 @@ Public Class CardConnect
     Public Function Ping() As Boolean
         Try
             CreateRequest("")
-            Dim cardData = New Dictionary(Of String, String)
             Request.Method = "GET"
             Response = Request.GetResponse()
             Dim sr = New IO.StreamReader(Response.GetResponseStream)

@@ -91,7 +91,6 @@ Public Class FundingResponse
   ''' returning a partial object.
   ''' </summary>
   Public Shared Function Create(json As String) As FundingResponse
-    Dim s = JsonConvert.DeserializeObject(Of FundingResponse)(json)
-    Return s
+    Return JsonConvert.DeserializeObject(Of FundingResponse)(json)
   End Function
 End Class

@@ -37,8 +37,7 @@ Public Class GenericResponse
                 If Not jObject(p.Name) Is Nothing OrElse p.PropertyType Is GetType(Dictionary(Of String, String)) Then
                     Select Case p.PropertyType
                         Case GetType(String)
-                            Dim z = Me.GetType.GetProperty(p.Name)
-                            z.SetValue(Me, jObject(p.Name).ToString())
+                            p.SetValue(Me, jObject(p.Name).ToString())
                         Case GetType(Dictionary(Of String, String)), GetType(List(Of KeyValuePair(Of String, String)))
                             If Not jObject("userfields") Is Nothing Then
                                 ' Only a string value holding encoded JSON is converted. A
@@ -60,25 +59,22 @@ Public Class GenericResponse
                                             End Try
                                         End If
                                     Next
-                                    Me.GetType.GetProperty(p.Name).SetValue(Me, d)
+                                    p.SetValue(Me, d)
                                 ElseIf jObject("userfields").Type = Newtonsoft.Json.Linq.JTokenType.Array Then
                                     Debug.Print(p.Name)
                                 End If
                             End If
                             Debug.Print(p.Name)
                         Case GetType(Boolean)
-                            Dim z = Me.GetType.GetProperty(p.Name)
                             ' Boolean.Parse accepts only true or false text, ignoring case.
                             ' Anything else throws out of the constructor.
-                            z.SetValue(Me, Boolean.Parse(jObject(p.Name).ToString()))
+                            p.SetValue(Me, Boolean.Parse(jObject(p.Name).ToString()))
                         Case GetType(Txn())
-                            Dim z = Me.GetType.GetProperty(p.Name)
-                            z.SetValue(Me, Newtonsoft.Json.JsonConvert.DeserializeObject(Of Txn())(jObject(p.Name).ToString()))
+                            p.SetValue(Me, Newtonsoft.Json.JsonConvert.DeserializeObject(Of Txn())(jObject(p.Name).ToString()))
                         ' Any property that is not a string, Boolean, Txn array or dictionary
                         ' is read as base64 text of a gzip-compressed image, such as the
                         ' signature.
                         Case Else
-                            Dim z = Me.GetType.GetProperty(p.Name)
                             Dim sig As String = jObject(p.Name).ToString()
                             Using stream As New MemoryStream(Convert.FromBase64String(sig))
                                 Using unzip = New GZipStream(stream, CompressionMode.Decompress)
@@ -88,7 +84,7 @@ Public Class GenericResponse
                                     ' before reading. s2 is not disposed because GDI+ needs
                                     ' the stream open for the image's lifetime.
                                     s2.Position = 0
-                                    z.SetValue(Me, Drawing.Image.FromStream(s2))
+                                    p.SetValue(Me, Drawing.Image.FromStream(s2))
                                 End Using
                             End Using
                     End Select
@@ -205,16 +201,14 @@ Public Class ProfileGetAllResponse
                     For Each p As Reflection.PropertyInfo In Me.GetType.GetProperties()
                         If Not o(p.Name) Is Nothing Then
                             If p.PropertyType Is GetType(String) Then
-                                Dim z = Me.GetType.GetProperty(p.Name)
-                                z.SetValue(Me, o(p.Name).ToString())
+                                p.SetValue(Me, o(p.Name).ToString())
                             Else
-                                Dim z = Me.GetType.GetProperty(p.Name)
                                 Dim sig As String = o(p.Name).ToString()
                                 Using stream As New MemoryStream(Convert.FromBase64String(sig))
                                     Using unzip = New GZipStream(stream, CompressionMode.Decompress)
                                         Dim s2 = New MemoryStream()
                                         unzip.CopyTo(s2)
-                                        z.SetValue(Me, Drawing.Image.FromStream(s2))
+                                        p.SetValue(Me, Drawing.Image.FromStream(s2))
                                     End Using
                                 End Using
                             End If
