@@ -255,21 +255,21 @@ Public Class Bolt : Implements IDisposable
             ' Headers must be added before GetRequestStream. HttpWebRequest rejects header changes
             ' once the body stream is open.
             Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
-            Dim dICT = New Dictionary(Of String, String) From {
+            Dim body = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId},
                     {"hsn", SelectedHSN},
                     {"dateTime", dateTime.ToString("yyyy-MM-dd\THH:mm:ss")}
                 }
             Using streamWriter = New StreamWriter(Request.GetRequestStream())
-                Dim json As String = JsonConvert.SerializeObject(dICT)
+                Dim json As String = JsonConvert.SerializeObject(body)
                 streamWriter.Write(json)
             End Using
 
             ' HttpWebRequest throws WebException for non-success statuses, so those failures reach
             ' the catch and ErrorMsg holds the exception text.
             Response = CType(Request.GetResponse(), HttpWebResponse)
-            Dim ErrStream = New StreamReader(Response.GetResponseStream())
-            Dim str = ErrStream.ReadToEnd
+            Dim responseReader = New StreamReader(Response.GetResponseStream())
+            Dim str = responseReader.ReadToEnd
             ' The untyped DeserializeObject returns a JObject, so fields are read late-bound by
             ' name. A missing field yields Nothing.
             Dim obj = JsonConvert.DeserializeObject(str)
@@ -287,7 +287,6 @@ Public Class Bolt : Implements IDisposable
         End Try
 
         _IsProcessing = False
-        Return
     End Sub
 
     ''' <summary>
@@ -300,13 +299,13 @@ Public Class Bolt : Implements IDisposable
         _IsProcessing = True
         Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
-        Dim dICT = New Dictionary(Of String, String) From {
+        Dim body = New Dictionary(Of String, String) From {
             {"merchantId", MerchantId},
             {"hsn", SelectedHSN}
         }
 
         Using streamWriter = New StreamWriter(Request.GetRequestStream())
-            Dim json As String = JsonConvert.SerializeObject(dICT)
+            Dim json As String = JsonConvert.SerializeObject(body)
             streamWriter.Write(json)
         End Using
 
@@ -352,19 +351,19 @@ Public Class Bolt : Implements IDisposable
             _IsProcessing = True
             Try
             Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
-            Dim dICT = New Dictionary(Of String, String) From {
+            Dim body = New Dictionary(Of String, String) From {
                         {"merchantId", MerchantId},
                         {"hsn", HSN}
                     }
 
             Using streamWriter = New StreamWriter(Request.GetRequestStream())
-                Dim json As String = JsonConvert.SerializeObject(dICT)
+                Dim json As String = JsonConvert.SerializeObject(body)
                 streamWriter.Write(json)
             End Using
 
                 Response = CType(Request.GetResponse(), HttpWebResponse)
-                Dim ErrStream = New StreamReader(Response.GetResponseStream())
-                Dim str = ErrStream.ReadToEnd
+                Dim responseReader = New StreamReader(Response.GetResponseStream())
+                Dim str = responseReader.ReadToEnd
                 Dim obj = JsonConvert.DeserializeObject(str)
                 ' A missing "connected" field converts to False.
                 res = CType(obj("connected"), Boolean)
@@ -414,20 +413,20 @@ Public Class Bolt : Implements IDisposable
 
         Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
-        Dim dICT = New Dictionary(Of String, String) From {
+        Dim body = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId},
                     {"hsn", SelectedHSN},
                     {"prompt", Prompt}
                 }
 
         Using streamWriter = New StreamWriter(Request.GetRequestStream())
-            Dim json As String = JsonConvert.SerializeObject(dICT)
+            Dim json As String = JsonConvert.SerializeObject(body)
             streamWriter.Write(json)
         End Using
 
             Response = CType(Request.GetResponse(), HttpWebResponse)
-            Dim ErrStream = New StreamReader(Response.GetResponseStream())
-            Dim str = ErrStream.ReadToEnd
+            Dim responseReader = New StreamReader(Response.GetResponseStream())
+            Dim str = responseReader.ReadToEnd
             Dim obj = JsonConvert.DeserializeObject(str)
             Dim sig As String = obj("signature")
             Using compressedStream As New MemoryStream(Convert.FromBase64String(sig))
@@ -457,14 +456,14 @@ Public Class Bolt : Implements IDisposable
 
         Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
-        Dim dICT = New Dictionary(Of String, String) From {
+        Dim body = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId},
                     {"hsn", SelectedHSN},
                     {"text", text}
                 }
 
         Using streamWriter = New StreamWriter(Request.GetRequestStream())
-            Dim json As String = JsonConvert.SerializeObject(dICT)
+            Dim json As String = JsonConvert.SerializeObject(body)
             streamWriter.Write(json)
         End Using
             Response = CType(Request.GetResponse(), HttpWebResponse)
@@ -492,18 +491,18 @@ Public Class Bolt : Implements IDisposable
 
         Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
-        Dim dICT = New Dictionary(Of String, String) From {
+        Dim body = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId}
                 }
 
         Using streamWriter = New StreamWriter(Request.GetRequestStream())
-            Dim json As String = JsonConvert.SerializeObject(dICT)
+            Dim json As String = JsonConvert.SerializeObject(body)
             streamWriter.Write(json)
         End Using
 
             Response = CType(Request.GetResponse(), HttpWebResponse)
-            Dim ErrStream = New StreamReader(Response.GetResponseStream())
-            Dim str = ErrStream.ReadToEnd
+            Dim responseReader = New StreamReader(Response.GetResponseStream())
+            Dim str = responseReader.ReadToEnd
 
             Dim obj = JsonConvert.DeserializeObject(Of TerminalDetailResponse)(str)
             UpdateSessionKey()
@@ -551,20 +550,20 @@ Public Class Bolt : Implements IDisposable
             _IsProcessing = True
             Try
             Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
-            Dim dICT = New Dictionary(Of String, String) From {
+            Dim body = New Dictionary(Of String, String) From {
                         {"merchantId", MerchantId},
                         {"hsn", SelectedHSN},
                         {"prompt", prompt}
                     }
 
             Using streamWriter = New StreamWriter(Request.GetRequestStream())
-                Dim json As String = JsonConvert.SerializeObject(dICT)
+                Dim json As String = JsonConvert.SerializeObject(body)
                 streamWriter.Write(json)
             End Using
 
                 Response = CType(Request.GetResponse(), HttpWebResponse)
-                Dim ErrStream = New StreamReader(Response.GetResponseStream())
-                Dim str = ErrStream.ReadToEnd
+                Dim responseReader = New StreamReader(Response.GetResponseStream())
+                Dim str = responseReader.ReadToEnd
                 Dim obj = JsonConvert.DeserializeObject(str)
                 ' A missing "confirmed" field reads as False.
                 Dim res = CType(obj("confirmed"), Boolean)
@@ -593,10 +592,10 @@ Public Class Bolt : Implements IDisposable
     End Enum
     ''' <param name="prompt">Text to display on the device</param>
     ''' <param name="format">The input type to be expected and data format to follow</param>
-    ''' <param name="x">Minimum characters expected</param>
-    ''' <param name="y">Maximum characters expected</param>
+    ''' <param name="minLength">Minimum characters expected</param>
+    ''' <param name="maxLength">Maximum characters expected</param>
     ''' <returns>Data inputed by the cardholder.</returns>
-    Public Function readInput(prompt As String, format As InputFormat, Optional x As Integer = 0, Optional y As Integer = 0) As String
+    Public Function readInput(prompt As String, format As InputFormat, Optional minLength As Integer = 0, Optional maxLength As Integer = 0) As String
         If Not String.IsNullOrWhiteSpace(SessionKey) Then
 
             While _IsProcessing : Threading.Thread.Sleep(50) : End While
@@ -604,38 +603,38 @@ Public Class Bolt : Implements IDisposable
             _IsProcessing = True
             Try
             Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
-            Dim dICT = New Dictionary(Of String, String) From {
+            Dim body = New Dictionary(Of String, String) From {
                         {"merchantId", MerchantId},
                         {"hsn", SelectedHSN},
                         {"prompt", prompt}
                     }
             Select Case format
                 Case InputFormat.Amount
-                    dICT.Add("format", "AMOUNT")
+                    body.Add("format", "AMOUNT")
                 Case InputFormat.DateEntry
-                    dICT.Add("format", "MMYY")
+                    body.Add("format", "MMYY")
                 Case InputFormat.Phone
-                    dICT.Add("format", "PHONE")
+                    body.Add("format", "PHONE")
                 Case InputFormat.AlphaNumericEntry
-                    ' x is the minimum and y the maximum, and y is added only when it is greater
-                    ' than 0. For example, x=1, y=20 gives "AN1,20", and x=4, y=0 gives "AN4".
-                    dICT.Add("format", $"AN{x}{If(y > 0, $",{y}", "")}")
+                    ' maxLength is added only when it is greater than 0. For example, 1 and 20 give
+                    ' "AN1,20", and 4 and 0 give "AN4".
+                    body.Add("format", $"AN{minLength}{If(maxLength > 0, $",{maxLength}", "")}")
                 Case InputFormat.NumericEntry
                     ' With the defaults (0, 0) this sends "N0". DateEntry, Phone and Amount ignore
-                    ' x and y.
-                    dICT.Add("format", $"N{x}{If(y > 0, $",{y}", "")}")
+                    ' the lengths.
+                    body.Add("format", $"N{minLength}{If(maxLength > 0, $",{maxLength}", "")}")
                 Case Else
                     'nothing is done here
             End Select
 
             Using streamWriter = New StreamWriter(Request.GetRequestStream())
-                Dim json As String = JsonConvert.SerializeObject(dICT)
+                Dim json As String = JsonConvert.SerializeObject(body)
                 streamWriter.Write(json)
             End Using
 
                 Response = CType(Request.GetResponse(), HttpWebResponse)
-                Dim ErrStream = New StreamReader(Response.GetResponseStream())
-                Dim str = ErrStream.ReadToEnd
+                Dim responseReader = New StreamReader(Response.GetResponseStream())
+                Dim str = responseReader.ReadToEnd
                 Dim obj = JsonConvert.DeserializeObject(str)
                 Dim res = CType(obj("input"), String)
                 UpdateSessionKey()
@@ -671,7 +670,7 @@ Public Class Bolt : Implements IDisposable
         Dim Result As New readCardResponse
         Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
-        Dim dICT = New Dictionary(Of String, String) From {
+        Dim body = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId},
                     {"hsn", SelectedHSN},
                     {"amount", amount},
@@ -683,12 +682,12 @@ Public Class Bolt : Implements IDisposable
                 }
 
         Using streamWriter = New StreamWriter(Request.GetRequestStream())
-            Dim json As String = JsonConvert.SerializeObject(dICT)
+            Dim json As String = JsonConvert.SerializeObject(body)
             streamWriter.Write(json)
         End Using
             Response = CType(Request.GetResponse(), HttpWebResponse)
-            Dim ErrStream = New StreamReader(Response.GetResponseStream())
-            Dim str = ErrStream.ReadToEnd
+            Dim responseReader = New StreamReader(Response.GetResponseStream())
+            Dim str = responseReader.ReadToEnd
 
             Dim obj = JsonConvert.DeserializeObject(str)
 
@@ -745,7 +744,7 @@ Public Class Bolt : Implements IDisposable
         Dim Result As New readCardResponse
         Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
-        Dim dICT = New Dictionary(Of String, String) From {
+        Dim body = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId},
                     {"hsn", SelectedHSN},
                     {"includeSignature", includeSig.ToString},
@@ -754,12 +753,12 @@ Public Class Bolt : Implements IDisposable
                 }
 
         Using streamWriter = New StreamWriter(Request.GetRequestStream())
-            Dim json As String = JsonConvert.SerializeObject(dICT)
+            Dim json As String = JsonConvert.SerializeObject(body)
             streamWriter.Write(json)
         End Using
             Response = CType(Request.GetResponse(), HttpWebResponse)
-            Dim ErrStream = New StreamReader(Response.GetResponseStream())
-            Dim str = ErrStream.ReadToEnd
+            Dim responseReader = New StreamReader(Response.GetResponseStream())
+            Dim str = responseReader.ReadToEnd
 
             Dim obj = JsonConvert.DeserializeObject(str)
 
@@ -825,7 +824,7 @@ Public Class Bolt : Implements IDisposable
             Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
             ' Every value in the body is a string. For example, amount 1250 is sent as "1250",
             ' capture True as "True", and aid as the enum name ("credit" or "debit").
-            Dim dICT = New Dictionary(Of String, String) From {
+            Dim body = New Dictionary(Of String, String) From {
                         {"merchantId", MerchantId},
                         {"hsn", SelectedHSN},
                         {"amount", amount},
@@ -845,14 +844,13 @@ Public Class Bolt : Implements IDisposable
             ' "userFields":"{\"a\":\"1\"}". The same UserFields instance is reused on every call
             ' until the caller clears it.
             If UserFields.Count > 0 Then
-                dICT.Add("userFields", JsonConvert.SerializeObject(UserFields))
+                body.Add("userFields", JsonConvert.SerializeObject(UserFields))
             End If
 
             ' merchantId is still sent, and authMerchantId is added only when AltMid is set and
             ' differs from it.
             If AltMid IsNot Nothing AndAlso AltMid <> MerchantId Then
-                dICT.Add("authMerchantId", AltMid)
-                Dim merchParams As New Dictionary(Of String, String)
+                body.Add("authMerchantId", AltMid)
             End If
             If params IsNot Nothing Then
                 ' Keys are matched case-sensitively. Only the lowercase "orderid" and "invoiceid"
@@ -861,14 +859,14 @@ Public Class Bolt : Implements IDisposable
                 For Each item In params
                     Select Case item.Key
                         Case "orderid"
-                            dICT.Item("orderId") = item.Value
+                            body.Item("orderId") = item.Value
                         Case "invoiceid"
-                            dICT.Item("invoiceId") = item.Value
+                            body.Item("invoiceId") = item.Value
                         Case Else
-                            If Not dICT.Keys.Contains(item.Key) Then
-                                dICT.Add(item.Key, item.Value)
+                            If Not body.Keys.Contains(item.Key) Then
+                                body.Add(item.Key, item.Value)
                             Else
-                                dICT.Item(item.Key) = item.Value
+                                body.Item(item.Key) = item.Value
                             End If
                     End Select
                 Next
@@ -876,18 +874,18 @@ Public Class Bolt : Implements IDisposable
             Dim returnObj As New authCardResponse
             Try
                 Using streamWriter = New StreamWriter(Request.GetRequestStream())
-                    Dim json As String = JsonConvert.SerializeObject(dICT)
+                    Dim json As String = JsonConvert.SerializeObject(body)
                     streamWriter.Write(json)
                 End Using
 
                 ' The trace entry is serialized after all overrides, so it records exactly the
                 ' fields that were sent.
-                Trace.AddEntry("AuthCardRequest", JsonConvert.SerializeObject(dICT))
+                Trace.AddEntry("AuthCardRequest", JsonConvert.SerializeObject(body))
 
                 Try
                     Response = CType(Request.GetResponse(), HttpWebResponse)
-                    Dim ErrStream = New StreamReader(Response.GetResponseStream())
-                    Dim str = ErrStream.ReadToEnd
+                    Dim responseReader = New StreamReader(Response.GetResponseStream())
+                    Dim str = responseReader.ReadToEnd
                     Trace.AddEntry("AuthCardResponse", str)
                     Dim obj = JsonConvert.DeserializeObject(str)
 
@@ -947,10 +945,9 @@ Public Class Bolt : Implements IDisposable
                         returnObj.resptext = "Bolt Client or Server Error"
                     End If
 
-                    Dim errObj As CardConnectApi.CardConnect.CardConnectError = Nothing
                     ' With an empty error body, errResp stays "" and errObj is Nothing, so the
                     ' exception message is used instead.
-                    errObj = JsonConvert.DeserializeObject(Of CardConnectApi.CardConnect.CardConnectError)(errResp)
+                    Dim errObj As CardConnectApi.CardConnect.CardConnectError = JsonConvert.DeserializeObject(Of CardConnectApi.CardConnect.CardConnectError)(errResp)
                     If errObj Is Nothing Then
                         SetErrorMsg = ex.ToString
                         returnObj.resptext += "(" + ex.Message + ")"
@@ -1011,7 +1008,7 @@ Public Class Bolt : Implements IDisposable
         Dim returnObj As New authCardResponse
         Try
         Request.Headers.Add("X-CardConnect-SessionKey", SessionKey)
-        Dim dICT = New Dictionary(Of String, String) From {
+        Dim body = New Dictionary(Of String, String) From {
                     {"merchantId", MerchantId},
                     {"hsn", SelectedHSN},
                     {"amount", amount},
@@ -1026,37 +1023,36 @@ Public Class Bolt : Implements IDisposable
                        {"confirmAmount", confirmAmount.ToString}
                     }
         If UserFields.Count > 0 Then
-            dICT.Add("userFields", JsonConvert.SerializeObject(UserFields))
+            body.Add("userFields", JsonConvert.SerializeObject(UserFields))
         End If
 
         If AltMid IsNot Nothing AndAlso AltMid <> MerchantId Then
-            dICT.Add("authMerchantId", AltMid)
+            body.Add("authMerchantId", AltMid)
         End If
-        Dim merchParams As New Dictionary(Of String, String)
         If params IsNot Nothing Then
             For Each item In params
                 Select Case item.Key
                     Case "orderid"
-                        dICT.Item("orderId") = item.Value
+                        body.Item("orderId") = item.Value
                     Case "invoiceid"
-                        dICT.Item("invoiceId") = item.Value
+                        body.Item("invoiceId") = item.Value
                     Case Else
                         ' Keys other than orderid and invoiceid must not already be in the body,
                         ' because Dictionary.Add throws on a duplicate such as "amount".
-                        dICT.Add(item.Key, item.Value)
+                        body.Add(item.Key, item.Value)
                 End Select
             Next
         End If
 
         Using streamWriter = New StreamWriter(Request.GetRequestStream())
-            Dim json As String = JsonConvert.SerializeObject(dICT)
+            Dim json As String = JsonConvert.SerializeObject(body)
             streamWriter.Write(json)
         End Using
 
-        Trace.AddEntry("AuthCardRequest", JsonConvert.SerializeObject(dICT))
+        Trace.AddEntry("AuthCardRequest", JsonConvert.SerializeObject(body))
             Response = CType(Request.GetResponse(), HttpWebResponse)
-            Dim ErrStream = New StreamReader(Response.GetResponseStream())
-            Dim str = ErrStream.ReadToEnd
+            Dim responseReader = New StreamReader(Response.GetResponseStream())
+            Dim str = responseReader.ReadToEnd
             Trace.AddEntry("AuthCardResponse", str)
             Dim obj = JsonConvert.DeserializeObject(str)
 
