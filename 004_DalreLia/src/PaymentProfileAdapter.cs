@@ -32,7 +32,7 @@ public class GenericCCPaymentProfileAdapter<T> : ICCPaymentProfileAdapter
 
     public ICCPaymentProfile Current
     {
-        get { return (ICCPaymentProfile)this.dataView.Current; }
+        get { return this.dataView.Current; }
     }
 
     public PXCache Cache

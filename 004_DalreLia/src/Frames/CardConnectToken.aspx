@@ -28,7 +28,7 @@
     void Submit()
     {
         var login = Encoding.Default.GetString(Convert.FromBase64String(P("token"))).Split(new[] { ':' }, 2);
-        ServicePointManager.DefaultConnectionLimit = 1000; // 002 leaves its responses (connections) open
+        ServicePointManager.DefaultConnectionLimit = 1000; // the CardConnect client keeps its last response (connection) open until its next request
         var cc = new CardConnect(P("apiurl")) { MerchantId = P("merchid"), UserName = login[0], Password = login.Length > 1 ? login[1] : "" };
         string account = P("card").Replace(" ", ""), aba = Yes("isACH") ? P("aba") : null, cvv = P("cvv");
         string year = P("ExpYr"), expiry = P("ExpMo").PadLeft(2, '0') + (year.Length > 2 ? year.Substring(year.Length - 2) : year);

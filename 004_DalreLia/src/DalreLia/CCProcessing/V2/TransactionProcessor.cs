@@ -64,14 +64,14 @@ namespace DalreLia.CCProcessing.V2
         {
             string acctId = "";
             //Check Acct Id for Profile and override provided Profile ID
-            var Split = AcctID.Split('~');
+            var parts = AcctID.Split('~');
 
-            acctId = Split.Last();
+            acctId = parts.Last();
 
-            if (Split.Length > 1)
+            if (parts.Length > 1)
             {
-                if (Split.FirstOrDefault() != ProfileID)
-                    ProfileID = Split.FirstOrDefault();
+                if (parts.FirstOrDefault() != ProfileID)
+                    ProfileID = parts.FirstOrDefault();
             }
 
             var res = IxdeVoObj.cardCon.ProfileGet(ProfileID, acctId);
@@ -105,8 +105,8 @@ namespace DalreLia.CCProcessing.V2
                 {
                     inputData.CardData.CardExpirationDate = GetExpDate(IxdeVoObj, inputData.CustomerData.CustomerProfileID, inputData.CardData.PaymentProfileID);
                     var graph = PXGraph.CreateInstance<CustomerPaymentMethodMaint>();
-                    var payment = VCPPaymentMethod.UK.Find(graph, inputData.CardData.PaymentProfileID);
-                    var paymentExt = PXCache<PaymentMethod>.GetExtension<VCPPaymentMethod>(payment);
+                    var paymentMethod = VCPPaymentMethod.UK.Find(graph, inputData.CardData.PaymentProfileID);
+                    var paymentExt = PXCache<PaymentMethod>.GetExtension<VCPPaymentMethod>(paymentMethod);
 
                     if ((!inputData.CardData.CardExpirationDate.HasValue && !(paymentExt.UsrVCPIsACH ?? false)))
                         throw new PXException("Missing or Invalid Expiration Date");
@@ -278,12 +278,12 @@ namespace DalreLia.CCProcessing.V2
                     case CCTranType.VoidOrCredit:
                         // Void is tried before refund; a refund happens only when the gateway says
                         // the charge can no longer be voided.
-                        var Inquire = IxdeVoObj.cardCon.Inquire(inputData.OrigTranID);
-                        if (Inquire?.voidable == "Y")
+                        var inquiry = IxdeVoObj.cardCon.Inquire(inputData.OrigTranID);
+                        if (inquiry?.voidable == "Y")
                         {
                             Result = IxdeVoObj.cardCon.Void(inputData.OrigTranID, OptionalParam);
                         }
-                        else if (Inquire?.refundable == "Y")
+                        else if (inquiry?.refundable == "Y")
                         {
                             Result = IxdeVoObj.cardCon.Refund(inputData.OrigTranID, ((int)(inputData.Amount * 100)).ToString(), OptionalParam);
                         }

@@ -30,13 +30,13 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
 					PXTrace.WriteError("Unable to create connection. Please check parameters.");
 				else if (!string.IsNullOrWhiteSpace(ixdevo?.fenrerixCon?.LastErrorCode) || !string.IsNullOrWhiteSpace(ixdevo?.fenrerixCon?.LastErrorMessage))
 					PXTrace.WriteError($"{ixdevo.fenrerixCon.LastErrorCode}:{ixdevo.fenrerixCon.LastErrorMessage}");
-				throw new PXException("Testing of credentials failed. Check trace for more detials");
+				throw new PXException(Messages.TestCredsFailed);
 			}
 		}
 
 		public IEnumerable<SettingsDetail> ExportSettings()
         {
-			List<SettingsDetail> myReturn = new List<SettingsDetail>()
+			return new List<SettingsDetail>()
 			{
 				new SettingsDetail()
 				{
@@ -70,7 +70,6 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
 					IsEncryptionRequired = true
 				}
 			};
-			return myReturn;
         }
 
         public string ValidateSettings(SettingsValue setting)

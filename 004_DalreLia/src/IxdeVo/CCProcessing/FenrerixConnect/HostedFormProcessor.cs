@@ -70,7 +70,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
 
             HostedFormData data = new HostedFormData
             {
-                Caption = "Add Payment",
+                Caption = Messages.AddPayment,
                 Url = HostedURL,
                 Parameters = new Dictionary<string, string>
                 {
@@ -97,7 +97,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
 
             HostedFormData data = new HostedFormData
             {
-                Caption = "Add Payment",
+                Caption = Messages.AddPayment,
                 Url = HostedURL,
                 Parameters = new Dictionary<string, string>
                 {
@@ -131,14 +131,14 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
         {
             string ContactID = customerData.CustomerProfileID;
             bool ACHmode = PX.Common.PXContext.GetSlot<bool>("VCPPaymentMethodID");
-            AccountVault PayerIDVault;
+            AccountVault vault;
 
             if (cardData.CardExpirationDate == null)
                 cardData.CardExpirationDate = TransactionProcessor.GetExpDate(IxdeVoObj, ContactID, cardData.PaymentProfileID);
 
-            PayerIDVault = IxdeVoObj.fenrerixCon.GetVault(cardData.PaymentProfileID);
+            vault = IxdeVoObj.fenrerixCon.GetVault(cardData.PaymentProfileID);
 
-            if (PayerIDVault == null)
+            if (vault == null)
             {
                 throw new PXException("Invalid Profile");
             }
@@ -146,7 +146,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
             {
                 HostedFormData data = new HostedFormData
                 {
-                    Caption = "Edit Payment",
+                    Caption = Messages.EditPayment,
                     Url = HostedURL,
                     Parameters = new Dictionary<string, string>
                     {
@@ -156,18 +156,18 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                         {"DeveloperID", _Settings.FirstOrDefault(x=>x.DetailID == "DevID").Value },
                         {"UserApiKey", _Settings.FirstOrDefault(x=>x.DetailID == "UserApiKey").Value },
                         {"UserID", _Settings.FirstOrDefault(x=>x.DetailID == "UserID").Value },
-                        {"name", PayerIDVault.account_holder_name},
+                        {"name", vault.account_holder_name},
                         {"isACH", ACHmode.ToString() },
                         {"apiurl", _Settings.FirstOrDefault(x=>x.DetailID == "ApiUrl").Value },
                         {"callback", CallBackURL},
                         {"PaymentProfileID", cardData.PaymentProfileID},
                         {"ExpMo", ACHmode ? "12" : (cardData.CardExpirationDate ?? new DateTime(1901, 1, 1)).Month.ToString("0#")},
                         {"ExpYr", ACHmode ? (DateTime.Now.Year + 9).ToString() : (cardData.CardExpirationDate ?? new DateTime(1901, 1, 1)).Year.ToString()},
-                        {"MaskedCard", string.Format("{0}xxxxxx{1}", PayerIDVault.first_six, PayerIDVault.last_four)},
-                        {"address", PayerIDVault.billing_address},
-                        {"city", PayerIDVault.billing_city},
-                        {"region", PayerIDVault.billing_state},
-                        {"postal", PayerIDVault.billing_zip}
+                        {"MaskedCard", string.Format("{0}xxxxxx{1}", vault.first_six, vault.last_four)},
+                        {"address", vault.billing_address},
+                        {"city", vault.billing_city},
+                        {"region", vault.billing_state},
+                        {"postal", vault.billing_zip}
                     }
                 };
                 return data;

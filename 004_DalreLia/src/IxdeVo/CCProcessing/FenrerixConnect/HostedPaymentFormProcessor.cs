@@ -186,12 +186,12 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
             HttpRequest request = HttpContext.Current?.Request;
             if (request != null)
             {
-                NameValueCollection buff = HttpUtility.ParseQueryString(request.Url.Query);
+                NameValueCollection queryString = HttpUtility.ParseQueryString(request.Url.Query);
 
-                string noteId = buff.Get("NoteId");
-                string docType = buff.Get("DocType");
-                string screenName = buff.Get("CompanyName");
-                string tranUID = buff.Get("TranUID");
+                string noteId = queryString.Get("NoteId");
+                string docType = queryString.Get("DocType");
+                string company = queryString.Get("CompanyName");
+                string tranUID = queryString.Get("TranUID");
 
                 if (docType != null)
                 {
@@ -207,9 +207,9 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                 {
                     queryDict.Add("TranUID", tranUIDGuid.ToString());
                 }
-                if (screenName != null)
+                if (company != null)
                 {
-                    queryDict.Add("CompanyName", screenName);
+                    queryDict.Add("CompanyName", company);
                 }
             }
             return queryDict;
@@ -228,9 +228,9 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
 				var customerPaymentMethod = DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt.UK.Find(graph, aRRegisterExt?.UsrCCProcessingCenterID ?? doc?.ProcessingCenterID, doc?.PaymentMethodID, customer?.BAccountID);
 				CustomerProcessingCenterID customerCCPID = PXSelect<CustomerProcessingCenterID, Where<CustomerProcessingCenterID.bAccountID, Equal<Required<CustomerProcessingCenterID.bAccountID>>, And<CustomerProcessingCenterID.cCProcessingCenterID, Equal<Required<CustomerProcessingCenterID.cCProcessingCenterID>>>>, OrderBy<Desc<CustomerProcessingCenterID.instanceID>>>.Select(graph, customer?.BAccountID, aRRegisterExt?.UsrCCProcessingCenterID ?? doc?.ProcessingCenterID);
 
-				Fenrerix.Wrappers.MiteNo.Objects.Contact p = null;
+				Fenrerix.Wrappers.MiteNo.Objects.Contact contact = null;
 				if (customerCCPID == null)
-					p = IxdeVoObj.fenrerixCon.CreateContact(IxdeVoObj.fenrerixCon.LocationID, customer.AcctCD, customer.AcctName);
+					contact = IxdeVoObj.fenrerixCon.CreateContact(IxdeVoObj.fenrerixCon.LocationID, customer.AcctCD, customer.AcctName);
 
 				var myLocationID = _Settings.FirstOrDefault(x => x.DetailID == "LocationID");
 				var myDevID = _Settings.FirstOrDefault(x => x.DetailID == "DevID");
@@ -247,7 +247,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
 				formData.Parameters = new Dictionary<string, string>()
 				{
 					["CPID"] = customer.AcctCD + "CCPID",
-					["ContactID"] = customerPaymentMethod?.CustomerCCPID ?? customerCCPID?.CustomerCCPID ?? inputData.CustomerData?.CustomerProfileID ?? p.id,
+					["ContactID"] = customerPaymentMethod?.CustomerCCPID ?? customerCCPID?.CustomerCCPID ?? inputData.CustomerData?.CustomerProfileID ?? contact.id,
 					["LocationID"] = myLocationID?.Value,
 					["DeveloperID"] = myDevID?.Value,
 					["UserApiKey"] = myUserApiKey?.Value,

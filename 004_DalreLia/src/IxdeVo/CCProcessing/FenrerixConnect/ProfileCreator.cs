@@ -54,7 +54,6 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
             // Only the part after the last underscore of the local customer id is used as the
             // customer key, so "X_C001" looks up "C001".
             Customer customer = Customer.UK.Find(customerMaint, cParams.LocalCustomerId.Split('_').Last());
-            VCPCustomerDNSCExt customerdataETC = customer?.GetExtension<VCPCustomerDNSCExt>();
 
             if (!string.IsNullOrWhiteSpace(tranProfile.CustomerProfileId) && customer != null)
             {
@@ -104,8 +103,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                     {
                         // A null contact or one without an id stops the whole process with this
                         // message.
-                        string txtMessage = "No Response from Gateway, please confirm settings in Processing Center";
-                        throw new PXException(txtMessage);
+                        throw new PXException(DalreLia.Descriptor.VCMessages.NoResponse);
                     }
 
                 }

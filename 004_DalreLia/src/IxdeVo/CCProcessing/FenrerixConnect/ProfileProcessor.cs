@@ -149,23 +149,23 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                     case "visa":
                         cdata.CardTypeCode = CCCardType.Visa;
                         cdata.CardType = "VIS";
-                        break; ;
+                        break;
                     case "mc":
                         cdata.CardTypeCode = CCCardType.Mastercard;
                         cdata.CardType = "MSC";
-                        break; ;
+                        break;
                     case "amex":
                         cdata.CardTypeCode = CCCardType.Amex;
                         cdata.CardType = "AME";
-                        break; ;
+                        break;
                     case "disc":
                         cdata.CardTypeCode = CCCardType.Discover;
                         cdata.CardType = "DSC";
-                        break; ;
+                        break;
                     default:
                         cdata.CardTypeCode = CCCardType.Other;
                         cdata.CardType = "OTH";
-                        break; ;
+                        break;
                 }
                 // Only the last four digits are returned as the card number.
                 cdata.CardNumber = accountVault.last_four;
@@ -188,12 +188,12 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
 
         public IEnumerable<CreditCardData> GetAllPaymentProfiles(string customerProfileId)
         {
-            List<CreditCardData> cparams = new List<CreditCardData>();
+            List<CreditCardData> cards = new List<CreditCardData>();
 
             // A null list from the gateway is treated as no stored cards.
-            var cardProfifle = IxdeVoObj.fenrerixCon.GetVaults(customerProfileId);
+            var vaults = IxdeVoObj.fenrerixCon.GetVaults(customerProfileId);
 
-            foreach (var cc in cardProfifle ?? new List<AccountVault>())
+            foreach (var cc in vaults ?? new List<AccountVault>())
             {
                 CreditCardData cdata = new CreditCardData
                 {
@@ -220,29 +220,29 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                     case "visa":
                         cdata.CardTypeCode = CCCardType.Visa;
                         cdata.CardType = "VIS";
-                        break; ;
+                        break;
                     case "mc":
                         cdata.CardTypeCode = CCCardType.Mastercard;
                         cdata.CardType = "MSC";
-                        break; ;
+                        break;
                     case "amex":
                         cdata.CardTypeCode = CCCardType.Amex;
                         cdata.CardType = "AME";
-                        break; ;
+                        break;
                     case "disc":
                         cdata.CardTypeCode = CCCardType.Discover;
                         cdata.CardType = "DSC";
-                        break; ;
+                        break;
                     default:
                         cdata.CardTypeCode = CCCardType.Other;
                         cdata.CardType = "OTH";
-                        break; ;
+                        break;
                 }
 
-                cparams.Add(cdata);
+                cards.Add(cdata);
             }
 
-            return cparams;
+            return cards;
         }
     }
 }

@@ -47,12 +47,12 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
 
             if (IxdeVoObj != null)
             {
-                string ProcessingCenter = GraphHelper.RowCast<CCProcessingCenterDetail>(
+                string processingCenterID = GraphHelper.RowCast<CCProcessingCenterDetail>(
                     PXSelect<CCProcessingCenterDetail,
                     Where<CCProcessingCenterDetail.detailID, Equal<Required<CCProcessingCenterDetail.detailID>>,
                     And<CCProcessingCenterDetail.value, Equal<Required<CCProcessingCenterDetail.value>>>>>.
                     Select(graph, "LocationID", Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(_Settings.FirstOrDefault(r => r.DetailID == "LocationID")?.Value ?? "")))).FirstOrDefault()?.ProcessingCenterID ?? "";
-                IxdeVoObj.ProcessingCenterID = ProcessingCenter;
+                IxdeVoObj.ProcessingCenterID = processingCenterID;
             }
         }
         public TransactionData GetTransaction(string transactionId)
@@ -111,7 +111,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                     // out-of-range value leaves SubmitTime unset.
                     transactionData.SubmitTime = new System.DateTime(1970, 1, 1).AddSeconds(transaction.created_ts ?? 0);
                 }
-                catch (Exception ex) { }
+                catch (Exception) { }
 
                 // The status tells approved sale, auth only, refund, void and decline apart.
                 switch ((Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID)transaction.status_id)
@@ -135,7 +135,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                     case Fenrerix.Wrappers.MiteNo.Constant.Enums.StatusID.Declined:
                         // For declines, the type comes from the plug-in's own stored record when
                         // there is one.
-                        ResetTranTrype(arTran, transactionData);
+                        ResetTranType(arTran, transactionData);
                         if (transactionData.Amount > 0)
                         {
                             //dont change tran type for update tasks
@@ -224,7 +224,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                 if (transactionData != null)
                 {
                     // The locally stored type replaces whatever type the gateway lookup inferred.
-                    ResetTranTrype(tran, transactionData);
+                    ResetTranType(tran, transactionData);
                     if (!string.IsNullOrWhiteSpace(searchParams?.PaymentProfileId))
                     {
                         if (transactionData.PaymentId == searchParams.PaymentProfileId)
@@ -247,7 +247,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
         /// Maps the plug-in's stored three-letter tran type to CCTranType; unknown codes become
         /// AuthorizeAndCapture. With no stored record the type is left untouched.
         /// </summary>
-        static void ResetTranTrype(ExternalTransaction tran, TransactionData inq)
+        static void ResetTranType(ExternalTransaction tran, TransactionData inq)
         {
             var ixdevoTran = VCPCCProcTran.PK.Find(PXGraph.CreateInstance<CCProcessingCenterMaint>(), tran?.TransactionID);
             if (ixdevoTran != null)

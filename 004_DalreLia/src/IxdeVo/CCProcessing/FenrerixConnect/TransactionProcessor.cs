@@ -82,7 +82,7 @@ namespace IxdeVo.CCProcessing.FenrerixConnect
                         transaction = IxdeVoObj.fenrerixCon.RunTokenCCSale(IxdeVoObj.fenrerixCon.LocationID, inputData.Amount, inputData.CardData.PaymentProfileID, inputData.TranUID?.ToString()?.Replace("-","") ?? $"{inputData.DocumentData.DocType}{inputData.DocumentData.DocRefNbr}");
                         break;
                     case CCTranType.AuthorizeOnly:
-                        transaction = IxdeVoObj.fenrerixCon.RunTokenCCAuthorize(IxdeVoObj.fenrerixCon.LocationID, inputData.Amount, inputData.CardData.PaymentProfileID, inputData.TranUID?.ToString()?.Replace("-", "").Replace("-", "") ?? $"{inputData.DocumentData.DocType}{inputData.DocumentData.DocRefNbr}");
+                        transaction = IxdeVoObj.fenrerixCon.RunTokenCCAuthorize(IxdeVoObj.fenrerixCon.LocationID, inputData.Amount, inputData.CardData.PaymentProfileID, inputData.TranUID?.ToString()?.Replace("-", "") ?? $"{inputData.DocumentData.DocType}{inputData.DocumentData.DocRefNbr}");
                         break;
                     // Capture-only runs the same token sale call as authorize-and-capture.
                     case CCTranType.CaptureOnly:

@@ -18,8 +18,7 @@ namespace IxdeVo.CCProcessing.V2
             _Settings = settingValues;
             IxdeVoObj = StaticObjects.CardConnect_V2_Initialize(PXGraph.CreateInstance<CCProcessingCenterMaint>(), _Settings);
 
-            bool results = IxdeVoObj.cardCon.TestCreds();
-            if (!results )
+            if (!IxdeVoObj.cardCon.TestCreds())
             {
                 if (!string.IsNullOrWhiteSpace(IxdeVoObj.cardCon.Error))
                 {
@@ -37,7 +36,7 @@ namespace IxdeVo.CCProcessing.V2
         /// <returns></returns>
         public IEnumerable<SettingsDetail> ExportSettings()
         {
-            var NewSetting = new List<SettingsDetail>()
+            return new List<SettingsDetail>()
             {
                 new SettingsDetail()
                 {
@@ -85,7 +84,6 @@ namespace IxdeVo.CCProcessing.V2
                     DefaultValue = false.ToString(),
                 },
             };
-            return NewSetting;
         }
         /// <summary>
         /// Validates the parameter values during the configuration process performed on the Customer Payment Methods (AR303010) form.

@@ -68,7 +68,7 @@ namespace IxdeVo.CCProcessing.V2
             var hostedFormData = new HostedFormData
             {
                 Token = CardConnTokenParams,
-                Caption = "Add Payment",
+                Caption = Messages.AddPayment,
                 Url = HostedURL,
                 Parameters = new Dictionary<string, string>
 				{
@@ -97,7 +97,7 @@ namespace IxdeVo.CCProcessing.V2
             var hostedFormData = new HostedFormData
             {
                 Token = CardConnTokenParams,
-                Caption = "Add Payment",
+                Caption = Messages.AddPayment,
                 Url = HostedURL,
                 Parameters = new Dictionary<string, string>
 				{
@@ -145,7 +145,7 @@ namespace IxdeVo.CCProcessing.V2
             var hostedFormData = new HostedFormData
             {
                 Token = CardConnTokenParams,
-                Caption = "Edit Payment",
+                Caption = Messages.EditPayment,
                 Url = HostedURL,
                 Parameters = new Dictionary<string, string>
 				{

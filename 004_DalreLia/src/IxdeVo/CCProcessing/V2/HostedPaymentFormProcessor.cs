@@ -221,8 +221,8 @@ namespace IxdeVo.CCProcessing.V2
             VCPBAccountDNSCExt custDNSC = customer != null ? PXCacheEx.GetExtension<DalreLia.DACExt.IxdeVoDoNotStoreCard.VCPBAccountDNSCExt>(customer) : null;
             VCPARRegister ARReg = ARPay != null ? PXCacheEx.GetExtension<DalreLia.DACExt.IxdeVoFeatures.VCPARRegister>(ARPay) : null;
             var Center = VCPCCProcessingCenter.PK.Find(arPaymentEntry, ARReg?.UsrCCProcessingCenterID ?? ARPay?.ProcessingCenterID);
-            var pluginName = Center?.ProcessingTypeName?.Contains("IxdeVo");
-            if (pluginName ?? false)
+            var isIxdeVoCenter = Center?.ProcessingTypeName?.Contains("IxdeVo");
+            if (isIxdeVoCenter ?? false)
             {
                 var CustPay = DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt.UK.Find(arPaymentEntry, ARReg?.UsrCCProcessingCenterID ?? ARPay?.ProcessingCenterID, ARPay?.PaymentMethodID, customer?.BAccountID);
                 string profileID = "";
@@ -234,8 +234,8 @@ namespace IxdeVo.CCProcessing.V2
                     {"name", bill?.DisplayName??customer.AcctName },
                     {"Email", bill?.EMail }
                 };
-                    int? acctCount = DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt.ProfileCount(arPaymentEntry, customer?.BAccountID, ARReg?.UsrCCProcessingCenterID);
-                    profileID = IxdeVoObj.cardCon.Profile("", "", custdatadict, acctCount)?.profileid;
+                    int? profileCount = DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt.ProfileCount(arPaymentEntry, customer?.BAccountID, ARReg?.UsrCCProcessingCenterID);
+                    profileID = IxdeVoObj.cardCon.Profile("", "", custdatadict, profileCount)?.profileid;
                 }
                 else
                 {
@@ -243,7 +243,7 @@ namespace IxdeVo.CCProcessing.V2
                 }
 
                 var paymentMethod = DalreLia.DACExt.IxdeVoFeatures.VCPPaymentMethod.PK.Find(arPaymentEntry, CustPay?.PaymentMethodID ?? ARPay?.PaymentMethodID);
-                var PayAdl = paymentMethod != null ? PXCache<PX.Objects.CA.PaymentMethod>.GetExtension<DalreLia.DACExt.IxdeVoFeatures.VCPPaymentMethod>(paymentMethod) : null;
+                var paymentMethodExt = paymentMethod != null ? PXCache<PX.Objects.CA.PaymentMethod>.GetExtension<DalreLia.DACExt.IxdeVoFeatures.VCPPaymentMethod>(paymentMethod) : null;
 
 
                 Dictionary<string, string> profileOnlyData = new Dictionary<string, string> {
@@ -258,7 +258,7 @@ namespace IxdeVo.CCProcessing.V2
                 { "Currency", inputData.CuryID },
                 { "DocType", inputData.DocumentData.DocType },
                 { "DocRefNbr", inputData.DocumentData.DocRefNbr },
-                { "IsACH", (((PayAdl?.UsrVCPIsACH) ?? false).ToString()) },
+                { "IsACH", (((paymentMethodExt?.UsrVCPIsACH) ?? false).ToString()) },
                 { "TranUID", inputData.TranUID.ToString() },
                 { "name", CleanString(customer.AcctName) },
                 { "merchid", IxdeVoObj.cardCon.MerchantId },

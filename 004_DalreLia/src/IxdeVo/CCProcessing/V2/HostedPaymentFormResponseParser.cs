@@ -20,24 +20,23 @@ namespace IxdeVo.CCProcessing.V2
         }
         public HostedFormResponse Parse(string input)
         {
-            string cType, amount, ccpirrb, docType, docRN, uid;
-            JToken Type = JObject.Parse(System.Text.Encoding.Default.GetString(HttpServerUtility.UrlTokenDecode(input)))["Token"];
+            string cType, amount, paymentProfileId, docType, docRefNbr, uid;
+            JToken token = JObject.Parse(System.Text.Encoding.Default.GetString(HttpServerUtility.UrlTokenDecode(input)))["Token"];
 
-            string[] data = Type.ToString().Split('-');
+            string[] data = token.ToString().Split('-');
 
             cType = JObject.Parse(System.Text.Encoding.Default.GetString(HttpServerUtility.UrlTokenDecode(input)))["Type"]?.ToString() ?? "";
             amount = JObject.Parse(System.Text.Encoding.Default.GetString(HttpServerUtility.UrlTokenDecode(input)))["Amount"]?.ToString() ?? "";
-            ccpirrb = string.Format("{0}~{1}", data[1], data[2]);
+            paymentProfileId = string.Format("{0}~{1}", data[1], data[2]);
             docType = JObject.Parse(System.Text.Encoding.Default.GetString(HttpServerUtility.UrlTokenDecode(input)))["DocType"].ToString();
-            docRN = JObject.Parse(System.Text.Encoding.Default.GetString(HttpServerUtility.UrlTokenDecode(input)))["DocRefNbr"].ToString();
+            docRefNbr = JObject.Parse(System.Text.Encoding.Default.GetString(HttpServerUtility.UrlTokenDecode(input)))["DocRefNbr"].ToString();
             uid = JObject.Parse(System.Text.Encoding.Default.GetString(HttpServerUtility.UrlTokenDecode(input)))["TranUID"].ToString();
             
-            var ret = new HostedFormResponse()
+            return new HostedFormResponse()
             {
                  TranID = string.Format("{0}-{1}-{2}-{3}-{4}-{5}-{6}"
-                                                    ,data[3], cType, amount, ccpirrb, docType, docRN, uid)
+                                                    ,data[3], cType, amount, paymentProfileId, docType, docRefNbr, uid)
             };
-            return ret;
         }
     }
 }

@@ -51,18 +51,18 @@ namespace IxdeVo.CCProcessing.V2
             // The transaction inquiry supplies the profile id, account id, token, expiry and name
             // used by every branch below.
             CardConnectResponse cardResponse = IxdeVoObj.cardCon.Inquire(transactionId);
-            PX.Objects.AR.CustomerMaint m =  PXGraph.CreateInstance<PX.Objects.AR.CustomerMaint>();
+            PX.Objects.AR.CustomerMaint graph =  PXGraph.CreateInstance<PX.Objects.AR.CustomerMaint>();
             // LocalCustomerId may carry a prefix joined by underscores; only the part after the
             // last '_' is taken as the customer key, so "X_C001" looks up "C001".
-            PX.Objects.AR.Customer customer = PX.Objects.AR.Customer.UK.Find(m, cParams.LocalCustomerId.Split('_').Last());
+            PX.Objects.AR.Customer customer = PX.Objects.AR.Customer.UK.Find(graph, cParams.LocalCustomerId.Split('_').Last());
             DalreLia.DACExt.IxdeVoDoNotStoreCard.VCPCustomerDNSCExt CurrentCustomerDNSCExt = customer?.GetExtension<DalreLia.DACExt.IxdeVoDoNotStoreCard.VCPCustomerDNSCExt>();
             if (!String.IsNullOrWhiteSpace(Ret.CustomerProfileId) && customer != null)
             {
-                PX.Objects.AR.CustomerPaymentMethod v = PXSelectBase<PX.Objects.AR.CustomerPaymentMethod,PXSelect<PX.Objects.AR.CustomerPaymentMethod, Where<PX.Objects.AR.CustomerPaymentMethod.customerCCPID, Equal<Required<PX.Objects.AR.CustomerPaymentMethod.customerCCPID >>>>.Config>.Select(m, cParams.PCCustomerId);
+                PX.Objects.AR.CustomerPaymentMethod customerPaymentMethod = PXSelectBase<PX.Objects.AR.CustomerPaymentMethod,PXSelect<PX.Objects.AR.CustomerPaymentMethod, Where<PX.Objects.AR.CustomerPaymentMethod.customerCCPID, Equal<Required<PX.Objects.AR.CustomerPaymentMethod.customerCCPID >>>>.Config>.Select(graph, cParams.PCCustomerId);
                 // The gateway profile from the transaction is kept only when the stored payment
                 // method with this customer profile id belongs to this customer; otherwise both
                 // ids are cleared so later steps create fresh ones.
-                if (v?.BAccountID == customer.BAccountID && !String.IsNullOrWhiteSpace(cardResponse.profileid))
+                if (customerPaymentMethod?.BAccountID == customer.BAccountID && !String.IsNullOrWhiteSpace(cardResponse.profileid))
                 {
                     Ret.CustomerProfileId = cardResponse.profileid;
                     // Payment profile ids take the form "profileid~acctid", for example "123~2".
@@ -78,10 +78,10 @@ namespace IxdeVo.CCProcessing.V2
             // only an explicit true skips reuse of a stored card.
             if (CurrentCustomerDNSCExt?.UsrDoNotStoreCreditCard != true)
             {
-                var processingCenterID = _Settings.FirstOrDefault(x => x.DetailID == "MerchantId")?.Value;
-                var processingCenter = DalreLia.DACExt.IxdeVoFeatures.VCPCCProcessingCenter.UK.Find(m,processingCenterID);
+                var merchantId = _Settings.FirstOrDefault(x => x.DetailID == "MerchantId")?.Value;
+                var processingCenter = DalreLia.DACExt.IxdeVoFeatures.VCPCCProcessingCenter.UK.Find(graph,merchantId);
                 var PaymentProfileSearch = DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt.TK.Find(
-                    m,
+                    graph,
                     processingCenter?.ProcessingCenterID,
                     DalreLia.Scopes.VCPPaymentMethodScope.GetPaymentMethod(),
                     customer?.BAccountID, 
@@ -90,24 +90,24 @@ namespace IxdeVo.CCProcessing.V2
                 if (PaymentProfileSearch != null)
                 {
                     Ret.CustomerProfileId = PaymentProfileSearch.CustomerCCPID;
-                    PX.Objects.AR.CustomerPaymentMethodDetail a = PX.Objects.AR.CustomerPaymentMethodDetail.PK.Find(m, PaymentProfileSearch.PMInstanceID, PaymentProfileSearch.PaymentMethodID, "CCPID");
-                    if(a != null)
+                    PX.Objects.AR.CustomerPaymentMethodDetail ccpidDetail = PX.Objects.AR.CustomerPaymentMethodDetail.PK.Find(graph, PaymentProfileSearch.PMInstanceID, PaymentProfileSearch.PaymentMethodID, "CCPID");
+                    if(ccpidDetail != null)
                     {
                         // A stored CCPID value holding '~' gives its first part as the customer
                         // profile id; without '~' the customer profile id from the stored method
                         // is kept and only the payment profile id is replaced.
-                        var split = a.Value.Split('~');
+                        var split = ccpidDetail.Value.Split('~');
                         if(split.Count() > 1)
                         {
                             Ret.CustomerProfileId = split.First();
                         }
-                        Ret.PaymentProfileId = a.Value;
+                        Ret.PaymentProfileId = ccpidDetail.Value;
                     }
                 }
             }
             // Processing center detail values are stored as Base64 of the UTF-16 bytes, so the
             // merchant id is encoded the same way before comparing.
-            CCProcessingCenterDetail processingCenterDetail = PXSelectBase<CCProcessingCenterDetail, PXSelect< CCProcessingCenterDetail, Where<CCProcessingCenterDetail.detailID, Equal<Required< CCProcessingCenterDetail.detailID>>, And< CCProcessingCenterDetail.value,Equal<Required< CCProcessingCenterDetail.value>>>>>.Config>.Select(m, new object[]
+            CCProcessingCenterDetail processingCenterDetail = PXSelectBase<CCProcessingCenterDetail, PXSelect< CCProcessingCenterDetail, Where<CCProcessingCenterDetail.detailID, Equal<Required< CCProcessingCenterDetail.detailID>>, And< CCProcessingCenterDetail.value,Equal<Required< CCProcessingCenterDetail.value>>>>>.Config>.Select(graph, new object[]
             {
                 "MerchantId",
                 Convert.ToBase64String(Encoding.Unicode.GetBytes(IxdeVoObj.cardCon.MerchantId))
@@ -126,7 +126,7 @@ namespace IxdeVo.CCProcessing.V2
                         { "name", cardResponse.name ?? ""},
                         { "Email", "" }
                     };
-                    int? profileCount = DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt.ProfileCount(m, customer?.BAccountID, processingCenterDetail.ProcessingCenterID);
+                    int? profileCount = DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt.ProfileCount(graph, customer?.BAccountID, processingCenterDetail.ProcessingCenterID);
                     ProfileResponse cardCreateProfile = IxdeVoObj.cardCon.Profile("", "", customerData, profileCount);
                     if (cardCreateProfile != null && cardCreateProfile.profileid != null)
                     {
@@ -134,7 +134,7 @@ namespace IxdeVo.CCProcessing.V2
                     }
                     else
                     {
-                        throw new PXException("No Response from Gateway, please confirm settings in Processing Center");
+                        throw new PXException(DalreLia.Descriptor.VCMessages.NoResponse);
                     }
                 }
                 if (!String.IsNullOrWhiteSpace(Ret.CustomerProfileId) && String.IsNullOrWhiteSpace(Ret.PaymentProfileId))
@@ -154,7 +154,7 @@ namespace IxdeVo.CCProcessing.V2
                         paymentMethodData.Add("expiry", cardResponse.expiry);
                         paymentMethodData.Add("account", cardResponse.token);
 
-                        int? profileCount = DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt.ProfileCount(m, customer?.BAccountID, processingCenterDetail.ProcessingCenterID);
+                        int? profileCount = DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt.ProfileCount(graph, customer?.BAccountID, processingCenterDetail.ProcessingCenterID);
 
                         ProfileResponse updateprofile = IxdeVoObj.cardCon.Profile(Ret.CustomerProfileId, "", paymentMethodData, profileCount);
                         if (updateprofile == null)

@@ -92,21 +92,21 @@ namespace IxdeVo.CCProcessing.V2
         /// <returns></returns>
         public string CreateCustomerProfile(CustomerData customerData)
         {
-            CustomerPaymentMethodMaint m = PXGraph.CreateInstance<CustomerPaymentMethodMaint>();
-            Customer acct = PXSelectBase<Customer, PXSelect<Customer, Where<Customer.acctCD, Equal<Required<Customer.acctCD>>>>.Config>.Select(m, new object[]
+            CustomerPaymentMethodMaint graph = PXGraph.CreateInstance<CustomerPaymentMethodMaint>();
+            Customer customer = PXSelectBase<Customer, PXSelect<Customer, Where<Customer.acctCD, Equal<Required<Customer.acctCD>>>>.Config>.Select(graph, new object[]
                 {
                     customerData.CustomerCD?.Split('_')?.Last()
                 });
 
             // Throws when the settings carry no MerchantId entry, unlike the FirstOrDefault lookup
             // in ProfileCreator.
-            var processingCenterID = _Settings.First(x => x.DetailID == "MerchantId").Value;
+            var merchantId = _Settings.First(x => x.DetailID == "MerchantId").Value;
             // Detail values are stored as Base64 of UTF-16 bytes, so the merchant id is encoded
             // before matching; the result is null when no center matches.
-            var processingCenterDetail = GraphHelper.RowCast<CCProcessingCenterDetail>(PXSelectBase<CCProcessingCenterDetail, PXSelect<CCProcessingCenterDetail, Where<CCProcessingCenterDetail.detailID, Equal<Required<CCProcessingCenterDetail.detailID>>, And<CCProcessingCenterDetail.value, Equal<Required< CCProcessingCenterDetail.value>>>>>.Config>.Select(m, new object[]
+            var processingCenterID = GraphHelper.RowCast<CCProcessingCenterDetail>(PXSelectBase<CCProcessingCenterDetail, PXSelect<CCProcessingCenterDetail, Where<CCProcessingCenterDetail.detailID, Equal<Required<CCProcessingCenterDetail.detailID>>, And<CCProcessingCenterDetail.value, Equal<Required< CCProcessingCenterDetail.value>>>>>.Config>.Select(graph, new object[]
             {
                 "MerchantId",
-                Convert.ToBase64String(Encoding.Unicode.GetBytes(processingCenterID))
+                Convert.ToBase64String(Encoding.Unicode.GetBytes(merchantId))
             })).FirstOrDefault<CCProcessingCenterDetail>()?.ProcessingCenterID;
 
             PXTrace.WriteInformation("CreateCustomer");
@@ -115,19 +115,19 @@ namespace IxdeVo.CCProcessing.V2
             // when no customer is found.
             if (String.IsNullOrWhiteSpace(customerData.CustomerName))
             {
-                customerData.CustomerName = acct?.AcctName ?? Guid.NewGuid().ToString();
+                customerData.CustomerName = customer?.AcctName ?? Guid.NewGuid().ToString();
             }
             Dictionary<string, string> customerDataDict = new Dictionary<string, string>();
             customerDataDict.Add("name", customerData.CustomerName);
             customerDataDict.Add("Email", customerData.Email);
-            int? profileCount = DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt.ProfileCount(m, acct?.BAccountID, processingCenterDetail);
+            int? profileCount = DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt.ProfileCount(graph, customer?.BAccountID, processingCenterID);
             ProfileResponse response = IxdeVoObj.cardCon.Profile("", "", customerDataDict, profileCount);
             if (response != null && response.profileid != null)
                 return response.profileid;
             else
             {
                 PXTrace.WriteInformation(IxdeVoObj.cardCon.Error);
-                throw new PXException("No Response from Gateway, please confirm settings in Processing Center");
+                throw new PXException(DalreLia.Descriptor.VCMessages.NoResponse);
             }
         }
 
@@ -231,9 +231,9 @@ namespace IxdeVo.CCProcessing.V2
         private void DeleteTempPMI(string customerProfileId)
         {
             PXTrace.WriteInformation("DeletePaymentMethod");
-            ProfileResponse updateprofile = IxdeVoObj.cardCon.ProfileDelete(customerProfileId, "1");
-            PXTrace.WriteInformation("Response: " + updateprofile?.ToString());
-            if (updateprofile == null || updateprofile.respstat != "A")
+            ProfileResponse deleteResponse = IxdeVoObj.cardCon.ProfileDelete(customerProfileId, "1");
+            PXTrace.WriteInformation("Response: " + deleteResponse?.ToString());
+            if (deleteResponse == null || deleteResponse.respstat != "A")
                 PXTrace.WriteInformation("DeletePaymentMethod Unsuccessful");
             else
                 PXTrace.WriteInformation("DeletePaymentMethod Successful");
@@ -281,46 +281,46 @@ namespace IxdeVo.CCProcessing.V2
             }
             ProfileGetResponse getProf = IxdeVoObj.cardCon.ProfileGet(customerProfileId, paymentProfileId.Split('~').Last());
 
-            CreditCardData retUn = new CreditCardData();
+            CreditCardData card = new CreditCardData();
 
             DateTime expiryDate;
             if (DateTime.TryParseExact(getProf?.expiry, "MMyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out expiryDate))
             {
-                retUn.CardExpirationDate = expiryDate.Year < 2000 ? expiryDate.AddYears(100) : expiryDate; // "yy" reads 30-99 as 19xx
+                card.CardExpirationDate = expiryDate.Year < 2000 ? expiryDate.AddYears(100) : expiryDate; // "yy" reads 30-99 as 19xx
             }
-            retUn.PaymentProfileID = customerProfileId + "~" + getProf?.acctid;
+            card.PaymentProfileID = customerProfileId + "~" + getProf?.acctid;
 
             // The second character of the token picks the card brand, for example '4' gives Visa;
             // an empty or missing token falls back to Other.
             switch(getProf?.token?[1] ?? '0')
             {
                 case '4':
-                    retUn.CardTypeCode = CCCardType.Visa;
-                    retUn.CardType = "VIS";
+                    card.CardTypeCode = CCCardType.Visa;
+                    card.CardType = "VIS";
                     break;
                 case '5':
-                    retUn.CardTypeCode = CCCardType.MasterCard;
-                    retUn.CardType = "MSC";
+                    card.CardTypeCode = CCCardType.MasterCard;
+                    card.CardType = "MSC";
                     break;
                 case '3':
-                    retUn.CardTypeCode = CCCardType.AmericanExpress;
-                    retUn.CardType = "AME";
+                    card.CardTypeCode = CCCardType.AmericanExpress;
+                    card.CardType = "AME";
                     break;
                 case '6':
-                    retUn.CardTypeCode = CCCardType.Discover;
-                    retUn.CardType = "DIS";
+                    card.CardTypeCode = CCCardType.Discover;
+                    card.CardType = "DIS";
                     break;
                 default:
-                    retUn.CardTypeCode = CCCardType.Other;
-                    retUn.CardType = "";
+                    card.CardTypeCode = CCCardType.Other;
+                    card.CardType = "";
                     break;
             }
 
             // Takes four characters starting at index 12 as the displayed digits, so a token
             // shorter than 16 characters throws.
-            retUn.CardNumber = getProf?.token?.Substring(12, 4) ?? "0000";
+            card.CardNumber = getProf?.token?.Substring(12, 4) ?? "0000";
 
-            retUn.AddressData = new AddressData
+            card.AddressData = new AddressData
             {
                 Address = getProf?.address,
                 City = getProf?.city,
@@ -332,7 +332,7 @@ namespace IxdeVo.CCProcessing.V2
             };
            
 
-            return retUn;
+            return card;
         }
 
         public IEnumerable<CreditCardData> GetAllPaymentProfiles(string customerProfileId)

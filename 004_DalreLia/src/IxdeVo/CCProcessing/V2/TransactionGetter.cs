@@ -214,7 +214,7 @@ namespace IxdeVo.CCProcessing.V2
                         {
                             // For a declined transaction the type comes from the stored
                             // transaction, and the amount is reported as positive.
-                            ResetTranTrype(tran, result);
+                            ResetTranType(tran, result);
                             if (result.Amount > 0)
                                 { }
                             else
@@ -259,8 +259,8 @@ namespace IxdeVo.CCProcessing.V2
                                                                                 TransactionSearchParams searchParams = null)
         {
             // The page of the search is taken from the customer's transactions, not from all of them.
-            var x = GetUnsettledTransactions(searchParams?.Limit > 0 ? new TransactionSearchParams { PaymentProfileId = searchParams.PaymentProfileId } : searchParams)?.Where(t => t.CustomerId == customerProfileId) ?? new List<TransactionData>();
-            return searchParams?.Limit > 0 ? x.Skip(searchParams.Offset).Take(searchParams.Limit).ToList() : x;
+            var transactions = GetUnsettledTransactions(searchParams?.Limit > 0 ? new TransactionSearchParams { PaymentProfileId = searchParams.PaymentProfileId } : searchParams)?.Where(t => t.CustomerId == customerProfileId) ?? new List<TransactionData>();
+            return searchParams?.Limit > 0 ? transactions.Skip(searchParams.Offset).Take(searchParams.Limit).ToList() : transactions;
         }
 
         /// <summary>
@@ -285,7 +285,7 @@ TransactionSearchParams searchParams = null)
                 {
                     // The type stored on the processing record replaces the type derived from the
                     // gateway status.
-                    ResetTranTrype(extTran, inq);
+                    ResetTranType(extTran, inq);
                     if (!(string.IsNullOrWhiteSpace(searchParams?.PaymentProfileId)))
                     {
                         if (inq.PaymentId == searchParams.PaymentProfileId)
@@ -308,7 +308,7 @@ TransactionSearchParams searchParams = null)
         /// Maps the stored three-letter transaction type to a CCTranType, with AuthorizeAndCapture
         /// for any unknown code. If no processing record is found, inq is left unchanged.
         /// </summary>
-        private static void ResetTranTrype(ExternalTransaction tran, TransactionData inq)
+        private static void ResetTranType(ExternalTransaction tran, TransactionData inq)
         {
             CCProcTran curTran = VCPCCProcTran.PK.Find(PXGraph.CreateInstance<CCProcessingCenterMaint>(), tran?.TransactionID);
             if (curTran != null)
