@@ -28,9 +28,8 @@ namespace DalreLia.OtherClasses
     {
         private static string MerchantId(PXGraph graph, string ProcessingCenterID)
         {
-            // Throws when the processing center has no MERCHANTID setting, since mid is then null.
-            var mid = VCPCCProcessingCenter.Settings(graph, ProcessingCenterID).FirstOrDefault(s => s.DetailID.ToUpper() == "MERCHANTID");
-            return mid.Value;
+            // Throws when the processing center has no MERCHANTID setting, since the lookup then returns null.
+            return VCPCCProcessingCenter.Settings(graph, ProcessingCenterID).FirstOrDefault(s => s.DetailID.ToUpper() == "MERCHANTID").Value;
         }
 
         /// <summary>
@@ -43,12 +42,12 @@ namespace DalreLia.OtherClasses
             var graph = PXGraph.CreateInstance<CCProcessingCenterMaint>();
             var boltObj = IxdeVoObject.bolt;
 
-            VCPBoltTerminal boltTerminalID = PXSelect<VCPBoltTerminal, Where<VCPBoltTerminal.hsn, Equal<Required<VCPBoltTerminal.hsn>>>>.Select(graph, TerminalID);
+            VCPBoltTerminal boltTerminal = PXSelect<VCPBoltTerminal, Where<VCPBoltTerminal.hsn, Equal<Required<VCPBoltTerminal.hsn>>>>.Select(graph, TerminalID);
 
             authCardResponse response = null;
             try
             {
-                boltObj.MerchantId = boltTerminalID.MerchantId;
+                boltObj.MerchantId = boltTerminal.MerchantId;
                 boltObj.SelectedHSN = TerminalID;
                 // The session must be connected before the date, user fields or charge are sent;
                 // the finally block always clears the display and disconnects.
@@ -62,7 +61,7 @@ namespace DalreLia.OtherClasses
 
                 // If the processing center is not found this is null and the following reads
                 // throw, ending in a null response.
-                var procCenterCP = procCenter != null ? PXCache<CCProcessingCenter>.GetExtension<VCPCCProcessingCenterCP>(procCenter) as VCPCCProcessingCenterCP : null;
+                var procCenterCP = procCenter != null ? PXCache<CCProcessingCenter>.GetExtension<VCPCCProcessingCenterCP>(procCenter) : null;
 
                 var add_sig  = procCenterCP.UsrIncludeSig ?? true;
                 var add_amt = procCenterCP.UsrIncludeAmountDisplay ?? true;
@@ -100,7 +99,7 @@ namespace DalreLia.OtherClasses
             var graph = PXGraph.CreateInstance<CCProcessingCenterMaint>();
             var fenrerixCon = IxdeVoObject.fenrerixCon;
 
-            VCPBoltTerminal boltTerminalID = PXSelect<VCPBoltTerminal, Where<VCPBoltTerminal.hsn, Equal<Required<VCPBoltTerminal.hsn>>>>.Select(graph, TerminalID);
+            VCPBoltTerminal boltTerminal = PXSelect<VCPBoltTerminal, Where<VCPBoltTerminal.hsn, Equal<Required<VCPBoltTerminal.hsn>>>>.Select(graph, TerminalID);
 
             Routertransaction response = null;
             try
@@ -110,14 +109,14 @@ namespace DalreLia.OtherClasses
                 {
                     // Dashes are stripped from TranUID, so a GUID-style ID is sent as 32 hex
                     // characters.
-                    response = fenrerixCon.RunTerminalCCRefund(fenrerixCon.LocationID, ContactID, Amount, boltTerminalID.Hsn,  TranUID.Replace("-", ""));
+                    response = fenrerixCon.RunTerminalCCRefund(fenrerixCon.LocationID, ContactID, Amount, boltTerminal.Hsn,  TranUID.Replace("-", ""));
                 }
                 else
                 {
                     if (TranType == CCTranType.AuthorizeAndCapture)
-                        response = fenrerixCon.RunTerminalCCSale(fenrerixCon.LocationID, ContactID, Amount, boltTerminalID.Hsn, TranUID.Replace("-", ""));
+                        response = fenrerixCon.RunTerminalCCSale(fenrerixCon.LocationID, ContactID, Amount, boltTerminal.Hsn, TranUID.Replace("-", ""));
                     else
-                        response = fenrerixCon.RunTerminalCCAuthorize(fenrerixCon.LocationID, ContactID, Amount, boltTerminalID.Hsn, TranUID.Replace("-", ""));
+                        response = fenrerixCon.RunTerminalCCAuthorize(fenrerixCon.LocationID, ContactID, Amount, boltTerminal.Hsn, TranUID.Replace("-", ""));
                 }
             }
             catch

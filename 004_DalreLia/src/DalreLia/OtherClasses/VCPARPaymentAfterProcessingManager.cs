@@ -30,11 +30,11 @@ namespace DalreLia.OtherClasses
 
             ARSetup arSetup = paymentGraph.arsetup.Current;
             VCPARSetupExt arSetupExt = arSetup?.GetExtension<VCPARSetupExt>();
-            bool? customerSettingAllowsPVDecline = arSetupExt?.UsrZeroDeclinePayment;
+            bool? zeroDeclinePayment = arSetupExt?.UsrZeroDeclinePayment;
 
             // A null setup, a missing extension or an unset flag all count as disabled, so nothing
             // is changed.
-            if (customerSettingAllowsPVDecline.GetValueOrDefault())
+            if (zeroDeclinePayment.GetValueOrDefault())
             {
                 // Capture-type transactions are judged by the capture-failed flag, authorize-only
                 // by the absence of authorization; other transaction types never zero anything.

@@ -15,9 +15,9 @@ namespace DalreLia.OtherClasses
     /// </summary>
     public static class StringCoalesceExtension
     {
-        public static string Coalesce(this string s1, string s2)
+        public static string Coalesce(this string value, string fallback)
         {
-            return string.IsNullOrWhiteSpace(s1) ? s2 : s1;
+            return string.IsNullOrWhiteSpace(value) ? fallback : value;
         }
     }
 

@@ -38,12 +38,11 @@ namespace DalreLia.OtherClasses
                 VCPBAccountDNSCExt baccountext = baccountRes?.GetExtension<VCPBAccountDNSCExt>();
 
                 // A missing extension or unset flag means the customer allows storage.
-                var customerDNSTemp = baccountext?.UsrDoNotStoreCreditCard ?? false;
-                var customerDNS = (bool)customerDNSTemp;
+                var customerDNS = baccountext?.UsrDoNotStoreCreditCard ?? false;
                 if (!customerDNS)
                 {
                     // Detail ID of the row that holds the processor token.
-                    string query = "TOKEN";
+                    string tokenDetailID = "TOKEN";
                     PXSelectJoin<CustomerPaymentMethodDetail,
                     InnerJoin<CustomerPaymentMethod,
                     On<CustomerPaymentMethod.paymentMethodID, Equal<CustomerPaymentMethodDetail.paymentMethodID>,
@@ -54,7 +53,7 @@ namespace DalreLia.OtherClasses
                         And<CustomerPaymentMethod.cCProcessingCenterID, Equal<Required<CustomerPaymentMethod.cCProcessingCenterID>>,
                         And<CustomerPaymentMethod.expirationDate, IsNotNull,
                             And<CustomerPaymentMethod.isActive, Equal<True>,
-                            And<CustomerPaymentMethodDetail.paymentMethodID, Equal<Required<CustomerPaymentMethodDetail.paymentMethodID>>>>>>>>>, OrderBy<Desc<CustomerPaymentMethod.createdDateTime>>> CptCurrentPPD =
+                            And<CustomerPaymentMethodDetail.paymentMethodID, Equal<Required<CustomerPaymentMethodDetail.paymentMethodID>>>>>>>>>, OrderBy<Desc<CustomerPaymentMethod.createdDateTime>>> tokenDetailSelect =
                             new PXSelectJoin<CustomerPaymentMethodDetail,
                                 InnerJoin<CustomerPaymentMethod,
                                     On<CustomerPaymentMethod.paymentMethodID, Equal<CustomerPaymentMethodDetail.paymentMethodID>,
@@ -69,7 +68,7 @@ namespace DalreLia.OtherClasses
                     // The value column is searched with the token encoded the same way it is
                     // stored, as Base64 of its UTF-16 bytes; the plain token would never match.
                     // With several matches the newest card is taken.
-                    CustomerPaymentMethodDetail tokenFound = (CustomerPaymentMethodDetail)CptCurrentPPD.Select(query, bAccountId, 
+                    CustomerPaymentMethodDetail tokenFound = (CustomerPaymentMethodDetail)tokenDetailSelect.Select(tokenDetailID, bAccountId, 
                                                                                                                 Convert.ToBase64String(Encoding.Unicode.GetBytes(token)), 
                                                                                                                 processingCenterID, 
                                                                                                                 PaymentMethodID);
@@ -82,7 +81,7 @@ namespace DalreLia.OtherClasses
                         Where<CustomerPaymentMethodDetail.detailID, Equal<Required<CustomerPaymentMethodDetail.detailID>>,
                         And<CustomerPaymentMethod.bAccountID, Equal<Required<CustomerPaymentMethod.bAccountID>>,
                             And<CustomerPaymentMethodDetail.pMInstanceID, Equal<Required<CustomerPaymentMethodDetail.pMInstanceID>>,
-                            And<CustomerPaymentMethodDetail.paymentMethodID, Equal<Required<CustomerPaymentMethodDetail.paymentMethodID>>>>>>, OrderBy<Desc<CustomerPaymentMethod.createdDateTime>>> CptPPD2 =
+                            And<CustomerPaymentMethodDetail.paymentMethodID, Equal<Required<CustomerPaymentMethodDetail.paymentMethodID>>>>>>, OrderBy<Desc<CustomerPaymentMethod.createdDateTime>>> profileDetailSelect =
                                 new PXSelectJoin<CustomerPaymentMethodDetail,
                                     InnerJoin<CustomerPaymentMethod,
                                         On<CustomerPaymentMethod.paymentMethodID, Equal<CustomerPaymentMethodDetail.paymentMethodID>,
@@ -93,7 +92,7 @@ namespace DalreLia.OtherClasses
                                             And<CustomerPaymentMethodDetail.paymentMethodID, Equal<Required<CustomerPaymentMethodDetail.paymentMethodID>>>>>>, OrderBy<Desc<CustomerPaymentMethod.createdDateTime>>>(newGraph);
                         // Reads the card-number detail of the same payment method instance to
                         // confirm the card was collected fully.
-                        CustomerPaymentMethodDetail cardNumberTokenFound = (CustomerPaymentMethodDetail)CptPPD2.Select("CCPID", bAccountId, tokenFound.PMInstanceID, PaymentMethodID);
+                        CustomerPaymentMethodDetail cardNumberTokenFound = (CustomerPaymentMethodDetail)profileDetailSelect.Select("CCPID", bAccountId, tokenFound.PMInstanceID, PaymentMethodID);
                         // A value ending in "~" marks a card not collected correctly and it is
                         // rejected; a missing detail or value is accepted.
                         var isAnActiveCollectedCorrectly = !(cardNumberTokenFound?.Value?.EndsWith("~") ?? false);
@@ -101,12 +100,11 @@ namespace DalreLia.OtherClasses
                         {
                             PXSelect<CustomerPaymentMethod, Where<CustomerPaymentMethod.paymentMethodID, Equal<Required<CustomerPaymentMethod.paymentMethodID>>,
                                     And<CustomerPaymentMethod.pMInstanceID, Equal<Required<CustomerPaymentMethod.pMInstanceID>>>>, OrderBy<Desc<CustomerPaymentMethod.createdDateTime>>>
-                                    CptPPD3 = new PXSelect<CustomerPaymentMethod, Where<CustomerPaymentMethod.paymentMethodID, Equal<Required<CustomerPaymentMethod.paymentMethodID>>,
+                                    cardSelect = new PXSelect<CustomerPaymentMethod, Where<CustomerPaymentMethod.paymentMethodID, Equal<Required<CustomerPaymentMethod.paymentMethodID>>,
                                     And<CustomerPaymentMethod.pMInstanceID, Equal<Required<CustomerPaymentMethod.pMInstanceID>>>>, OrderBy<Desc<CustomerPaymentMethod.createdDateTime>>>(newGraph);
                             // Loads the card record itself from the token's payment method and
                             // instance, because the earlier queries return detail rows.
-                            CustomerPaymentMethod PPDRes = (CustomerPaymentMethod)CptPPD3.Select(tokenFound.PaymentMethodID, tokenFound.PMInstanceID);
-                            return PPDRes;
+                            return (CustomerPaymentMethod)cardSelect.Select(tokenFound.PaymentMethodID, tokenFound.PMInstanceID);
                         }
                     }
                 }

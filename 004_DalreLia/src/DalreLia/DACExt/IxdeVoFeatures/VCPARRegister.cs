@@ -285,8 +285,7 @@ namespace DalreLia.DACExt.IxdeVoFeatures
 				// When several centers share a merchant ID, the first matching row is used.
 				var localCCProcessingCenterDetail = (PX.Objects.CA.CCProcessingCenterDetail)PXSelect<PX.Objects.CA.CCProcessingCenterDetail, Where<PX.Objects.CA.CCProcessingCenterDetail.detailID, Equal<Required<PX.Objects.CA.CCProcessingCenterDetail.detailID>>, And<PX.Objects.CA.CCProcessingCenterDetail.value, Equal<Required<PX.Objects.CA.CCProcessingCenterDetail.value>>>>>.Select(graph, "MERCHANTID", Convert.ToBase64String(System.Text.UnicodeEncoding.Unicode.GetBytes(MerchantID)));
 				// If no detail matches, the select returns null and so does the lookup.
-				PX.Objects.CA.CCProcessingCenter ccProcessingCenter = VCPCCProcessingCenter.PK.Find(graph, localCCProcessingCenterDetail?.ProcessingCenterID);
-				return ccProcessingCenter;
+				return VCPCCProcessingCenter.PK.Find(graph, localCCProcessingCenterDetail?.ProcessingCenterID);
 			}
 		}
 		#endregion

@@ -56,9 +56,8 @@ namespace DalreLia.DACExt.IxdeVoFeatures
         /// </summary>
         public static int? ProfileCount(PXGraph graph, int? baccountID, string processingCenterID)
         {
-            PXResultset<CustomerProcessingCenterID> CustomerProcessingCenterRecords = PXSelect<CustomerProcessingCenterID, Where<CustomerProcessingCenterID.bAccountID, Equal<Required<CustomerProcessingCenterID.bAccountID>>,
-                And<CustomerProcessingCenterID.cCProcessingCenterID, Equal<Required<CustomerProcessingCenterID.cCProcessingCenterID>>>>>.Select(graph, baccountID, processingCenterID);
-            return CustomerProcessingCenterRecords.Count;
+            return PXSelect<CustomerProcessingCenterID, Where<CustomerProcessingCenterID.bAccountID, Equal<Required<CustomerProcessingCenterID.bAccountID>>,
+                And<CustomerProcessingCenterID.cCProcessingCenterID, Equal<Required<CustomerProcessingCenterID.cCProcessingCenterID>>>>>.Select(graph, baccountID, processingCenterID).Count;
         }
         #endregion
 

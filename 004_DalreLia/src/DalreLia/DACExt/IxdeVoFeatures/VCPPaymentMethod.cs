@@ -55,8 +55,7 @@ namespace DalreLia.DACExt.IxdeVoFeatures
                 CustomerPaymentMethodDetail pmCPMDetail = PXSelect<CustomerPaymentMethodDetail,
                     Where<CustomerPaymentMethodDetail.detailID, Equal<Required<CustomerPaymentMethodDetail.detailID>>, And<CustomerPaymentMethodDetail.value, Equal<Required<CustomerPaymentMethodDetail.value>>>>>.Select
                     (graph, "CCPID", Convert.ToBase64String(Encoding.Unicode.GetBytes(ProfileID)));
-                PaymentMethod pm = PK.Find(graph, pmCPMDetail?.PaymentMethodID);
-                return pm;
+                return PK.Find(graph, pmCPMDetail?.PaymentMethodID);
             }
         }
         #endregion

@@ -42,8 +42,8 @@ namespace DalreLia.GraphExt.CardPresent
 				row_cp.UsrSelectedTerminal = null;
 				row.PMInstanceID = null; // Used for credit card
 				e.Cache.SetValueExt<VCPARPaymentCP.usrSelectedTerminal>(row, null);
-				e.Cache.RaiseFieldDefaulting<ARPayment.pMInstanceID>(row, out object v);
-				e.Cache.SetValueExt<ARPayment.pMInstanceID>(row, v);
+				e.Cache.RaiseFieldDefaulting<ARPayment.pMInstanceID>(row, out object newValue);
+				e.Cache.SetValueExt<ARPayment.pMInstanceID>(row, newValue);
 			}
 		}
 		protected void ARPayment_UsrSelectedTerminal_FieldSelecting(PXCache sender, PXFieldSelectingEventArgs e)
@@ -101,32 +101,32 @@ namespace DalreLia.GraphExt.CardPresent
 				var row = e.Row;
 				if (row != null)
 				{
-					ARPayment row_cp = (ARPayment)row;
-					var r = row_cp.GetExtension<VCPARPaymentCP>();
+					ARPayment payment = (ARPayment)row;
+					var row_cp = payment.GetExtension<VCPARPaymentCP>();
 
-					if (row_cp.DocType == "REF" && !string.IsNullOrWhiteSpace(row_cp.ProcessingCenterID))
+					if (payment.DocType == "REF" && !string.IsNullOrWhiteSpace(payment.ProcessingCenterID))
 					{
-						if (!string.IsNullOrWhiteSpace(r.UsrSelectedTerminal) && r.UsrSelectedTerminal != "xxx")
+						if (!string.IsNullOrWhiteSpace(row_cp.UsrSelectedTerminal) && row_cp.UsrSelectedTerminal != "xxx")
 						{
-							row_cp.IsCCPayment = true;
-							sender.SetValueExt<ARPayment.isCCPayment>(row_cp, row_cp.IsCCPayment);
-							row_cp.PMInstanceID = 0; // Used for credit card
-							sender.SetValueExt<ARPayment.pMInstanceID>(row_cp, row_cp.PMInstanceID);
+							payment.IsCCPayment = true;
+							sender.SetValueExt<ARPayment.isCCPayment>(payment, payment.IsCCPayment);
+							payment.PMInstanceID = 0; // Used for credit card
+							sender.SetValueExt<ARPayment.pMInstanceID>(payment, payment.PMInstanceID);
 							// A terminal refund is not tied to an earlier card transaction, so the
 							// refund-of-transaction flag is cleared.
-							sender.SetValue<ARPayment.cCTransactionRefund>(row_cp, false);
+							sender.SetValue<ARPayment.cCTransactionRefund>(payment, false);
 						}
 						else
 						{
 							// Choosing no terminal or "xxx" keeps the card payment but puts back
 							// the default card profile.
-							row_cp.IsCCPayment = true;
-							sender.SetValueExt<ARPayment.isCCPayment>(row_cp, row_cp.IsCCPayment);
-							row_cp.PMInstanceID = null; // Used for credit card
-							if (row_cp.PMInstanceID == null)
+							payment.IsCCPayment = true;
+							sender.SetValueExt<ARPayment.isCCPayment>(payment, payment.IsCCPayment);
+							payment.PMInstanceID = null; // Used for credit card
+							if (payment.PMInstanceID == null)
 							{
-								sender.RaiseFieldDefaulting<ARPayment.pMInstanceID>(row_cp, out object pMInstanceID);
-								sender.SetValue<ARPayment.pMInstanceID>(row_cp, pMInstanceID);
+								sender.RaiseFieldDefaulting<ARPayment.pMInstanceID>(payment, out object pMInstanceID);
+								sender.SetValue<ARPayment.pMInstanceID>(payment, pMInstanceID);
 							}
 						}
 					}

@@ -106,18 +106,18 @@ namespace DalreLia.GraphExt.CardPresent
                     {
                         if (row.PMInstanceID == 0)
                         {
-                            throw new PXException("Select Existing or Create New Card");
+                            throw new PXException(Descriptor.Messages.SelectCard);
                         }
                     }
                 }
                 else
                 {
-                    throw new PXException("Credit Card transaction amount must be greater than $0.00");
+                    throw new PXException(Descriptor.Messages.ZeroDollarError);
                 }
             }
             else
             {
-                throw new PXException("Please save order before processing.");
+                throw new PXException(Descriptor.Messages.SaveOrder);
             }
             return (baseMethod != null) ? baseMethod(adapter) : adapter.Get();
         }
@@ -134,18 +134,15 @@ namespace DalreLia.GraphExt.CardPresent
 
         public string AuthKey(string ProcessingCenterID)
         {
-            var pcd = Settings(ProcessingCenterID).FirstOrDefault(s => s.DetailID.ToUpper() == "AUTHKEY");
-            return pcd.Value;
+            return Settings(ProcessingCenterID).FirstOrDefault(s => s.DetailID.ToUpper() == "AUTHKEY").Value;
         }
         public string BoltUrl(string ProcessingCenterID)
         {
-            var pcd = Settings(ProcessingCenterID).FirstOrDefault(s => s.DetailID.ToUpper() == "BOLTURL");
-            return pcd.Value;
+            return Settings(ProcessingCenterID).FirstOrDefault(s => s.DetailID.ToUpper() == "BOLTURL").Value;
         }
         public string MerchantId(string ProcessingCenterID)
         {
-            var pcd = Settings(ProcessingCenterID).FirstOrDefault(s => s.DetailID.ToUpper() == "MERCHANTID");
-            return pcd.Value;
+            return Settings(ProcessingCenterID).FirstOrDefault(s => s.DetailID.ToUpper() == "MERCHANTID").Value;
         }
         public static void processCardPresentCardConnect(ARPayment row, int? CashAccountID, bool capture)
         {
@@ -182,7 +179,7 @@ namespace DalreLia.GraphExt.CardPresent
                 }
                 if (r != null)
                 {
-                    var doc = row.PaymentMethodID;
+                    var paymentMethodID = row.PaymentMethodID;
                     var pg = PXGraph.CreateInstance<CCPaymentProcessingGraph>();
                     var tran = new TranRecordData
                     {
@@ -204,8 +201,8 @@ namespace DalreLia.GraphExt.CardPresent
                         case "C": tran.TranStatus = "DEC"; break;
                         default: tran.TranStatus = "ERR"; break;
                     }
-                    if (doc != row.PaymentMethodID)
-                        row.PaymentMethodID = doc;
+                    if (paymentMethodID != row.PaymentMethodID)
+                        row.PaymentMethodID = paymentMethodID;
                     if (row.PMInstanceID == 0)
                         row.PMInstanceID = null;
                     if (!row.CashAccountID.HasValue)
@@ -333,8 +330,8 @@ namespace DalreLia.GraphExt.CardPresent
             if (row != null)
             {
                 VCPARPaymentCP rowCP = PXCache<ARPayment>.GetExtension<VCPARPaymentCP>(row);
-                var proccenterpaya = StaticObjects.FenrerixConnect_V2_Initialize(graph, VCPCCProcessingCenter.Settings2(graph, row.ProcessingCenterID));
-                Client fenrerixCon = proccenterpaya?.fenrerixCon;
+                var ixdeVoObj = StaticObjects.FenrerixConnect_V2_Initialize(graph, VCPCCProcessingCenter.Settings2(graph, row.ProcessingCenterID));
+                Client fenrerixCon = ixdeVoObj?.fenrerixCon;
                 var boltTerminal = (VCPBoltTerminal)PXSelect<VCPBoltTerminal, Where<VCPBoltTerminal.hsn, Equal<Required<VCPBoltTerminal.hsn>>>>.Select(graph, rowCP.UsrSelectedTerminal);
                 Routertransaction r = null;
                 try
@@ -358,7 +355,7 @@ namespace DalreLia.GraphExt.CardPresent
                 catch (Exception ex) { throw new PXException(ex.Message); }
                 if (r != null)
                 {
-                    var doc = row.PaymentMethodID;
+                    var paymentMethodID = row.PaymentMethodID;
                     var pg = PXGraph.CreateInstance<CCPaymentProcessingGraph>();
                     var tran = new TranRecordData
                     {
@@ -377,8 +374,8 @@ namespace DalreLia.GraphExt.CardPresent
                         case Enums.StatusID.Declined: tran.TranStatus = "DEC"; break;
                         default: tran.TranStatus = "APR"; break;
                     }
-                    if (doc != row.PaymentMethodID)
-                        row.PaymentMethodID = doc;
+                    if (paymentMethodID != row.PaymentMethodID)
+                        row.PaymentMethodID = paymentMethodID;
                     if (row.PMInstanceID == 0)
                         row.PMInstanceID = null;
                     if (!row.CashAccountID.HasValue)

@@ -64,8 +64,7 @@ namespace DalreLia.GraphExt.CardPresent
 			{
 				// The detail ID match ignores case here, unlike LocationId, which needs the exact
 				// "LocationID" spelling.
-				CCProcessingCenterDetail merchId = Base.Details.Select().RowCast<CCProcessingCenterDetail>().FirstOrDefault(s => s.DetailID.ToUpper() == "MERCHANTID");
-				return merchId.Value;
+				return Base.Details.Select().RowCast<CCProcessingCenterDetail>().FirstOrDefault(s => s.DetailID.ToUpper() == "MERCHANTID").Value;
 			}
 		}
 
@@ -73,8 +72,7 @@ namespace DalreLia.GraphExt.CardPresent
 		{
 			get
 			{
-				CCProcessingCenterDetail merchId = Base.Details.Select().RowCast<CCProcessingCenterDetail>().FirstOrDefault(s => s.DetailID == "LocationID");
-				return merchId.Value;
+				return Base.Details.Select().RowCast<CCProcessingCenterDetail>().FirstOrDefault(s => s.DetailID == "LocationID").Value;
 			}
 		}
 		#endregion
@@ -102,7 +100,7 @@ namespace DalreLia.GraphExt.CardPresent
 		protected static void RefreshTerms(string ProcessingCenterID)
 		{
 			CCProcessingCenterMaint g = PXGraph.CreateInstance<CCProcessingCenterMaint>();
-			VCPCCProcessingCenterMaintCP graph = g.GetExtension<VCPCCProcessingCenterMaintCP>();
+			VCPCCProcessingCenterMaintCP maintExt = g.GetExtension<VCPCCProcessingCenterMaintCP>();
 			g.ProcessingCenter.Current = g.ProcessingCenter.Search<CCProcessingCenter.processingCenterID>(ProcessingCenterID);
 
 			CCProcessingCenter pc = g.ProcessingCenter.Current;
@@ -111,20 +109,20 @@ namespace DalreLia.GraphExt.CardPresent
 			// neither branch only saves.
 			if (pc.ProcessingTypeName.Contains("CardConnect"))
 			{
-				var ko = StaticObjects.CardConnect_V2_Initialize(g, VCPCCProcessingCenter.Settings2(g, pc.ProcessingCenterID));
-				Bolt bolt = ko?.bolt;
+				var ixdeVoObj = StaticObjects.CardConnect_V2_Initialize(g, VCPCCProcessingCenter.Settings2(g, pc.ProcessingCenterID));
+				Bolt bolt = ixdeVoObj?.bolt;
 
 				bolt.UpdateDevices();
 				var r = bolt?.Devices ?? new List<string>(); ;
 
 				// This select loads the current terminals into the cache, so the Search calls
 				// below find rows already on file.
-				graph.Terms.Select();
+				maintExt.Terms.Select();
 
 				foreach (var s in r)
 				{
 					PXTrace.WriteInformation("Checking HSN {0}", s);
-					var count = graph.Terms.Search<VCPBoltTerminal.hsn>(s).Count;
+					var count = maintExt.Terms.Search<VCPBoltTerminal.hsn>(s).Count;
 					PXTrace.WriteInformation("HSN Count {0}", count);
 					// Only HSNs not already stored are inserted; existing terminals keep their
 					// names and other values.
@@ -135,7 +133,7 @@ namespace DalreLia.GraphExt.CardPresent
 							ProcessingCenterID = ProcessingCenterID,
 							Hsn = s,
 							Name = s,
-							MerchantId = graph.MerchantId,
+							MerchantId = maintExt.MerchantId,
 							CreatedByID = g.Accessinfo.UserID,
 							LastModifiedByID = g.Accessinfo.UserID,
 							CreatedByScreenID = g.Accessinfo.ScreenID,
@@ -144,8 +142,7 @@ namespace DalreLia.GraphExt.CardPresent
 							LastModifiedDateTime = DateTime.Now,
 							Noteid = Guid.NewGuid()
 						};
-						var i = graph.Terms.Insert(vcpBoltTerminal);
-						if (i != null)
+						if (maintExt.Terms.Insert(vcpBoltTerminal) != null)
 						{
 							PXTrace.WriteInformation("Adding HSN {0}", s);
 							// Each new terminal is saved right away, so one terminal that later
@@ -161,31 +158,31 @@ namespace DalreLia.GraphExt.CardPresent
 
 				// After adding, any stored terminal whose HSN the gateway no longer reports is
 				// removed; the deletes persist at the final save.
-				var l = graph.Terms.Select().RowCast<VCPBoltTerminal>().ToList();
+				var l = maintExt.Terms.Select().RowCast<VCPBoltTerminal>().ToList();
 				foreach (VCPBoltTerminal term in l)
 				{
 					if (r.Where(s => s == term.Hsn).Count() == 0)
 					{
 						PXTrace.WriteInformation("Removing HSN {0}", term.Hsn);
-						graph.Terms.Delete(term);
+						maintExt.Terms.Delete(term);
 					}
 				}
 			}
 			else if (pc.ProcessingTypeName.Contains("FenrerixConnect"))
             {
-				var ko = StaticObjects.FenrerixConnect_V2_Initialize(g, VCPCCProcessingCenter.Settings2(g, pc.ProcessingCenterID));
-				Client client = ko?.fenrerixCon;
+				var ixdeVoObj = StaticObjects.FenrerixConnect_V2_Initialize(g, VCPCCProcessingCenter.Settings2(g, pc.ProcessingCenterID));
+				Client client = ixdeVoObj?.fenrerixCon;
 
 				// Terminals come from the location whose id matches the LocationID detail;
 				// FenrerixConnect terminals use their id as the HSN and their title as the name.
-				var r = client?.GetLocationInfo()?.locationinfos.FirstOrDefault(loc => loc.id == graph.LocationId)?.terminals;
+				var r = client?.GetLocationInfo()?.locationinfos.FirstOrDefault(loc => loc.id == maintExt.LocationId)?.terminals;
 
-				graph.Terms.Select();
+				maintExt.Terms.Select();
 
 				foreach (var s in r)
 				{
 					PXTrace.WriteInformation("Checking HSN {0}", s.id);
-					var count = graph.Terms.Search<VCPBoltTerminal.hsn>(s.id).Count;
+					var count = maintExt.Terms.Search<VCPBoltTerminal.hsn>(s.id).Count;
 					PXTrace.WriteInformation("HSN Count {0}", count);
 					if (count == 0)
 					{
@@ -194,7 +191,7 @@ namespace DalreLia.GraphExt.CardPresent
 							ProcessingCenterID = ProcessingCenterID,
 							Hsn = s.id,
 							Name = s.title,
-							MerchantId = graph.LocationId,
+							MerchantId = maintExt.LocationId,
 							CreatedByID = g.Accessinfo.UserID,
 							LastModifiedByID = g.Accessinfo.UserID,
 							CreatedByScreenID = g.Accessinfo.ScreenID,
@@ -203,8 +200,7 @@ namespace DalreLia.GraphExt.CardPresent
 							LastModifiedDateTime = DateTime.Now,
 							Noteid = Guid.NewGuid()
 						};
-						var i = graph.Terms.Insert(vcpBoltTerminal);
-						if (i != null)
+						if (maintExt.Terms.Insert(vcpBoltTerminal) != null)
 						{
 							PXTrace.WriteInformation("Adding HSN {0}", s.id);
 							g.Actions.PressSave();
@@ -216,13 +212,13 @@ namespace DalreLia.GraphExt.CardPresent
 					}
 				}
 
-				var l = graph.Terms.Select().RowCast<VCPBoltTerminal>().ToList();
+				var l = maintExt.Terms.Select().RowCast<VCPBoltTerminal>().ToList();
 				foreach (VCPBoltTerminal term in l)
 				{
 					if (r.Where(s => s.id == term.Hsn).Count() == 0)
 					{
 						PXTrace.WriteInformation("Removing HSN {0}", term.Hsn);
-						graph.Terms.Delete(term);
+						maintExt.Terms.Delete(term);
 					}
 				}
 			}
@@ -319,7 +315,7 @@ namespace DalreLia.GraphExt.CardPresent
 				{
 					var processingCenter = TermOptions.Current;
 					var processingCenterExtension = processingCenter.GetExtension<VCPCCProcessingCenterCP>();
-					var tempVal = new object();
+					object tempVal;
 
 					if (!processingCenterExtension.UsrConfirmAmount.HasValue)
 					{

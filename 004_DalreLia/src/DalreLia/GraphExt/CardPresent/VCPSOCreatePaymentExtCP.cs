@@ -117,8 +117,8 @@ namespace DalreLia.GraphExt.CardPresent
                 if (row.IsRefund == true)
                 {
                     var ext = row.GetExtension<VCPSOQuickPaymentCP>();
-                    PaymentMethod pmExt = SelectFrom<PaymentMethod>.Where<PaymentMethod.paymentMethodID.IsEqual<@P.AsString>>.View.Select(Base, row.PaymentMethodID);
-                    if (pmExt?.ARIsProcessingRequired == true)
+                    PaymentMethod paymentMethod = SelectFrom<PaymentMethod>.Where<PaymentMethod.paymentMethodID.IsEqual<@P.AsString>>.View.Select(Base, row.PaymentMethodID);
+                    if (paymentMethod?.ARIsProcessingRequired == true)
                     {
                         // A profile ID of 0 marks the refund as going through the terminal rather
                         // than a stored card.
@@ -172,8 +172,8 @@ namespace DalreLia.GraphExt.CardPresent
             CreatePaymentDelegate baseMethod)
         {
             var quickPaymentExt = quickPayment.GetExtension<VCPSOQuickPaymentCP>();
-            var ext = baseMethod(quickPayment, document, paymentType);
-            var aRPayment = ext.Document.Current;
+            var paymentEntry = baseMethod(quickPayment, document, paymentType);
+            var aRPayment = paymentEntry.Document.Current;
             if (quickPayment.IsRefund == true)
             {
                 var aRPaymentExt = aRPayment.GetExtension<VCPARPaymentCP>();
@@ -190,7 +190,7 @@ namespace DalreLia.GraphExt.CardPresent
 
                 aRPayment.CashAccountID = quickPayment.CashAccountID;
             }
-            return ext;
+            return paymentEntry;
         }
 
         #endregion
@@ -214,12 +214,12 @@ namespace DalreLia.GraphExt.CardPresent
                             And<VCPDefaultBoltTerminal.cCProcessingCenter.IsEqual<@P.AsString>>>.View
                         .Select(Base, Base.Accessinfo.UserID, row.ProcessingCenterID);
 
-                    PaymentMethod pmETh = SelectFrom<PaymentMethod>.Where<PaymentMethod.paymentMethodID.IsEqual<@P.AsString>>.View
+                    PaymentMethod paymentMethod = SelectFrom<PaymentMethod>.Where<PaymentMethod.paymentMethodID.IsEqual<@P.AsString>>.View
                         .Select(base.Base, row.PaymentMethodID);
-                    var prcExt = pmETh?.GetExtension<VCPPaymentMethodCP>();
+                    var paymentMethodExt = paymentMethod?.GetExtension<VCPPaymentMethodCP>();
                     // The default terminal is used only when no card profile is chosen (null or 0)
                     // and the payment method allows card-present use.
-                    if (term != null && prcExt?.UsrIsAvailForCardPresent == true && (row.PMInstanceID is null || row.PMInstanceID == 0))
+                    if (term != null && paymentMethodExt?.UsrIsAvailForCardPresent == true && (row.PMInstanceID is null || row.PMInstanceID == 0))
                     {
                         // The inequality guards keep SetValueExt from firing again when the value
                         // already matches, which would loop through this handler.
@@ -268,8 +268,8 @@ namespace DalreLia.GraphExt.CardPresent
                     ext.UsrSelectedTerminal = null;
                     // The profile is cleared before defaulting so the default is computed fresh
                     // rather than kept from the old center.
-                    e.Cache.RaiseFieldDefaulting<SOQuickPayment.pMInstanceID>(row, out object returanVal);
-                    e.Cache.SetValueExt<SOQuickPayment.pMInstanceID>(row, returanVal);
+                    e.Cache.RaiseFieldDefaulting<SOQuickPayment.pMInstanceID>(row, out object newValue);
+                    e.Cache.SetValueExt<SOQuickPayment.pMInstanceID>(row, newValue);
                     e.Cache.SetValueExt<VCPSOQuickPaymentCP.usrSelectedTerminal>(row, null);
                    
                 }
