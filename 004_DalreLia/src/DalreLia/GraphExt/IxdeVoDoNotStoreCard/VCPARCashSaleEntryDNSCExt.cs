@@ -69,16 +69,15 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
 
 			public static IEnumerable PMInstanceRecords(PXGraph graph, ARCashSale pmt)
 			{
-				var PortalCustomer = PX.Objects.AR.Customer.PK.Find(graph, pmt.CustomerID);
+				var customer = PX.Objects.AR.Customer.PK.Find(graph, pmt.CustomerID);
 
-				VCPBAccountExt PortalCustomerExt = PortalCustomer != null ? PortalCustomer.GetExtension<VCPBAccountExt>() : null;
 				// Cards must belong to the customer, match the payment method and be active. If
 				// the document has a processing center, cards must also match it; if it has none,
 				// any center is accepted. That is why ProcessingCenterID is passed twice. For a
 				// "do not store card" customer, a card is listed only if it was created on this
 				// document's type and number, or if its center's processing type name does not
 				// contain "IxdeVo".
-				PXResultset<CustomerPaymentMethod> RestResult = PXSelectJoin<CustomerPaymentMethod,
+				PXResultset<CustomerPaymentMethod> records = PXSelectJoin<CustomerPaymentMethod,
 					InnerJoin<PaymentMethod, On<PaymentMethod.paymentMethodID, Equal<CustomerPaymentMethod.paymentMethodID>>,
 						InnerJoin<PX.Objects.AR.Customer, On<PX.Objects.AR.Customer.bAccountID, Equal<CustomerPaymentMethod.bAccountID>>,
 							LeftJoin<CCProcessingCenter, On<CCProcessingCenter.processingCenterID, Equal<CustomerPaymentMethod.cCProcessingCenterID>>>>>,
@@ -94,13 +93,13 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
 									And<VCPCustomerPaymentMethodExt.usrCreatedOnDocNumber, Equal<Required<VCPCustomerPaymentMethodExt.usrCreatedOnDocNumber>>>>,
 								Or<Not<CCProcessingCenter.processingTypeName, Contains<Required<CCProcessingCenter.processingTypeName>>>
 								>>>>>>>
-							.Select(graph, PortalCustomer?.BAccountID, pmt?.PaymentMethodID, pmt?.ProcessingCenterID, pmt?.ProcessingCenterID, pmt?.DocType, pmt?.RefNbr, "IxdeVo");
+							.Select(graph, customer?.BAccountID, pmt?.PaymentMethodID, pmt?.ProcessingCenterID, pmt?.ProcessingCenterID, pmt?.DocType, pmt?.RefNbr, "IxdeVo");
 
 				// When the filtered list is empty, fall back to cards used by processing
 				// transactions of the current document, newest transaction first. Void payment
 				// documents are included, and only cards with the document's processing center are
 				// kept.
-				if (RestResult.Count == 0)
+				if (records.Count == 0)
 				{
 					var QueryResult = PXSelectJoin<ExternalTransaction,
 							InnerJoin<CCProcTran, On<CCProcTran.transactionID, Equal<ExternalTransaction.transactionID>>,
@@ -114,7 +113,7 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
 					return QueryResult.ToList();
 				}
 				else
-					return RestResult;
+					return records;
 			}
 
 			/// <summary>
@@ -143,20 +142,19 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
 
 				if (ARCashSaleRow != null)
 				{
-					var PortalCustomer = PX.Objects.AR.Customer.PK.Find(sender.Graph, ARCashSaleRow.CustomerID);
-					VCPCustomerDNSCExt PortalCustomerEx = PortalCustomer != null ? PortalCustomer.GetExtension<VCPCustomerDNSCExt>() : null;
+					var customer = PX.Objects.AR.Customer.PK.Find(sender.Graph, ARCashSaleRow.CustomerID);
+					VCPCustomerDNSCExt customerExt = customer != null ? customer.GetExtension<VCPCustomerDNSCExt>() : null;
 
-					if (PortalCustomerEx?.UsrDoNotStoreCreditCard == true)
+					if (customerExt?.UsrDoNotStoreCreditCard == true)
 					{
 						// Only payment methods of type "CCD" get this display rule.
 						PX.Objects.CA.PaymentMethod PaymentMethod = VCPPaymentMethod.PK.Find(_Graph, ARCashSaleRow.PaymentMethodID);
 						if (PaymentMethod?.PaymentType == "CCD")
 						{
-							var CurrGraph = sender.Graph as PX.Objects.AR.ARCashSaleEntry;
 							// Unreleased documents show 0 instead of a card this customer may not
 							// pick, so a hidden card is never displayed. Released documents keep
 							// showing the stored value.
-							if (ARCashSaleRow.Released != true && !PMInstanceRecords(_Graph, (ARCashSale)e.Row).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains((int?)e.ReturnValue))
+							if (ARCashSaleRow.Released != true && !PMInstanceRecords(_Graph, ARCashSaleRow).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains((int?)e.ReturnValue))
 								e.ReturnValue = 0;
 						}
 					}
@@ -171,13 +169,13 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
 
 				if (row != null)
 				{
-					var PortalCustomer = PX.Objects.AR.Customer.PK.Find(sender.Graph, row.CustomerID);
-					VCPCustomerDNSCExt PortalCustomerEx = PortalCustomer != null ? PortalCustomer.GetExtension<VCPCustomerDNSCExt>() : null;
+					var customer = PX.Objects.AR.Customer.PK.Find(sender.Graph, row.CustomerID);
+					VCPCustomerDNSCExt customerExt = customer != null ? customer.GetExtension<VCPCustomerDNSCExt>() : null;
 
 					// For a "do not store card" customer, 0 or any card from the allowed list
 					// passes without further checks.
-					if (PortalCustomerEx?.UsrDoNotStoreCreditCard == true && 
-						((int?)e.NewValue == 0 || PMInstanceRecords(_Graph, (ARCashSale)e.Row).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains((int?)e.NewValue)))
+					if (customerExt?.UsrDoNotStoreCreditCard == true && 
+						((int?)e.NewValue == 0 || PMInstanceRecords(_Graph, row).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains((int?)e.NewValue)))
 						return;
 
 					if ((int?)e.NewValue == 0)
@@ -198,12 +196,12 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
             var ARCashSaleRow = e.Row as ARCashSale;
 			if (ARCashSaleRow != null)
             {
-				var PortalCustomer = PX.Objects.AR.Customer.PK.Find(Base, ARCashSaleRow.CustomerID);
-				VCPCustomerDNSCExt PortalCustomerEx = PortalCustomer != null ? PortalCustomer.GetExtension<VCPCustomerDNSCExt>() : null;
+				var customer = PX.Objects.AR.Customer.PK.Find(Base, ARCashSaleRow.CustomerID);
+				VCPCustomerDNSCExt customerExt = customer != null ? customer.GetExtension<VCPCustomerDNSCExt>() : null;
 
 				// No default card is filled in for "do not store card" customers. All other
 				// customers get the base default, when one is supplied.
-				if (PortalCustomerEx?.UsrDoNotStoreCreditCard == true)
+				if (customerExt?.UsrDoNotStoreCreditCard == true)
 					e.NewValue = null;
 				else
 					BaseObject?.Invoke(sender, e);

@@ -53,7 +53,6 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
             if ((row = e.Row as ARPayment) != null) {	
                 Customer customer = Customer.PK.Find(Base, row.CustomerID);
                 VCPCustomerDNSCExt customerExt = customer?.GetExtension<VCPCustomerDNSCExt>();
-                VCPARRegister arRegisterExt = row.GetExtension<VCPARRegister>();
 				if (customerExt?.UsrDoNotStoreCreditCard ?? false) 
                 {
                     e.NewValue = 0;
@@ -110,8 +109,6 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
             public static IEnumerable PMInstanceRecords(PXGraph graph, ARPayment pmt)
             {
                 Customer customer = Customer.PK.Find(graph, pmt.CustomerID);
-                VCPBAccountExt baccountExt = customer?.GetExtension<VCPBAccountExt>();
-                VCPARRegister documentExt = pmt?.GetExtension<VCPARRegister>();
 
                 // The order must match the Required parameters in the query: processing center
                 // appears twice, once for the equality test and once for the null test, then doc

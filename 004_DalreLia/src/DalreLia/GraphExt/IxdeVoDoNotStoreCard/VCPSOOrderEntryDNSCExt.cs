@@ -40,7 +40,7 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
         public virtual IEnumerable GetRecords()
         {
             SOInvoice Doc = (SOInvoice)_Graph.Views["SODocument"].Cache.Current;
-            VCPSOInvoice DocVIT = Doc.GetExtension<VCPSOInvoice>();
+            VCPSOInvoice docExt = Doc.GetExtension<VCPSOInvoice>();
             SOQuickPayment QP = (SOQuickPayment)_Graph.Views["QuickPayment"].Cache.Current;
 
             // The attribute is shared by the invoice field and the quick payment field. The owning
@@ -52,7 +52,7 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
                 default:
                     // The invoice's processing center comes from the extension field, not from the
                     // base invoice.
-                    return PMInstanceRecords(_Graph, Doc, Doc.PaymentMethodID, DocVIT.UsrCCProcessingCenterID,Doc.PMInstanceID);
+                    return PMInstanceRecords(_Graph, Doc, Doc.PaymentMethodID, docExt.UsrCCProcessingCenterID,Doc.PMInstanceID);
             }
 
         }
@@ -64,11 +64,10 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
         /// When nothing matches, falls back to the cards used by this document's external
         /// transactions.
         /// </summary>
-        public static IEnumerable PMInstanceRecords(PXGraph graph, SOInvoice SOInvoice, string PaymentMethodID, string ProcessingCenterID, int? PMInstanceID)
+        public static IEnumerable PMInstanceRecords(PXGraph graph, SOInvoice invoice, string PaymentMethodID, string ProcessingCenterID, int? PMInstanceID)
         {
-            Customer customer = Customer.PK.Find(graph, SOInvoice.CustomerID);
-            VCPBAccountExt customerDNSC = customer != null ? customer.GetExtension<VCPBAccountExt>() : null;
-            VCPSOInvoice SOInvoiceExt = (VCPSOInvoice)SOInvoice.GetExtension<VCPSOInvoice>();
+            Customer customer = Customer.PK.Find(graph, invoice.CustomerID);
+            VCPSOInvoice invoiceExt = invoice.GetExtension<VCPSOInvoice>();
 
             PXResultset<CustomerPaymentMethod> pmSources = PXSelectJoin<CustomerPaymentMethod, InnerJoin<PaymentMethod, On<PaymentMethod.paymentMethodID, Equal<CustomerPaymentMethod.paymentMethodID>>,
                                             InnerJoin<Customer, On<Customer.bAccountID, Equal<CustomerPaymentMethod.bAccountID>>,
@@ -83,8 +82,8 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
                                                     And<VCPCustomerPaymentMethodExt.usrCreatedOnDocNumber, Equal<Required<VCPCustomerPaymentMethodExt.usrCreatedOnDocNumber>>>>,
 
                                                         Or<Not<CCProcessingCenter.processingTypeName, Contains<Required<CCProcessingCenter.processingTypeName>>>>>>>>>>.Config.Select(graph, PaymentMethodID, ProcessingCenterID
-                                                                                                                    , SOInvoice?.DocType
-                                                                                                                    , SOInvoice?.RefNbr
+                                                                                                                    , invoice?.DocType
+                                                                                                                    , invoice?.RefNbr
                                                                                                                     , "IxdeVo"
                                                                                                                     );
             // The fallback runs only when the main query returns no rows, so a card picked through
@@ -99,7 +98,7 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
                         Where<ExternalTransaction.origRefNbr, Equal<Current<SOInvoice.refNbr>>,
                         And<Where<ExternalTransaction.origDocType, Equal<Current<SOInvoice.docType>>>>>,
                     OrderBy<Desc<ExternalTransaction.transactionID>>>.Config.Select(graph).RowCast<CustomerPaymentMethod>()
-                                                                        .Where(r => r.CCProcessingCenterID == SOInvoiceExt.UsrCCProcessingCenterID).ToList();
+                                                                        .Where(r => r.CCProcessingCenterID == invoiceExt.UsrCCProcessingCenterID).ToList();
                 // Debug.Print is compiled only into debug builds, so this line has no effect in
                 // release.
                 Debug.Print("External Card Count: {0}", results.Count);
@@ -122,7 +121,7 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
                 {
                     case "SOInvoice":
                         SOInvoice invoice = (SOInvoice)e.Row;
-                        VCPSOInvoice invoiceExt = (VCPSOInvoice)invoice.GetExtension<VCPSOInvoice>();
+                        VCPSOInvoice invoiceExt = invoice.GetExtension<VCPSOInvoice>();
                         var paymentMethod = VCPPaymentMethod.PK.Find(_Graph, invoice.PaymentMethodID);
 
                         // Only card-type payment methods are filtered. Other payment types keep
@@ -136,7 +135,7 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
                         // The quick payment row has no document of its own, so the invoice
                         // currently open in the graph is used.
                         SOInvoice Doc = ((SOInvoiceEntry)_Graph).SODocument.Current;
-                        VCPSOInvoice DocVIT = (VCPSOInvoice)Doc.GetExtension<VCPSOInvoice>();
+                        VCPSOInvoice docExt = Doc.GetExtension<VCPSOInvoice>();
                         SOQuickPayment QP = (SOQuickPayment)e.Row;
                         var quickPaymentMethod = VCPPaymentMethod.PK.Find(_Graph, QP.PaymentMethodID);
                         if (quickPaymentMethod?.PaymentType == "CCD")
@@ -162,13 +161,13 @@ namespace DalreLia.GraphExt.IxdeVoDoNotStoreCard
                 {
                     case "SOInvoice":
                         SOInvoice invoice = (SOInvoice)e.Row;
-                        VCPSOInvoice invoiceExt = (VCPSOInvoice)invoice.GetExtension<VCPSOInvoice>();
+                        VCPSOInvoice invoiceExt = invoice.GetExtension<VCPSOInvoice>();
 
                         if (invoice == null || (int?)e.NewValue == 0 || PMInstanceRecords(_Graph, invoice, invoice.PaymentMethodID, invoiceExt.UsrCCProcessingCenterID, invoice.PMInstanceID).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains((int?)e.NewValue)) return;
                         break;
                     case "SOQuickPayment":
                         SOInvoice Doc = ((SOInvoiceEntry)_Graph).SODocument.Current;
-                        VCPSOInvoice DocVIT = (VCPSOInvoice)Doc.GetExtension<VCPSOInvoice>();
+                        VCPSOInvoice docExt = Doc.GetExtension<VCPSOInvoice>();
                         SOQuickPayment QP = (SOQuickPayment)e.Row;
                         if ((Doc != null) && ((QP == null) || ((int?)e.NewValue == 0) || PMInstanceRecords(_Graph, Doc, QP.PaymentMethodID, QP.ProcessingCenterID, QP.PMInstanceID).RowCast<CustomerPaymentMethod>().Select(r => r.PMInstanceID).Contains((int?)e.NewValue))) return;
                         break;

@@ -55,7 +55,7 @@ namespace DalreLia.GraphExt.VelocITDoNotStoreCard
             // This assumes the graph has "Document" and "QuickPayment" views with current rows. A
             // graph without them fails here.
             SOOrder row = (SOOrder)_Graph.Views["Document"].Cache.Current;
-            var ext = ((SOOrder)row).GetExtension<VCPSOOrder>();
+            var ext = row.GetExtension<VCPSOOrder>();
             SOQuickPayment qpRow = (SOQuickPayment)_Graph.Views["QuickPayment"].Cache.Current;
 
             // BqlTable is the table the selector field belongs to. A quick-payment field is
@@ -73,13 +73,12 @@ namespace DalreLia.GraphExt.VelocITDoNotStoreCard
         public static IEnumerable PMInstanceRecords(PXGraph graph, SOOrder soOrder, string PaymentMethodID, string ProcessingCenterID, int? PMInstanceID)
         {
             var customer = Customer.PK.Find(graph, soOrder.CustomerID);
-            var ext = customer?.GetExtension<VCPBAccountExt>();
             var soOrderExt = soOrder.GetExtension<VCPSOOrder>();
 
             // A card passes only if it belongs to the order's customer, matches the method and
             // processing center, and is active. It must also meet one of these: the customer's
             // do-not-store flag is false or null, the card was created on this same order type and
-            // number, or its center's processing type name does not contain "VelocIT".
+            // number, or its center's processing type name does not contain "IxdeVo".
             var cpms = PXSelectJoin<CustomerPaymentMethod,
                     InnerJoin<PaymentMethod,
                             On<PaymentMethod.paymentMethodID,
@@ -250,11 +249,10 @@ namespace DalreLia.GraphExt.VelocITDoNotStoreCard
         /// </summary>
         public IEnumerable userAdminRole()
         {
-                PXResultset<UsersInRoles> res = PXSelect<UsersInRoles,
+                return PXSelect<UsersInRoles,
                     Where<UsersInRoles.username, Equal<Current<AccessInfo.userName>>,
                     And<UsersInRoles.rolename, Equal<Administrator>>>>
                     .Select(Base);
-                return res;
         }
         /// <summary>
         /// Method to set enable/disable on doNotStoreCreditCard and CashCustomer with user roles
