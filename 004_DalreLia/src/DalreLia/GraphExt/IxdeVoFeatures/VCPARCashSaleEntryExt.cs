@@ -209,19 +209,19 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 				Base.Document.Update(Base.Document.Current);
 				Base.Save.Press();
 				var target = PXGraph.CreateInstance<PX.Objects.AR.CustomerPaymentMethodMaint>();
-				PX.Objects.AR.CustomerPaymentMethod newCustomerPaymentMetod = new PX.Objects.AR.CustomerPaymentMethod()
+				PX.Objects.AR.CustomerPaymentMethod newCustomerPaymentMethod = new PX.Objects.AR.CustomerPaymentMethod()
 				{
 					BAccountID = Base.Document.Current.CustomerID
 				};
-				newCustomerPaymentMetod = target.CustomerPaymentMethod.Cache.Insert(newCustomerPaymentMetod) as PX.Objects.AR.CustomerPaymentMethod;
+				newCustomerPaymentMethod = target.CustomerPaymentMethod.Cache.Insert(newCustomerPaymentMethod) as PX.Objects.AR.CustomerPaymentMethod;
 
-				newCustomerPaymentMetod.CCProcessingCenterID = Base.Document.Current?.ProcessingCenterID ?? string.Empty;
-				newCustomerPaymentMetod.PaymentMethodID = Base.Document.Current?.PaymentMethodID ?? string.Empty;
-				VCPCustomerPaymentMethodExt newCustomerPaymentMetodExt = newCustomerPaymentMetod.GetExtension<VCPCustomerPaymentMethodExt>();
+				newCustomerPaymentMethod.CCProcessingCenterID = Base.Document.Current?.ProcessingCenterID ?? string.Empty;
+				newCustomerPaymentMethod.PaymentMethodID = Base.Document.Current?.PaymentMethodID ?? string.Empty;
+				VCPCustomerPaymentMethodExt newCustomerPaymentMethodExt = newCustomerPaymentMethod.GetExtension<VCPCustomerPaymentMethodExt>();
 				// Records on the new card which document it was created from.
-				newCustomerPaymentMetodExt.UsrCreatedOnDocType = Base.Document.Current.DocType;
-				newCustomerPaymentMetodExt.UsrCreatedOnDocNumber = Base.Document.Current.RefNbr;
-				target.CustomerPaymentMethod.Update(newCustomerPaymentMetod);
+				newCustomerPaymentMethodExt.UsrCreatedOnDocType = Base.Document.Current.DocType;
+				newCustomerPaymentMethodExt.UsrCreatedOnDocNumber = Base.Document.Current.RefNbr;
+				target.CustomerPaymentMethod.Update(newCustomerPaymentMethod);
 				// Opens the card entry screen as a popup. The document is refreshed when the popup
 				// closes.
 				throw new PXPopupRedirectException(target, "New Card", true);
@@ -243,22 +243,22 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 		/// method's default center. Returns an empty string when the row is null, the payment
 		/// method is blank, a center is already set, or the method is not a credit card.
 		/// </summary>
-		public static string GetCCProcessingCenterID(PXGraph Base, ARCashSale ARCashSale)
+		public static string GetCCProcessingCenterID(PXGraph Base, ARCashSale cashSale)
 		{
 			string CCProcessingCenterID = "";
-			if (ARCashSale != null)
+			if (cashSale != null)
 			{
 
 				// Only fills an empty processing center, so a value the user already chose is
 				// never replaced.
-				if (String.IsNullOrWhiteSpace(ARCashSale.PaymentMethodID) == false && String.IsNullOrWhiteSpace(ARCashSale.ProcessingCenterID) == true)
+				if (String.IsNullOrWhiteSpace(cashSale.PaymentMethodID) == false && String.IsNullOrWhiteSpace(cashSale.ProcessingCenterID) == true)
 				{
 					PaymentMethod paymentMethodDetails = VCPPaymentMethod.PK.Find(Base,
-						ARCashSale.PaymentMethodID);
+						cashSale.PaymentMethodID);
 
 					if (paymentMethodDetails?.PaymentType == PaymentMethodType.CreditCard)
 					{
-						CustomerPaymentMethod defaultCPM = VCPCustomerPaymentMethodExt.Default.Find(Base, ARCashSale.CustomerID, paymentMethodDetails.PaymentMethodID);
+						CustomerPaymentMethod defaultCPM = VCPCustomerPaymentMethodExt.Default.Find(Base, cashSale.CustomerID, paymentMethodDetails.PaymentMethodID);
 
 						if (defaultCPM != null)
 						{
@@ -268,7 +268,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 
 						// A null branch is looked up as 0, so the lookup yields nothing and the
 						// chain falls through instead of throwing.
-						PX.Objects.GL.Branch branch = PX.Objects.GL.Branch.PK.Find(Base, ARCashSale.BranchID ?? 0);
+						PX.Objects.GL.Branch branch = PX.Objects.GL.Branch.PK.Find(Base, cashSale.BranchID ?? 0);
 						PX.Objects.CR.BAccount bAccount = PX.Objects.CR.BAccount2.PK.Find(Base, branch?.BAccountID ?? 0);
 						if (bAccount != null)
 						{

@@ -66,11 +66,11 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                 VCPARRegister ext = row.GetExtension<VCPARRegister>();
                 row.PMInstanceID = null;
                 ext.UsrCCProcessingCenterID = null;
-                object vRow;
+                object newValue;
                 // The center is blanked first because GetCCProcessingCenterID only searches when
                 // the current value is empty.
-                e.Cache.RaiseFieldDefaulting<VCPARRegister.usrCCProcessingCenterID>(row, out vRow);
-                e.Cache.SetValueExt<VCPARRegister.usrCCProcessingCenterID>(row, vRow);
+                e.Cache.RaiseFieldDefaulting<VCPARRegister.usrCCProcessingCenterID>(row, out newValue);
+                e.Cache.SetValueExt<VCPARRegister.usrCCProcessingCenterID>(row, newValue);
             }
         }
 
@@ -83,9 +83,9 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
             if (e.Row != null)
             {
                 ARInvoice row = (ARInvoice)e.Row;
-                object vRow;
-                e.Cache.RaiseFieldDefaulting<ARInvoice.cashAccountID>(row, out vRow);
-                e.Cache.SetValueExt<ARInvoice.cashAccountID>(row, vRow);
+                object newValue;
+                e.Cache.RaiseFieldDefaulting<ARInvoice.cashAccountID>(row, out newValue);
+                e.Cache.SetValueExt<ARInvoice.cashAccountID>(row, newValue);
             }
         }
 
@@ -99,9 +99,9 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
             {
                 ARInvoice row = (ARInvoice)e.Row;
                 row.PMInstanceID = null;
-                object vRow;
-                e.Cache.RaiseFieldDefaulting<ARInvoice.pMInstanceID>(row, out vRow);
-                e.Cache.SetValueExt<ARInvoice.pMInstanceID>(row, vRow);
+                object newValue;
+                e.Cache.RaiseFieldDefaulting<ARInvoice.pMInstanceID>(row, out newValue);
+                e.Cache.SetValueExt<ARInvoice.pMInstanceID>(row, newValue);
             }
         }
 
@@ -124,10 +124,10 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
             if (BaseObject != null) BaseObject(cache, e);
             if (e.Row != null)
             {
-                ARInvoice euro = (ARInvoice)e.Row;
-                PaymentMethod paymentType = VCPPaymentMethod.PK.Find(Base, euro.PaymentMethodID);
+                ARInvoice invoice = (ARInvoice)e.Row;
+                PaymentMethod paymentMethod = VCPPaymentMethod.PK.Find(Base, invoice.PaymentMethodID);
 
-                if (paymentType?.PaymentType == PaymentMethodType.CreditCard)
+                if (paymentMethod?.PaymentType == PaymentMethodType.CreditCard)
                 {
                     NewCard.SetVisible(true);
                     PXUIFieldAttribute.SetVisible<VCPARRegister.usrCCProcessingCenterID>(cache, e.Row, true);
@@ -227,13 +227,13 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 
                 Branch branch = Branch.PK.Find(Base, row.BranchID);
                 BAccount bAccount = BAccount.PK.Find(Base, branch?.BAccountID);
-                VCPBAccountExt locExt = bAccount?.GetExtension<VCPBAccountExt>();
+                VCPBAccountExt branchExt = bAccount?.GetExtension<VCPBAccountExt>();
 
                 if (!string.IsNullOrWhiteSpace(row.PaymentMethodID) &&
-                    !string.IsNullOrWhiteSpace(ext.UsrCCProcessingCenterID) && ext?.UsrCCProcessingCenterID == locExt?.UsrProcessingCenter &&
-                    e.NewValue == null && (locExt?.UsrCCCashAccountID != null))
+                    !string.IsNullOrWhiteSpace(ext.UsrCCProcessingCenterID) && ext?.UsrCCProcessingCenterID == branchExt?.UsrProcessingCenter &&
+                    e.NewValue == null && (branchExt?.UsrCCCashAccountID != null))
                 {
-                    e.NewValue = locExt.UsrCCCashAccountID;
+                    e.NewValue = branchExt.UsrCCCashAccountID;
                 }
             }
         }
@@ -244,27 +244,27 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
         /// order: the customer's default card for the method, then the branch account, then the
         /// company account, then the default center for the payment method.
         /// </summary>
-        public static string GetCCProcessingCenterID(PXGraph Base, ARInvoice ARInvoice)
+        public static string GetCCProcessingCenterID(PXGraph Base, ARInvoice invoice)
         {
             string result = string.Empty;
-            if (ARInvoice != null)
+            if (invoice != null)
             {
-                VCPARRegister ARInvoiceExt = ARInvoice.GetExtension<VCPARRegister>();
-                if (!string.IsNullOrWhiteSpace(ARInvoice.PaymentMethodID) &&
-                    string.IsNullOrWhiteSpace(ARInvoiceExt.UsrCCProcessingCenterID))
+                VCPARRegister invoiceExt = invoice.GetExtension<VCPARRegister>();
+                if (!string.IsNullOrWhiteSpace(invoice.PaymentMethodID) &&
+                    string.IsNullOrWhiteSpace(invoiceExt.UsrCCProcessingCenterID))
                 {
-                    PaymentMethod paymentType = VCPPaymentMethod.PK.Find(Base, ARInvoice.PaymentMethodID);
-                    if (paymentType?.PaymentType == PaymentMethodType.CreditCard)
+                    PaymentMethod paymentMethod = VCPPaymentMethod.PK.Find(Base, invoice.PaymentMethodID);
+                    if (paymentMethod?.PaymentType == PaymentMethodType.CreditCard)
                     {
                         //  1. Try matching on Customer with the Payment Method.
-                        CustomerPaymentMethod custpymntmethod = VCPCustomerPaymentMethodExt.Default.Find(Base, ARInvoice.CustomerID, paymentType.PaymentMethodID);
-                        if (custpymntmethod != null)
+                        CustomerPaymentMethod customerPaymentMethod = VCPCustomerPaymentMethodExt.Default.Find(Base, invoice.CustomerID, paymentMethod.PaymentMethodID);
+                        if (customerPaymentMethod != null)
                         {
-                            return custpymntmethod.CCProcessingCenterID;
+                            return customerPaymentMethod.CCProcessingCenterID;
                         }
 
                         // 2. Try Finding at B Account level
-                        Branch branch = Branch.PK.Find(Base, ARInvoice.BranchID?? default);
+                        Branch branch = Branch.PK.Find(Base, invoice.BranchID?? default);
                         // When the branch account is found but has no center, the company is
                         // tried; when it is not found, the search goes straight to the payment
                         // method.
@@ -291,11 +291,11 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                             }
                         }
                         // 4. Try finding on PaymentMethod
-                        CCProcessingCenterPmntMethod process = 
-                        VCPCCProcessingCenterPmntMethod.Default.Find(Base, paymentType.PaymentMethodID, true);
-                        if (process != null)
+                        CCProcessingCenterPmntMethod defaultCenter = 
+                        VCPCCProcessingCenterPmntMethod.Default.Find(Base, paymentMethod.PaymentMethodID, true);
+                        if (defaultCenter != null)
                         {
-                            return process.ProcessingCenterID;
+                            return defaultCenter.ProcessingCenterID;
                         }
                     }
                 }
@@ -312,12 +312,12 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
             if (e.Row != null)
             {
                 ARInvoice row = e.NewRow;
-                VCPARInvoice eRow = row.GetExtension<VCPARInvoice>();
+                VCPARInvoice rowExt = row.GetExtension<VCPARInvoice>();
 
-                if (string.IsNullOrWhiteSpace(eRow.UsrCCProcessingCenterID) && row.PMInstanceID != null)
+                if (string.IsNullOrWhiteSpace(rowExt.UsrCCProcessingCenterID) && row.PMInstanceID != null)
                 {
                     CustomerPaymentMethod cpm = CustomerPaymentMethod.PK.Find(Base, row.PMInstanceID);
-                    eRow.UsrCCProcessingCenterID = cpm?.CCProcessingCenterID;
+                    rowExt.UsrCCProcessingCenterID = cpm?.CCProcessingCenterID;
                     e.Cache.SetValue<VCPARInvoice.usrCCProcessingCenterID>(row, cpm?.CCProcessingCenterID);
                 }
             }
@@ -333,13 +333,13 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
             if (e.Row != null)
             {
                 ARInvoice row = e.Row;
-                VCPARInvoice eRow = row.GetExtension<VCPARInvoice>();
+                VCPARInvoice rowExt = row.GetExtension<VCPARInvoice>();
 				using (new PXConnectionScope())
 				{
-                    if (string.IsNullOrWhiteSpace(eRow.UsrCCProcessingCenterID) && row.PMInstanceID != null)
+                    if (string.IsNullOrWhiteSpace(rowExt.UsrCCProcessingCenterID) && row.PMInstanceID != null)
                     {
                         CustomerPaymentMethod cpm = CustomerPaymentMethod.PK.Find(Base, row.PMInstanceID);
-                        eRow.UsrCCProcessingCenterID = cpm?.CCProcessingCenterID;
+                        rowExt.UsrCCProcessingCenterID = cpm?.CCProcessingCenterID;
                         e.Cache.SetValue<VCPARInvoice.usrCCProcessingCenterID>(row, cpm?.CCProcessingCenterID);
                     }
                 }

@@ -20,8 +20,6 @@ using DalreLia.DACExt.IxdeVoFeatures;
 
 using PX.CCProcessing;
 using PX.CCProcessing.DAC;
-using PX.Objects.CA;
-using DalreLia.DACExt.IxdeVoFeatures;
 
 namespace DalreLia.GraphExt.IxdeVoFeatures
 {
@@ -116,12 +114,12 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                 // depends on the center the profile implies.
                 if (oldRow.PMInstanceID != row.PMInstanceID)
                 {
-                    object handler;
+                    object newValue;
 
                     // RaiseFieldDefaulting returns the default without storing it; SetValueExt
                     // then writes it and fires the field's update events.
-                    e.Cache.RaiseFieldDefaulting<ARPayment.cashAccountID>(row, out handler);
-                    e.Cache.SetValueExt<ARPayment.cashAccountID>(row, handler);
+                    e.Cache.RaiseFieldDefaulting<ARPayment.cashAccountID>(row, out newValue);
+                    e.Cache.SetValueExt<ARPayment.cashAccountID>(row, newValue);
 
 
                     // New-card mode is on exactly when a processing center is set but no stored
@@ -208,9 +206,9 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
             if (e.Row is ARPayment payment)
             {
                 payment.PMInstanceID = null;
-                object handler;
-                e.Cache.RaiseFieldDefaulting<ARPayment.pMInstanceID>(payment, out handler);
-                e.Cache.SetValueExt<ARPayment.pMInstanceID>(payment, handler);
+                object newValue;
+                e.Cache.RaiseFieldDefaulting<ARPayment.pMInstanceID>(payment, out newValue);
+                e.Cache.SetValueExt<ARPayment.pMInstanceID>(payment, newValue);
 
                 e.Cache.SetDefaultExt<ARPayment.cashAccountID>(payment);
 
@@ -247,9 +245,9 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                 // below starts from empty rather than keeping the old one.
                 payment.PMInstanceID = null;
                 payment.ProcessingCenterID = null;
-                object handler;
-                e.Cache.RaiseFieldDefaulting<ARPayment.processingCenterID>(payment, out handler);
-                e.Cache.SetValueExt<ARPayment.processingCenterID>(payment, handler);
+                object newValue;
+                e.Cache.RaiseFieldDefaulting<ARPayment.processingCenterID>(payment, out newValue);
+                e.Cache.SetValueExt<ARPayment.processingCenterID>(payment, newValue);
             }
         }
         protected void _(Events.FieldDefaulting<ARPayment.processingCenterID> e)

@@ -58,12 +58,12 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
         {
             if (e.Row != null)
             {
-                OrganizationBAccount branch = Base.BAccount.Current;
-                VCPBAccountExt branchExt = PXCache<OrganizationBAccount>.GetExtension<DACExt.IxdeVoFeatures.VCPBAccountExt>(branch);
-                branchExt.UsrCCCashAccountID = null;
+                OrganizationBAccount organization = Base.BAccount.Current;
+                VCPBAccountExt organizationExt = PXCache<OrganizationBAccount>.GetExtension<DACExt.IxdeVoFeatures.VCPBAccountExt>(organization);
+                organizationExt.UsrCCCashAccountID = null;
                 // SetValueExt also raises the field events, so the change reaches the cache beyond
                 // the direct assignment above.
-                e.Cache.SetValueExt<VCPBAccountExt.usrCCCashAccountID>(branch, null);
+                e.Cache.SetValueExt<VCPBAccountExt.usrCCCashAccountID>(organization, null);
             }
         }
 

@@ -85,8 +85,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
         {
             baseObject(payment, document);
             PXCache quickPayCache = Base1.QuickPayment.Cache;
-            ARInvoice doc = document;
-            VCPARInvoice ext = doc.GetExtension<VCPARInvoice>();
+            VCPARInvoice ext = document.GetExtension<VCPARInvoice>();
 
             // The processing center comes from the invoice extension; it is set before the card
             // because the card lookup filters on it.

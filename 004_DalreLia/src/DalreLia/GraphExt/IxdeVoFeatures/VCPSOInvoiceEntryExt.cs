@@ -37,13 +37,13 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                 return;
 
 			var Row = (SOInvoice)e.Row;
-			var DACExt = Row.GetExtension<VCPSOInvoice>();
+			var invoiceExt = Row.GetExtension<VCPSOInvoice>();
 			Row.PMInstanceID = null;
-			DACExt.UsrCCProcessingCenterID = null;
+			invoiceExt.UsrCCProcessingCenterID = null;
 			// The center is cleared first because GetCCProcessingCenterID returns an empty string
 			// whenever a center is already set.
-			e.Cache.RaiseFieldDefaulting<VCPSOInvoice.usrCCProcessingCenterID>(Row, out var newValue10008);
-			e.Cache.SetValueExt<VCPSOInvoice.usrCCProcessingCenterID>(Row, newValue10008);
+			e.Cache.RaiseFieldDefaulting<VCPSOInvoice.usrCCProcessingCenterID>(Row, out var newValue);
+			e.Cache.SetValueExt<VCPSOInvoice.usrCCProcessingCenterID>(Row, newValue);
 		}
 
 		public PXAction<SOInvoice> NewCard;
@@ -86,10 +86,10 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 					paymentMethod.CCProcessingCenterID = Base.SODocument.Current?.GetExtension<VCPSOInvoice>()?.UsrCCProcessingCenterID ?? String.Empty;
 					paymentMethod = CCGraphNew.CustomerPaymentMethod.Update(paymentMethod);
 			
-				DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt Ext = paymentMethod.GetExtension<DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt>();
+				DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt paymentMethodExt = paymentMethod.GetExtension<DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt>();
 				// These fields record which document the card was created from.
-				Ext.UsrCreatedOnDocType = Base.Document.Current.DocType;
-				Ext.UsrCreatedOnDocNumber = Base.Document.Current.RefNbr;
+				paymentMethodExt.UsrCreatedOnDocType = Base.Document.Current.DocType;
+				paymentMethodExt.UsrCreatedOnDocNumber = Base.Document.Current.RefNbr;
 				CCGraphNew.CustomerPaymentMethod.Update(paymentMethod);
 				
 
@@ -271,11 +271,11 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 			if (e.Row != null)
 			{
 				var Row = e.NewRow;
-				var DACExt = Row.GetExtension<VCPSOInvoice>();
-				if (String.IsNullOrWhiteSpace(DACExt.UsrCCProcessingCenterID) && Row.PMInstanceID.HasValue)
+				var invoiceExt = Row.GetExtension<VCPSOInvoice>();
+				if (String.IsNullOrWhiteSpace(invoiceExt.UsrCCProcessingCenterID) && Row.PMInstanceID.HasValue)
 				{
 					var paymentMethod = PX.Objects.AR.CustomerPaymentMethod.PK.Find(Base, Row.PMInstanceID);
-					DACExt.UsrCCProcessingCenterID = paymentMethod?.CCProcessingCenterID;
+					invoiceExt.UsrCCProcessingCenterID = paymentMethod?.CCProcessingCenterID;
 					// SetValue assigns without raising FieldUpdated, so PMInstanceID is not
 					// cleared again.
 					e.Cache.SetValue<VCPSOInvoice.usrCCProcessingCenterID>(Row, paymentMethod?.CCProcessingCenterID);
@@ -297,8 +297,8 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 			{
 				Row.PMInstanceID = null;
 				Row.ProcessingCenterID = null;
-				e.Cache.RaiseFieldDefaulting<SOQuickPayment.processingCenterID>(Row, out var newValue10008);
-				e.Cache.SetValueExt<SOQuickPayment.processingCenterID>(Row, newValue10008);
+				e.Cache.RaiseFieldDefaulting<SOQuickPayment.processingCenterID>(Row, out var newValue);
+				e.Cache.SetValueExt<SOQuickPayment.processingCenterID>(Row, newValue);
 			}
 
   		}
@@ -315,8 +315,8 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 			if (e.OldValue != e.NewValue)
 			{
 				Row.PMInstanceID = null;
-				e.Cache.RaiseFieldDefaulting<SOQuickPayment.pMInstanceID>(Row, out var newValue10008);
-				e.Cache.SetValueExt<SOQuickPayment.pMInstanceID>(Row, newValue10008);
+				e.Cache.RaiseFieldDefaulting<SOQuickPayment.pMInstanceID>(Row, out var newValue);
+				e.Cache.SetValueExt<SOQuickPayment.pMInstanceID>(Row, newValue);
 			}
 		}
 
@@ -331,8 +331,8 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 
 			var Row = (SOInvoice)e.Row;
 			Row.PMInstanceID = null;
-			e.Cache.RaiseFieldDefaulting<ARInvoice.pMInstanceID>(Row, out var newValue10008);
-			e.Cache.SetValueExt<ARInvoice.pMInstanceID>(Row, newValue10008);
+			e.Cache.RaiseFieldDefaulting<ARInvoice.pMInstanceID>(Row, out var newValue);
+			e.Cache.SetValueExt<ARInvoice.pMInstanceID>(Row, newValue);
 		}
 
 		protected void _(Events.RowSelecting<SOInvoice> e)
@@ -340,15 +340,15 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 			if (e.Row != null)
 			{
 				var Row = e.Row;
-				var DACExt = Row.GetExtension<VCPSOInvoice>();
+				var invoiceExt = Row.GetExtension<VCPSOInvoice>();
 				// RowSelecting runs while records are being read, so lookups here need their own
 				// connection scope.
 				using (new PXConnectionScope())
 				{
-					if (String.IsNullOrWhiteSpace(DACExt.UsrCCProcessingCenterID) && Row.PMInstanceID.HasValue)
+					if (String.IsNullOrWhiteSpace(invoiceExt.UsrCCProcessingCenterID) && Row.PMInstanceID.HasValue)
 					{
 						var paymentMethod = PX.Objects.AR.CustomerPaymentMethod.PK.Find(Base, Row.PMInstanceID);
-						DACExt.UsrCCProcessingCenterID = paymentMethod?.CCProcessingCenterID;
+						invoiceExt.UsrCCProcessingCenterID = paymentMethod?.CCProcessingCenterID;
 						e.Cache.SetValue<VCPSOInvoice.usrCCProcessingCenterID>(Row, paymentMethod?.CCProcessingCenterID);
 					}
 					
@@ -367,13 +367,13 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 			if (e.Row != null)
 			{
 				var Row = (SOInvoice)e.Row;
-				var DACExt = Row.GetExtension<VCPSOInvoice>();
+				var invoiceExt = Row.GetExtension<VCPSOInvoice>();
 				var ardocument = Base.Document.Current;
 				var ccBranch = Branch.PK.Find(Base, ((ARRegister)ardocument).BranchID);
 				var ccBranchExt = PX.Objects.CR.BAccount.PK.Find(Base, ccBranch?.BAccountID)?.GetExtension<DalreLia.DACExt.IxdeVoFeatures.VCPBAccountExt>();
 
-				if (!String.IsNullOrWhiteSpace(Row.PaymentMethodID) && !String.IsNullOrWhiteSpace(DACExt.UsrCCProcessingCenterID) &&
-					DACExt?.UsrCCProcessingCenterID == ccBranchExt?.UsrProcessingCenter)
+				if (!String.IsNullOrWhiteSpace(Row.PaymentMethodID) && !String.IsNullOrWhiteSpace(invoiceExt.UsrCCProcessingCenterID) &&
+					invoiceExt?.UsrCCProcessingCenterID == ccBranchExt?.UsrProcessingCenter)
 				{
 					if (e.NewValue == null && ccBranchExt?.UsrCCCashAccountID != null)
 					{
@@ -435,7 +435,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 			if (e.Row != null)
 			{
 				var Row = (SOInvoice)e.Row;
-				var DACExt = Row.GetExtension<VCPSOInvoice>();
+				var invoiceExt = Row.GetExtension<VCPSOInvoice>();
 				var paymentMethod = VCPPaymentMethod.PK.Find(Base, Row.PaymentMethodID);
 
 				if (paymentMethod?.PaymentType == "CCD")
@@ -444,7 +444,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 					PXUIFieldAttribute.SetVisible<VCPSOInvoice.usrCCProcessingCenterID>(sender, Row, true);
 					// New Card stays disabled until a processing center exists, because the new
 					// card takes its center from the invoice.
-					NewCard.SetEnabled(!String.IsNullOrWhiteSpace(DACExt.UsrCCProcessingCenterID));
+					NewCard.SetEnabled(!String.IsNullOrWhiteSpace(invoiceExt.UsrCCProcessingCenterID));
 
 				}
 				else
@@ -467,12 +467,12 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 
 				if (paymentMethod?.PaymentType == "CCD")
 				{
-					PXUIFieldAttribute.SetVisible<SOQuickPayment.processingCenterID>(sender, (SOQuickPayment)e.Row, true);
-					PXUIFieldAttribute.SetEnabled<SOQuickPayment.processingCenterID>(sender, (SOQuickPayment)e.Row, true);
+					PXUIFieldAttribute.SetVisible<SOQuickPayment.processingCenterID>(sender, Row, true);
+					PXUIFieldAttribute.SetEnabled<SOQuickPayment.processingCenterID>(sender, Row, true);
 				}
 				else
 				{
-					PXUIFieldAttribute.SetVisible<SOQuickPayment.processingCenterID>(sender, (SOQuickPayment)e.Row, false);
+					PXUIFieldAttribute.SetVisible<SOQuickPayment.processingCenterID>(sender, Row, false);
 
 				}
 			}

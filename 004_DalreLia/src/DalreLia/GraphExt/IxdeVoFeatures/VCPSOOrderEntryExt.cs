@@ -60,15 +60,15 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                     Base.Document.Update(Base.Document.Current);
                     Base.Save.Press();
                     var graph = PXGraph.CreateInstance<CustomerPaymentMethodMaint>();
-                    var paytms = new CustomerPaymentMethod { BAccountID = Base.Document.Current.CustomerID };
-                    paytms = (CustomerPaymentMethod)graph.CustomerPaymentMethod.Cache.Insert(paytms);
-                    paytms.CCProcessingCenterID = Base.Document.Current?.GetExtension<VCPSOOrder>()?.UsrCCProcessingCenterID ?? string.Empty;
-                    paytms.PaymentMethodID = Base.Document.Current.PaymentMethodID ?? string.Empty;
+                    var customerPaymentMethod = new CustomerPaymentMethod { BAccountID = Base.Document.Current.CustomerID };
+                    customerPaymentMethod = (CustomerPaymentMethod)graph.CustomerPaymentMethod.Cache.Insert(customerPaymentMethod);
+                    customerPaymentMethod.CCProcessingCenterID = Base.Document.Current?.GetExtension<VCPSOOrder>()?.UsrCCProcessingCenterID ?? string.Empty;
+                    customerPaymentMethod.PaymentMethodID = Base.Document.Current.PaymentMethodID ?? string.Empty;
 
-                    var paytmsExt = paytms.GetExtension<DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt>();
-                    paytmsExt.UsrCreatedOnDocType = Base.Document.Current.OrderType;
-                    paytmsExt.UsrCreatedOnDocNumber = Base.Document.Current.OrderNbr;
-                    graph.CustomerPaymentMethod.Update(paytms);
+                    var customerPaymentMethodExt = customerPaymentMethod.GetExtension<DalreLia.DACExt.IxdeVoFeatures.VCPCustomerPaymentMethodExt>();
+                    customerPaymentMethodExt.UsrCreatedOnDocType = Base.Document.Current.OrderType;
+                    customerPaymentMethodExt.UsrCreatedOnDocNumber = Base.Document.Current.OrderNbr;
+                    graph.CustomerPaymentMethod.Update(customerPaymentMethod);
                     PXContext.SetSlot<bool>("SONewCard", true);
                     throw new PXPopupRedirectException(graph, "New Card", true);
                 }
@@ -103,7 +103,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 
                 if (!string.IsNullOrWhiteSpace(soOrder.PaymentMethodID) && !string.IsNullOrWhiteSpace(soOrder_VCP?.UsrCCProcessingCenterID) && soOrder_VCP?.UsrCCProcessingCenterID == companyBranch_VCP?.UsrProcessingCenter && e.NewValue == null && companyBranch_VCP?.UsrCCCashAccountID != null)
                 {
-                    ((PX.Data.Events.FieldDefaultingBase<PX.Data.Events.FieldDefaulting<PX.Objects.SO.SOOrder.cashAccountID>>)e).NewValue = (object)companyBranch_VCP.UsrCCCashAccountID;
+                    e.NewValue = companyBranch_VCP.UsrCCCashAccountID;
                 }
             }
         }
@@ -121,7 +121,7 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                 var companyBranch_VCP = companyBranch?.GetExtension<VCPBAccountExt>();
                 if (!string.IsNullOrWhiteSpace(soQuickPayment.PaymentMethodID) && !string.IsNullOrWhiteSpace(soQuickPayment.ProcessingCenterID) && soQuickPayment?.ProcessingCenterID == companyBranch_VCP?.UsrProcessingCenter && e.NewValue == null && companyBranch_VCP?.UsrCCCashAccountID != null)
                 {
-                    ((PX.Data.Events.FieldDefaultingBase<PX.Data.Events.FieldDefaulting<PX.Objects.SO.SOQuickPayment.cashAccountID>>)e).NewValue = (object)companyBranch_VCP.UsrCCCashAccountID;
+                    e.NewValue = companyBranch_VCP.UsrCCCashAccountID;
                 }
             }
         }
@@ -258,10 +258,10 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                     var paymentMethod = VCPPaymentMethod.PK.Find(Base, soOrder.PaymentMethodID);
                     if (paymentMethod?.PaymentType == "CCD")
                     {
-                        var customerPaymntMethods = VCPCustomerPaymentMethodExt.Default.Find(Base, soOrder.CustomerID, paymentMethod.PaymentMethodID);
-                        if (customerPaymntMethods is not null)
+                        var customerPaymentMethod = VCPCustomerPaymentMethodExt.Default.Find(Base, soOrder.CustomerID, paymentMethod.PaymentMethodID);
+                        if (customerPaymentMethod is not null)
                         {
-                            return customerPaymntMethods.CCProcessingCenterID;
+                            return customerPaymentMethod.CCProcessingCenterID;
                         }
 
                         //Warehouse/Location
@@ -273,8 +273,8 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                                 var site_VCP = site.GetExtension<VCPINSiteExt>();
                                 if (!string.IsNullOrWhiteSpace(site_VCP.UsrProcessingCenter))
                                 {
-                                    var ccPocessingCenter = CCProcessingCenterPmntMethod.PK.Find(Base, site_VCP.UsrProcessingCenter, paymentMethod.PaymentMethodID);
-                                    if (ccPocessingCenter is not null)
+                                    var ccProcessingCenter = CCProcessingCenterPmntMethod.PK.Find(Base, site_VCP.UsrProcessingCenter, paymentMethod.PaymentMethodID);
+                                    if (ccProcessingCenter is not null)
                                         return site_VCP.UsrProcessingCenter;
                                 }
                             }
@@ -287,8 +287,8 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                             var company_VCP = company?.GetExtension<VCPBAccountExt>();
                             if (!string.IsNullOrWhiteSpace(company_VCP.UsrProcessingCenter))
                             {
-                                var ccPocessingCenter = CCProcessingCenterPmntMethod.PK.Find(Base, company_VCP.UsrProcessingCenter, paymentMethod.PaymentMethodID);
-                                if (ccPocessingCenter is not null)
+                                var ccProcessingCenter = CCProcessingCenterPmntMethod.PK.Find(Base, company_VCP.UsrProcessingCenter, paymentMethod.PaymentMethodID);
+                                if (ccProcessingCenter is not null)
                                     return company_VCP?.UsrProcessingCenter;
                             }
 
@@ -303,17 +303,17 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 
                                 if (!string.IsNullOrWhiteSpace(companyOrganization_VCP?.UsrProcessingCenter))
                                 {
-                                    var ccPocessingCenter = CCProcessingCenterPmntMethod.PK.Find(Base, companyOrganization_VCP.UsrProcessingCenter, paymentMethod.PaymentMethodID);
-                                    if (ccPocessingCenter is not null)
+                                    var ccProcessingCenter = CCProcessingCenterPmntMethod.PK.Find(Base, companyOrganization_VCP.UsrProcessingCenter, paymentMethod.PaymentMethodID);
+                                    if (ccProcessingCenter is not null)
                                         return companyOrganization_VCP.UsrProcessingCenter;
                                 }
                             }
                         }
 
-                        var ScenterID = VCPCCProcessingCenterPmntMethod.Default.Find(Base, paymentMethod.PaymentMethodID, true);
-                        if (ScenterID is not null)
+                        var defaultCenter = VCPCCProcessingCenterPmntMethod.Default.Find(Base, paymentMethod.PaymentMethodID, true);
+                        if (defaultCenter is not null)
                         {
-                            return ScenterID.ProcessingCenterID;
+                            return defaultCenter.ProcessingCenterID;
                         }
                     }
                 }
@@ -340,8 +340,8 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                                 var site_VCP = site.GetExtension<VCPINSiteExt>();
                                 if (!string.IsNullOrWhiteSpace(site_VCP.UsrProcessingCenter))
                                 {
-                                    var ccPocessingCenter = CCProcessingCenterPmntMethod.PK.Find(Base, site_VCP.UsrProcessingCenter, paymentMethod.PaymentMethodID);
-                                    if (ccPocessingCenter is not null)
+                                    var ccProcessingCenter = CCProcessingCenterPmntMethod.PK.Find(Base, site_VCP.UsrProcessingCenter, paymentMethod.PaymentMethodID);
+                                    if (ccProcessingCenter is not null)
                                         return site_VCP.UsrProcessingCenter;
                                 }
                             }
@@ -354,8 +354,8 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
                             var company_VCP = company?.GetExtension<VCPBAccountExt>();
                             if (!string.IsNullOrWhiteSpace(company_VCP.UsrProcessingCenter))
                             {
-                                var ccPocessingCenter = CCProcessingCenterPmntMethod.PK.Find(Base, company_VCP.UsrProcessingCenter, paymentMethod.PaymentMethodID);
-                                if (ccPocessingCenter is not null)
+                                var ccProcessingCenter = CCProcessingCenterPmntMethod.PK.Find(Base, company_VCP.UsrProcessingCenter, paymentMethod.PaymentMethodID);
+                                if (ccProcessingCenter is not null)
                                     return company_VCP?.UsrProcessingCenter;
                             }
 
@@ -370,17 +370,17 @@ namespace DalreLia.GraphExt.IxdeVoFeatures
 
                                 if (!string.IsNullOrWhiteSpace(companyOrganization_VCP?.UsrProcessingCenter))
                                 {
-                                    var ccPocessingCenter = CCProcessingCenterPmntMethod.PK.Find(Base, companyOrganization_VCP.UsrProcessingCenter, paymentMethod.PaymentMethodID);
-                                    if (ccPocessingCenter is not null)
+                                    var ccProcessingCenter = CCProcessingCenterPmntMethod.PK.Find(Base, companyOrganization_VCP.UsrProcessingCenter, paymentMethod.PaymentMethodID);
+                                    if (ccProcessingCenter is not null)
                                         return companyOrganization_VCP.UsrProcessingCenter;
                                 }
                             }
                         }
 
-                        var ScenterID = VCPCCProcessingCenterPmntMethod.Default.Find(Base, paymentMethod.PaymentMethodID, true);
-                        if (ScenterID is not null)
+                        var defaultCenter = VCPCCProcessingCenterPmntMethod.Default.Find(Base, paymentMethod.PaymentMethodID, true);
+                        if (defaultCenter is not null)
                         {
-                            return ScenterID.ProcessingCenterID;
+                            return defaultCenter.ProcessingCenterID;
                         }
                     }
                 }
