@@ -3,7 +3,7 @@ using System.Linq;
 using DalreLia.DACExt;
 using DalreLia.DACExt.IxdeVoFeatures;
 using DalreLia.GraphExt.IxdeVoFeatures;
-using DalreLia.GraphExt.VeqlocITFeatures;
+using DalreLia.GraphExt.VelocITFeatures;
 using DalreLia.OtherClasses;
 using PX.Common;
 using PX.Data;

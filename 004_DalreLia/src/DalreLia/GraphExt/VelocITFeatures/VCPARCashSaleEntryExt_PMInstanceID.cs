@@ -18,7 +18,7 @@ namespace DalreLia.GraphExt.VelocITFeatures
     /// <summary>
     /// Active only when VelocIT features are licensed and the do-not-store-card option is not.
     /// </summary>
-    public class VCPARCashSaleEntryExt_PMINstanceID : PXGraphExtension<ARCashSaleEntry>
+    public class VCPARCashSaleEntryExt_PMInstanceID : PXGraphExtension<ARCashSaleEntry>
     {
         #region License
         public static bool IsActive()

@@ -12,7 +12,7 @@ using DalreLia.DACExt.IxdeVoFeatures;
 using IxdeVo.Wrappers.CardConnectApi.CardConnect;
 using System.Collections.Generic;
 
-namespace DalreLia.GraphExt.VeqlocITFeatures
+namespace DalreLia.GraphExt.VelocITFeatures
 {
     /// <summary>
     /// Extends the customer payment method screen so saved profiles and tokens stay in step with
@@ -164,7 +164,7 @@ namespace DalreLia.GraphExt.VeqlocITFeatures
 
         /// <summary>
         /// When a CardConnect TOKEN detail is entered as a JSON card payload, it is registered with
-        /// the gateway and the stored value is rewritten as "processingCenterID~acctid"; a payload
+        /// the gateway and the stored value is rewritten as "CustomerCCPID~acctid"; a payload
         /// that the gateway does not store is refused with the gateway's message.
         /// </summary>
         protected void CustomerPaymentMethodDetail_Value_FieldUpdating(PXCache sender, PXFieldUpdatingEventArgs e, PXFieldUpdating baseMethod)
@@ -177,30 +177,27 @@ namespace DalreLia.GraphExt.VeqlocITFeatures
                 try
                 {
                     CardData cd = Newtonsoft.Json.JsonConvert.DeserializeObject<CardData>(e.NewValue.ToString());
-                    string existingProcCenter = Base.CurrentCPM.Current.CCProcessingCenterID;
                     CardConnect client = new CardConnect();
-                    string CardConUrl = "";
 
                     // The client is built from the processing center's detail rows.
-                    foreach (CCProcessingCenterDetail i in PXSelect<PX.Objects.CA.CCProcessingCenterDetail, PX.Data.Where<PX.Objects.CA.CCProcessingCenterDetail.processingCenterID,
+                    foreach (CCProcessingCenterDetail detail in PXSelect<PX.Objects.CA.CCProcessingCenterDetail, PX.Data.Where<PX.Objects.CA.CCProcessingCenterDetail.processingCenterID,
                         Equal<Required<CCProcessingCenter.processingCenterID>>>>.Select(Base, Base.CurrentCPM.Current.CCProcessingCenterID))
                     {
-                        switch (i.DetailID)
+                        switch (detail.DetailID)
                         {
                             // A CardConURL row replaces the client, so credentials applied before
                             // it in the result set are lost. Row order matters.
                             case "CardConURL": //CardConUrl
-                                CardConUrl = i.Value;
-                                client = new CardConnect(i.Value);
+                                client = new CardConnect(detail.Value);
                                 break;
                             case "MerchantId": //MertchantId
-                                client.MerchantId = i.Value;
+                                client.MerchantId = detail.Value;
                                 break;
                             case "UserName": //UserName
-                                client.UserName = i.Value;
+                                client.UserName = detail.Value;
                                 break;
                             case "Password": //Password
-                                client.Password = i.Value;
+                                client.Password = detail.Value;
                                 break;
                             default:
                                 break;
