@@ -207,7 +207,7 @@ namespace DalreLia.DACExt.IxdeVoFeatures
 		/// <summary>
 		/// Copies only DetailID and Value into the processing interface's settings type.
 		/// </summary>
-		public static System.Collections.Generic.List<PX.CCProcessingBase.Interfaces.V2.SettingsValue> Settings2(PXGraph graph, string ProcessingCenterID)
+		public static System.Collections.Generic.List<PX.CCProcessingBase.Interfaces.V2.SettingsValue> SettingsValues(PXGraph graph, string ProcessingCenterID)
 		{
 			return (Settings(graph, ProcessingCenterID)).Select(s => new PX.CCProcessingBase.Interfaces.V2.SettingsValue { Value = s.Value, DetailID = s.DetailID }).ToList();
 		}

@@ -330,7 +330,7 @@ namespace DalreLia.GraphExt.CardPresent
             if (row != null)
             {
                 VCPARPaymentCP rowCP = PXCache<ARPayment>.GetExtension<VCPARPaymentCP>(row);
-                var ixdeVoObj = StaticObjects.FenrerixConnect_V2_Initialize(graph, VCPCCProcessingCenter.Settings2(graph, row.ProcessingCenterID));
+                var ixdeVoObj = StaticObjects.FenrerixConnect_V2_Initialize(graph, VCPCCProcessingCenter.SettingsValues(graph, row.ProcessingCenterID));
                 Client fenrerixCon = ixdeVoObj?.fenrerixCon;
                 var boltTerminal = (VCPBoltTerminal)PXSelect<VCPBoltTerminal, Where<VCPBoltTerminal.hsn, Equal<Required<VCPBoltTerminal.hsn>>>>.Select(graph, rowCP.UsrSelectedTerminal);
                 Routertransaction r = null;

@@ -109,7 +109,7 @@ namespace DalreLia.GraphExt.CardPresent
 			// neither branch only saves.
 			if (pc.ProcessingTypeName.Contains("CardConnect"))
 			{
-				var ixdeVoObj = StaticObjects.CardConnect_V2_Initialize(g, VCPCCProcessingCenter.Settings2(g, pc.ProcessingCenterID));
+				var ixdeVoObj = StaticObjects.CardConnect_V2_Initialize(g, VCPCCProcessingCenter.SettingsValues(g, pc.ProcessingCenterID));
 				Bolt bolt = ixdeVoObj?.bolt;
 
 				bolt.UpdateDevices();
@@ -170,7 +170,7 @@ namespace DalreLia.GraphExt.CardPresent
 			}
 			else if (pc.ProcessingTypeName.Contains("FenrerixConnect"))
             {
-				var ixdeVoObj = StaticObjects.FenrerixConnect_V2_Initialize(g, VCPCCProcessingCenter.Settings2(g, pc.ProcessingCenterID));
+				var ixdeVoObj = StaticObjects.FenrerixConnect_V2_Initialize(g, VCPCCProcessingCenter.SettingsValues(g, pc.ProcessingCenterID));
 				Client client = ixdeVoObj?.fenrerixCon;
 
 				// Terminals come from the location whose id matches the LocationID detail;

@@ -101,7 +101,7 @@ namespace DalreLia.GraphExt.VelocITFeatures
                 CCProcessingCenter proc = VCPCCProcessingCenter.PK.Find(Base, row.CCProcessingCenterID);
                 if(pMethod?.PaymentType == "CCD" && proc?.ProcessingTypeName?.Contains("CardConnect") == true)
                 {
-                    VelocITObj = StaticObjects.CardConnect_V2_Initialize(Base, VCPCCProcessingCenter.Settings2(Base, row.CCProcessingCenterID));
+                    VelocITObj = StaticObjects.CardConnect_V2_Initialize(Base, VCPCCProcessingCenter.SettingsValues(Base, row.CCProcessingCenterID));
                     // The CCPID detail holds "profile~acctid", as built in the Value FieldUpdating
                     // handler below. Only the part after the last '~' is passed as the account id.
                     string ExistingValue = Base.Details.Select().RowCast<CustomerPaymentMethodDetail>().Where(d => d.DetailID == "CCPID")?.FirstOrDefault()?.Value;
@@ -138,7 +138,7 @@ namespace DalreLia.GraphExt.VelocITFeatures
                 CCProcessingCenter proc = VCPCCProcessingCenter.PK.Find(Base, row.CCProcessingCenterID);
                 if (proc?.ProcessingTypeName?.Contains("CardConnect") == true)
                 {
-                    VelocITObj = StaticObjects.CardConnect_V2_Initialize(Base, VCPCCProcessingCenter.Settings2(Base, row.CCProcessingCenterID));
+                    VelocITObj = StaticObjects.CardConnect_V2_Initialize(Base, VCPCCProcessingCenter.SettingsValues(Base, row.CCProcessingCenterID));
                     ProfileGetAllResponse res = VelocITObj.cardCon.ProfileGetAll((string)e.NewValue);
                     // A profile counts as usable only when its first entry has an account id.
                     // Otherwise a fresh profile is created.
